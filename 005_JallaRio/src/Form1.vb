@@ -52,7 +52,7 @@ Public Class Form1
     End Sub
 
     Sub moduleshow()
-        FinalForm.Show()
+        Modules.Show()
         SyncTime.Hide()
         CheckOL.Hide()
     End Sub
