@@ -1,8 +1,8 @@
 Module Util
     ''' <summary>
-    ''' The trailing backslash lets handlers append bare file names.
+    ''' The trailing separator lets handlers append bare file names.
     ''' </summary>
-    Public img_loc As String = Application.StartupPath & "\images\install\"
+    Public img_loc As String = IO.Path.Combine(Application.StartupPath, "images", "install") & IO.Path.DirectorySeparatorChar
     Public StPath As String = Application.StartupPath
     Public zc As Boolean
     Public ol As Boolean
