@@ -8,10 +8,10 @@ Public Class notesTimeConvertion
     ''' callmain runs, because every later step reads them from there.
     ''' </summary>
     Public Function notestriggerfn(ByVal app As Outlook.Application, ByVal zticket As String, ByVal upath As String, ByVal serverurl As String) As JsonObject
-        LogTheMessage("notes trigger function called ")
         golapp = app
         Dim notesSyncMsg As New JsonObject
         bGetRegUserPath = upath
+        LogTheMessage("notes trigger function called ")
         gEvdezaTicketId = zticket
         BIZ_SERVERURL = serverurl
         SetUsernotevalue()
@@ -197,7 +197,7 @@ Err:
     Function addnotefoldertozoho(ByVal catname As String, ByVal zohocatid As String) As String
         ' Line breaks are removed and the reply is trimmed, so callers can compare it directly
         ' with "-1".
-        addnotefoldertozoho = Trim(Replace(urlAccess(BIZ_SERVERURL & "/SyncoutlookNotes?", "action=addCate&catname=" & catname & "&catzid=" & zohocatid & "&ticket=" & gEvdezaTicketId, False), vbCrLf, ""))
+        addnotefoldertozoho = Trim(Replace(urlAccess(BIZ_SERVERURL & "/notes/SyncoutlookNotes?", "action=addCate&catname=" & catname & "&catzid=" & zohocatid & "&ticket=" & gEvdezaTicketId, False), vbCrLf, ""))
     End Function
     Function checkdbdata(ByVal catId As String, ByVal catname As String) As Long
 
