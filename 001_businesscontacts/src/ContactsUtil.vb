@@ -157,7 +157,7 @@ L0:
 
             ' The offset is a count of seconds added to the second column of the first TABLE4 row.
             ' For example, 19800 moves it 5.5 hours later before the comparison.
-            diff = DateAdd(DateInterval.Second, zTimeDiff, CDate(data2(1)))
+            diff = DateAdd(DateInterval.Second, CDbl(zTimeDiff), CDate(data2(1)))
             OlTime = CDate(Format(diff, "YYYY-MM-DD HH:MM:SS"))
 
 
@@ -253,9 +253,9 @@ L0:
                                         str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email3Address
                                         str = str & vbCrLf & "TEL;TYPE=CELL:" & olCurrentCalendarItem.MobileTelephoneNumber
                                         str = str & vbCrLf & "TEL;TYPE=HOME:" & olCurrentCalendarItem.HomeTelephoneNumber
-                                        str = str & vbCrLf & "TEL;TYPE=FAX:" & olCurrentCalendarItem.HomeFaxNumber
+                                        str = str & vbCrLf & "TEL;TYPE=FAX:" & olCurrentCalendarItem.BusinessFaxNumber
                                         str = str & vbCrLf & "TEL;TYPE=WORK:" & olCurrentCalendarItem.BusinessTelephoneNumber
-                                        str = str & vbCrLf & "TEL;TYPE=OTHERS:" & olCurrentCalendarItem.OtherTelephoneNumber
+                                        str = str & vbCrLf & "TEL;TYPE=OTHER:" & olCurrentCalendarItem.OtherTelephoneNumber
 
                                         ' Every gender other than female, including unspecified,
                                         ' is written as M.
@@ -285,8 +285,8 @@ L0:
                                         str = str & vbCrLf & "ORG:" & olCurrentCalendarItem.CompanyName & ";;"
                                         str = str & vbCrLf & "TITLE:" & olCurrentCalendarItem.JobTitle
                                         str = str & vbCrLf & "X-DESIGNATION:" & olCurrentCalendarItem.Profession
-                                        str = str & vbCrLf & "X-YAHOO:" & olCurrentCalendarItem.PersonalHomePage
-                                        str = str & vbCrLf & "URL;type=pref:" & olCurrentCalendarItem.WebPage
+                                        str = str & vbCrLf & "X-YAHOO:" & olCurrentCalendarItem.WebPage
+                                        str = str & vbCrLf & "URL;type=pref:" & olCurrentCalendarItem.PersonalHomePage
                                         str = str & vbCrLf & "NOTE:" & GetRedempdesc(olCurrentCalendarItem)
                                         str = str & vbCrLf & "CATEGORIES:" & olCurrentCalendarItem.Categories
                                         ' Outlook's "no birthday" date gives an empty string, and
@@ -364,9 +364,9 @@ L0:
                             str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email3Address
                             str = str & vbCrLf & "TEL;TYPE=CELL:" & olCurrentCalendarItem.MobileTelephoneNumber
                             str = str & vbCrLf & "TEL;TYPE=HOME:" & olCurrentCalendarItem.HomeTelephoneNumber
-                            str = str & vbCrLf & "TEL;TYPE=FAX:" & olCurrentCalendarItem.HomeFaxNumber
+                            str = str & vbCrLf & "TEL;TYPE=FAX:" & olCurrentCalendarItem.BusinessFaxNumber
                             str = str & vbCrLf & "TEL;TYPE=WORK:" & olCurrentCalendarItem.BusinessTelephoneNumber
-                            str = str & vbCrLf & "TEL;TYPE=OTHERS:" & olCurrentCalendarItem.OtherTelephoneNumber
+                            str = str & vbCrLf & "TEL;TYPE=OTHER:" & olCurrentCalendarItem.OtherTelephoneNumber
 
                             If (olCurrentCalendarItem.Gender = Outlook.OlGender.olFemale) Then
                                 str = str & vbCrLf & "GENDER:F"
@@ -386,7 +386,7 @@ L0:
                             End If
 
                             str = str & vbCrLf & "ADR;TYPE=HOME:;" & replaceslash(olCurrentCalendarItem.HomeAddressStreet) & ";;" & olCurrentCalendarItem.HomeAddressCity & ";" & olCurrentCalendarItem.HomeAddressState & ";" & olCurrentCalendarItem.HomeAddressPostalCode & ";" & olCurrentCalendarItem.HomeAddressCountry
-                            str = str & vbCrLf & "ADR;TYPE=WORK:;" & replaceslash(olCurrentCalendarItem.BusinessAddressState) & ";;" & olCurrentCalendarItem.BusinessAddressCity & ";" & olCurrentCalendarItem.BusinessAddressState & ";" & olCurrentCalendarItem.BusinessAddressPostalCode & ";" & olCurrentCalendarItem.BusinessAddressCountry
+                            str = str & vbCrLf & "ADR;TYPE=WORK:;" & replaceslash(olCurrentCalendarItem.BusinessAddressStreet) & ";;" & olCurrentCalendarItem.BusinessAddressCity & ";" & olCurrentCalendarItem.BusinessAddressState & ";" & olCurrentCalendarItem.BusinessAddressPostalCode & ";" & olCurrentCalendarItem.BusinessAddressCountry
                             str = str & vbCrLf & "ORG:" & olCurrentCalendarItem.CompanyName & ";;"
                             str = str & vbCrLf & "TITLE:" & olCurrentCalendarItem.JobTitle
                             str = str & vbCrLf & "X-DESIGNATION:" & olCurrentCalendarItem.Profession

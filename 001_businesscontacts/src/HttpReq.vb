@@ -24,6 +24,8 @@ Module HttpReq
             bret = True
             borgret = True
 
+            oXMLGetEventHttp = ""
+            oXMLOrgGetEventHttp = ""
             Dim sIndex As Integer = 0
             Dim temp As Integer = 1000
             Dim sIndex1 As Integer = 0
@@ -53,8 +55,8 @@ Module HttpReq
                     Else
 
                         LogTheMessage("start loop again", 0)
-                        ' Each page is prefixed with CRLF. These shared strings are not cleared
-                        ' here, so anything already in them is kept.
+                        ' Each page is prefixed with CRLF. These shared strings are emptied at the
+                        ' start of each download, so earlier runs' cards are not applied again.
                         oXMLGetEventHttp = oXMLGetEventHttp + vbCrLf + oXMLGet
                         oXMLGet = ""
                     End If

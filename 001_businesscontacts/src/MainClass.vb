@@ -30,6 +30,8 @@ Public Class MainClass
             gsEvdezaUserLogFile = sGetLogFile()
 
             gEvdezaTicketId1 = ticketid
+            gEvdezaTicketId = ticketid
+            EvdezaUserId = zohouserid
 
             LogTheMessage("EvdezaContacts.Main : Getting Outlook Fldr", 0)
             olcontactFldr = OutlookConLib.getOutlookconFldr()
@@ -38,7 +40,7 @@ Public Class MainClass
             resp = DoProcess()
 
         Catch ex As Exception
-            resp.Put("MSG", "OUTLOOK_ERROR")
+            resp.Put("MSG", If(ex.Message.Contains("The RPC server is unavailable."), "OUTLOOK_CLOSED", "OUTLOOK_ERROR"))
             Throw ex
         End Try
 
@@ -51,9 +53,9 @@ Public Class MainClass
     ''' </summary>
     Public Function userProfile(ByVal EvdezaUserFolder As String, ByVal EvdezaUserId As String) As Object
 
-        Dim datazip As String = EvdezaUserFolder
+        Dim datazip As String = EvdezaUserFolder & EVDEZA_USER_DATA
         ' Doubling single quotes keeps the user id inside the SQL literal.
-        Dim query As String = "select CC20 from TABLE20 where BB20='" + Replace(EvdezaUserId, "'", "''") + "'"
+        Dim query As String = "select BB20 from TABLE20 where AA20='" + Replace(EvdezaUserId, "'", "''") + "'"
         Dim rsArray As JsonArray = DirectCast(database.readdata(datazip, query, True), JsonArray)
         Dim rowcount As Integer = rsArray.Count
         Dim Profile As String = golApp.GetNamespace("MAPI").CurrentProfileName

@@ -486,7 +486,6 @@ ErrHandler:
     Public Sub sendError(ex As String, exceptionType As String)
         Dim osversion As String = My.Computer.Info.OSFullName
         Dim syncType = If(isFirstSync(), "First Sync", "Second Sync")
-        MsgBox("Send error ")
         Dim rslt1 As Jayrock.Json.JsonArray = database.readdata(Application.StartupPath & "\data\PrfDetails.zip", "select bb2 from table2 where aa2='evdeza mail suite plugin'", True)
         Dim rlst As String
 

@@ -488,7 +488,7 @@ Module VCFParser
         Dim conPhotoPath As String
         Dim vcfImg As Image
 
-        conPhotoPath = bGetRegUserPath + "\EvdezaContactImages"
+        conPhotoPath = (bGetRegUserPath + "\EvdezaContactImages").Replace("\", IO.Path.DirectorySeparatorChar)
         If isorg = False Then
             vcfImg = DownloadImage(CON_URL + "/syncapi/contact/photo?", "contactId=" & imgName & "&photosize=thumbnail&authtoken=" & gEvdezaTicketId1)
         Else
@@ -498,7 +498,7 @@ Module VCFParser
         End If
 
         If Not vcfImg Is Nothing Then
-            Dim photoFile As String = conPhotoPath & "\ConEvdeza_" & imgName & ".jpg"
+            Dim photoFile As String = (conPhotoPath & "\ConEvdeza_" & imgName & ".jpg").Replace("\", IO.Path.DirectorySeparatorChar)
             ' A name whose full path resolves outside EvdezaContactImages, for example one
             ' containing ..\, is logged, and no photo is saved or attached.
             If Not IsPathInsideFolder(conPhotoPath, photoFile) Then
