@@ -238,7 +238,7 @@ taskParser:
                 ' Both times go through Format with seconds, so fractions of a second never tip
                 ' the comparison.
                 cTime = Format(zTime, "yyyy-MM-dd HH:mm:ss")
-                rdate = Format(DateAdd(DateInterval.Second, timeval, CDate(objJSONValues(0))), "yyyy-MM-dd HH:mm:ss")
+                rdate = Format(DateAdd(DateInterval.Second, CDbl(timeval), CDate(objJSONValues(0))), "yyyy-MM-dd HH:mm:ss")
                 LogTheMessage(timeval & "---zTime--" & zTime & "--cTime---" & cTime & "--rdate--" & rdate)
 
                 ' "False" means the local side is newer. "Check" means the remote change is at

@@ -386,11 +386,11 @@ ErrHandler:
 
                     ' Keeps the newest Outlook modification time seen. When it equals 1/1/4501 the
                     ' current time is stored instead, so that value never becomes the sync mark.
-                    If (oolAppt.LastModificationTime > OlnoteSyncTime) Then
+                    If (oolAppt.LastModificationTime > OltaskSyncTime) Then
                         If (oolAppt.LastModificationTime = CDate("1/1/4501")) Then
-                            OlnoteSyncTime = Now()
+                            OltaskSyncTime = Now()
                         Else
-                            OlnoteSyncTime = oolAppt.LastModificationTime
+                            OltaskSyncTime = oolAppt.LastModificationTime
                         End If
                     End If
 
@@ -420,7 +420,7 @@ ErrHandler:
                     End If
 
                     LogTheMessage("Trigger " + CStr(trigger))
-                    If Not (String.IsNullOrEmpty(trigger)) Then
+                    If taskObj.Item("trigger") IsNot Nothing Then
                         LogTheMessage("Trigger true")
                         oolAppt.ReminderSet = True
                         oolAppt.ReminderTime = CDate(taskObj.Item("trigger"))
@@ -433,8 +433,8 @@ ErrHandler:
                     ' addedCnt counts only tasks written into Outlook; tasks where Outlook wins
                     ' are not counted.
                     addedCnt = addedCnt + 1
-                    TasksIcsParser.addzohotasksinoutlook(oolAppt.EntryID, zoId, olFolderobj.EntryID)
                     oolAppt.Save()
+                    TasksIcsParser.addzohotasksinoutlook(oolAppt.EntryID, zoId, olFolderobj.EntryID)
                     oolAppt = Nothing
                     LogTheMessage("Succesfully saved is conf nothing")
                 Catch e As Exception
@@ -472,7 +472,7 @@ ErrHandler:
                         oolAppt.DueDate = CDate(taskObj.Item("due"))
                     End If
 
-                    If Not (String.IsNullOrEmpty(trigger)) Then
+                    If taskObj.Item("trigger") IsNot Nothing Then
                         oolAppt.ReminderSet = True
                         oolAppt.ReminderTime = CDate(taskObj.Item("trigger"))
                     End If
@@ -484,8 +484,8 @@ ErrHandler:
                     oolAppt.Owner = CStr(taskObj.Item("owner"))
                     oolAppt.PercentComplete = CInt(taskObj.Item("pre-comp"))
                     addedCnt = addedCnt + 1
-                    TasksIcsParser.addzohotasksinoutlook(oolAppt.EntryID, zoId, olFolderobj.EntryID)
                     oolAppt.Save()
+                    TasksIcsParser.addzohotasksinoutlook(oolAppt.EntryID, zoId, olFolderobj.EntryID)
                     oolAppt = Nothing
                     LogTheMessage("succesfully saved isconf check ")
                 Catch e As Exception

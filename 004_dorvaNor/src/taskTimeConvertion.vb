@@ -77,8 +77,8 @@ Public Class taskTimeConvertion
     Public Function tasktriggerfn(ByVal app As Microsoft.Office.Interop.Outlook.Application, ByVal zticket As String, ByVal upath As String, ByVal serverurl As String) As JsonObject
         Dim userjsonobj As New JsonObject
         golApp = app
-        LogTheMessage("Task Sync Started....")
         bGetRegUserPath = upath
+        LogTheMessage("Task Sync Started....")
         gEvdezaTicketId = zticket
         BIZ_SERVERURL = serverurl
         Call SetUsertaskvalue()
