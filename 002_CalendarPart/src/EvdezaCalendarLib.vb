@@ -258,7 +258,7 @@ errhand:
         ' Returns True when the service still has the calendar; otherwise removes any mapped local
         ' calendar and returns False.
         If Not Trim(CStr(isCal).TrimEnd) = "true" Then
-            Dim calname As String = OutlookCalendarLib.GetGroupCalOLId(grp_id & "")
+            Dim calname As String = OutlookCalendarLib.GetCalOLId(grp_id & "")
             If calname = "0" Then
 
             Else

@@ -474,6 +474,10 @@ Module Events
        End Try
    End Function
 
+   Public Function getAppointmentBody(ByVal item As Microsoft.Office.Interop.Outlook.AppointmentItem) As String
+       Return item.Body
+   End Function
+
    'Get Evdeza Id from outlook id
    Public Function getzohoId(ByVal OlId As String) As String
        Dim dbPath As String = ModUtil.gsEvdezaUserFolder & "\" & "data.zip"
@@ -1147,11 +1151,11 @@ es:
                evdezaItem = Nothing
 
            Catch ex As Exception
-               EvdezaGroupEveDelExp = olGroupEveExp & vbNewLine + vbNewLine & ex.ToString
+               EvdezaGroupEveDelExp = EvdezaGroupEveDelExp & vbNewLine + vbNewLine & ex.ToString
            End Try
        Next
-       If Not String.IsNullOrEmpty(olGroupEveDelExp) Then
-           sendError(olGroupEveDelExp, "MS outlook events delete in evdeza")
+       If Not String.IsNullOrEmpty(EvdezaGroupEveDelExp) Then
+           sendError(EvdezaGroupEveDelExp, "MS outlook events delete in evdeza")
            EvdezaGroupEveDelExp = ""
        End If
        If Not String.IsNullOrEmpty(olItem) Then
@@ -1282,7 +1286,7 @@ es:
        ' New Delhi" gives strTemp1(0) = "+05:30", strTemp2 = {"+05", "30"} and offsetHour = 5. A
        ' name with nothing between "(UTC" and ")" leaves an empty string, and Integer.Parse
        ' throws.
-       Dim strTemp() As String = Regex.Split(timeZoneObj.ToString, "\(UTC")
+       Dim strTemp() As String = Regex.Split(appTimezone.Name, "\(UTC")
        Dim strTemp1() As String = Regex.Split(strTemp(1), "\)")
        Dim strTemp2() As String = Regex.Split(strTemp1(0), ":")
        Dim offsetHour As Integer = Integer.Parse(strTemp2(0))
@@ -1339,7 +1343,7 @@ es:
                        Dim valueEnteredRegex As String = "\) "
                        ' The TZID is the part of the display name after ") ". This is the same
                        ' split the VEVENT lines use for their TZID, so the two names match.
-                       Dim TimeZnArray() As String = Regex.Split(timeZoneObj.DisplayName, valueEnteredRegex)
+                       Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, valueEnteredRegex)
                        ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
                        ltimezone = ltimezone & "BEGIN:DAYLIGHT" & vbNewLine
 
@@ -1391,7 +1395,7 @@ es:
                            LogTheMessage("EvdezaCalendar.calEvent :    No adjustment rules available for this year-----.", 0)
                            ltimezone = ltimezone & "BEGIN:VTIMEZONE" & vbNewLine
                            Dim valueEnteredRegex As String = "\) "
-                           Dim TimeZnArray() As String = Regex.Split(timeZoneObj.DisplayName, valueEnteredRegex)
+                           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, valueEnteredRegex)
                            ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
                            ltimezone = ltimezone & "BEGIN:STANDARD" & vbNewLine
                            ltimezone = ltimezone & "TZOFFSETFROM:" & Regex.Replace(strTemp1(0), ":", "") & vbNewLine
@@ -1435,7 +1439,7 @@ es:
            ' Zones without daylight saving get a fixed offset: TZOFFSETFROM and TZOFFSETTO are
            ' equal, for example both "+0530".
            Dim valueEnteredRegex As String = "\) "
-           Dim TimeZnArray() As String = Regex.Split(timeZoneObj.DisplayName, valueEnteredRegex)
+           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, valueEnteredRegex)
            ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
 
            ltimezone = ltimezone & "BEGIN:STANDARD" & vbNewLine

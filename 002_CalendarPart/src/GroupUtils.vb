@@ -373,7 +373,7 @@ Module GroupUtils
         jResult = Database.ReadData(dbPath, seleString, True)
         Dim deletedEvents As String = Events.getDeletedGroupIds(jResult, zohofolderid)
         If Not String.IsNullOrEmpty(deletedEvents) Then
-            Dim delRep As String = HttpReq.delGroupEventsInEvdeza(deletedEvents, zohofolderid)
+            HttpReq.delGroupEventsInEvdeza(deletedEvents, zohofolderid)
         End If
 
         Return True

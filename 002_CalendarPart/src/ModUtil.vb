@@ -132,6 +132,11 @@ Module ModUtil
         Return dtr
     End Function
 
+    Public Enum LogType
+        GENERAL
+        ZOHOCALENDAR
+    End Enum
+
     Public Function LogTheMessage(ByVal sLogMsg As String, Optional ByVal logInt As Integer = 0) As Object
         Dim sFile As String
         Dim s As String
@@ -492,7 +497,7 @@ error_bye:
                 ServiceTempNotavailable = True
                 Return responseGroup
             ElseIf Not String.IsNullOrEmpty(responseGroup) Then
-                If Not responseGroup.Contains("ERROR_OCCURRED_OR_APP_NOT_AVAILABLE") Then
+                If Not responseGroup.Contains("ERROR_OCCURED_OR_APP_NOT_AVAILABLE") Then
                     Dim jsonGroup As IDictionary = JsonConvert.Import(responseGroup)
                     Dim GroupNameArray As New JsonArray
                     If jsonGroup.Count > 0 Then
@@ -512,7 +517,7 @@ error_bye:
                         Return evdezaAppCalendarsList
                     End If
                 Else
-                    Return evdezaAppCalendarsList
+                    Return "ERROR_OCCURED_OR_APP_NOT_AVAILABLE"
                 End If
             End If
         Catch ex As Exception
@@ -555,7 +560,7 @@ error_bye:
         Call LogTheMessage("EvdezaCalendar.calModuleAction : " & "Error in checkErrorMsg " & err.Source)
         Call LogTheMessage("EvdezaCalendar.calModuleAction : " & "Error in checkErrorMsg " & err.StackTrace)
         Call LogTheMessage("EvdezaCalendar.calModuleAction : " & "Error in checkErrorMsg " & err.ToString)
-        If String.Compare(err.Message, "The RPC server is unavailable.") = 1 Then
+        If String.Compare(err.Message, "The RPC server is unavailable.") = 0 Then
             calObjt.OlExp = True
             syncDetJsonObj.Put("MSG", "OUTLOOK_CLOSED")
             Throw err
@@ -576,7 +581,7 @@ error_bye:
         Call LogTheMessage("EvdezaCalendar.calModuleAction : " & "Error in checkErrorMsg " & err.StackTrace)
         Call LogTheMessage("EvdezaCalendar.calModuleAction : " & "Error in checkErrorMsg " & err.ToString)
 
-        If String.Compare(err.Message, "The RPC server is unavailable.") = 1 Then
+        If String.Compare(err.Message, "The RPC server is unavailable.") = 0 Then
             file.Close()
             calObjt.OlExp = True
             syncDetJsonObj.Put("MSG", "OUTLOOK_CLOSED")

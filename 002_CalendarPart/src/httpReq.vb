@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports System.IO
 Imports System.IO.Path
 Imports Jayrock.Json
-Imports Interop.Redemption
+Imports Redemption
 Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Net

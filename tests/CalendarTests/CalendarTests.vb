@@ -1,0 +1,258 @@
+' Calendar jobs through CalendarPart.CalendarMain as PelviVo calls it (Util.ShowCalendarList, SyncForm, trayIcon),
+' against the Outlook stand-in (one store file per user) and the Evdeza service stand-in (one new user per test).
+Public Class CalendarTests
+    Shared ReadOnly Ol As New Outlook.Application
+    Shared N As Integer
+    Shared ReadOnly NoGroups As String
+
+    Class User
+        Public Uid, CalId, Token, Folder As String
+        Public Cm As New CalendarPart.CalendarMain(New JsonObject)
+        Public Apps As Object
+    End Class
+
+    Shared Sub New()
+        TestServer.Ensure()
+        Sql(Path.Combine(Application.StartupPath, "data", "PrfDetails.zip"), "create table if not exists TABLE1(AA1 VARCHAR(70),BB1 VARCHAR(70),CC1 VARCHAR(70),DD1 VARCHAR(70),EE1 VARCHAR(70))",
+            "create table if not exists TABLE2(AA2 VARCHAR(70),BB2 VARCHAR(70),CC2 VARCHAR(70),DD2 VARCHAR(70),EE2 VARCHAR(70))",
+            "create table if not exists TABLE4(AA4 VARCHAR(70),BB4 VARCHAR(70),CC4 VARCHAR(70),DD4 VARCHAR(70))",
+            "delete from TABLE4", "insert into TABLE4(AA4,BB4) values('" & TimeZoneInfo.Local.Id & "','" & TimeZoneInfo.Local.Id & "')")
+        ' The first listing in the process, by a user in no group (the group list is kept for the process).
+        NoGroups = NewUser(False).Cm.getGroupCalList().ToString()
+    End Sub
+
+    Shared Sub Sql(file As String, ParamArray qs() As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Using c As New SQLiteConnection("Data Source=" & file & ";")
+            c.Open()
+            For Each q In qs
+                Dim cmd = c.CreateCommand() : cmd.CommandText = q : cmd.ExecuteNonQuery()
+            Next
+        End Using
+    End Sub
+
+    ' A signed-in user as PelviVo leaves it: server account, session, user database (PelviVo's tables), own Outlook store; then getAppCalList.
+    Shared Function NewUser(member As Boolean) As User
+        N += 1
+        Dim u As New User With {.Uid = "7700" & N, .CalId = "7800" & N, .Token = Guid.NewGuid().ToString("N")}
+        SyncLock EvdezaServer.Store.Lock
+            EvdezaServer.Store.List("users").Add(New JObject(New JProperty("email", u.Uid & "@example.test"), New JProperty("password", "p"), New JProperty("uid", u.Uid), New JProperty("name", "U" & N), New JProperty("calId", u.CalId)))
+            EvdezaServer.Store.List("calendars").Add(New JObject(New JProperty("id", u.CalId), New JProperty("uid", u.Uid), New JProperty("name", "U" & N)))
+            EvdezaServer.Store.Obj("sessions")(u.Token) = u.Uid
+            For Each g As JObject In If(member, EvdezaServer.Store.List("groups").Concat(EvdezaServer.Store.List("apps")), {})
+                CType(g("members"), JArray).Add(u.Uid)
+            Next
+            EvdezaServer.Store.Save()
+        End SyncLock
+        Dim dir = Path.Combine(Path.GetTempPath(), "caltest", u.Uid)
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        Sql(Path.Combine(dir, "data.zip"), "create table TABLE1(AA1 VARCHAR(70), BB1 VARCHAR(70), CC1 VARCHAR(70))",
+            "create table TABLE2(AA2 VARCHAR(70),BB2 VARCHAR(70),CC2 VARCHAR(70),DD2 VARCHAR(70),EE2 VARCHAR(70))",
+            "create table TABLE4(AA4 VARCHAR(70) , BB4 VARCHAR(70) ,CC4 VARCHAR(70),PRIMARY KEY (AA4 , BB4))",
+            "create table TABLE5(AA5 INTEGER PRIMARY KEY AUTOINCREMENT ,BB5 VARCHAR(30), CC5 VARCHAR(30))", "insert into TABLE5 values(1,0,0)",
+            "create table TABLE7(AA7 VARCHAR(70),BB7 VARCHAR(70),CC7 VARCHAR(70),DD7 VARCHAR(10),EE7 VARCHAR(50),FF7 VARCHAR(50),GG7 VARCHAR(50))",
+            "create table TABLE8(AA8 VARCHAR(70) ,BB8 VARCHAR(70),CC8 VARCHAR(70),DD8 VARCHAR(70),EE8 VARCHAR(50))",
+            "create table TABLE21(AA21 VARCHAR(70) , BB21 VARCHAR(70),CC21 VARCHAR(70),DD21 VARCHAR(70))")
+        Dim store = Path.Combine(Path.GetTempPath(), "olstore-" & u.Uid & ".json")
+        File.WriteAllText(store, "{""Profile"":""Outlook"",""Version"":""16.0"",""ProductCode"":""P"",""Folders"":[]}")
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", store)
+        u.Folder = dir
+        u.Apps = u.Cm.getAppCalList(Ol, u.Token, u.Folder, "https://localhost:" & TestServer.Port, u.Uid)
+        Return u
+    End Function
+
+    Shared Function Cal(Optional name As String = Nothing) As Outlook.MAPIFolder
+        Dim c = Ol.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
+        Return If(name Is Nothing, c, c.Folders.Cast(Of Outlook.MAPIFolder).FirstOrDefault(Function(f) f.Name = name))
+    End Function
+
+    Shared Function Appts(f As Outlook.MAPIFolder) As List(Of Outlook.AppointmentItem)
+        Return f.Items.Cast(Of Outlook.AppointmentItem).ToList()
+    End Function
+
+    Shared Function Subjects(f As Outlook.MAPIFolder) As String
+        Return String.Join("|", Appts(f).Select(Function(a) a.Subject).OrderBy(Function(s) s))
+    End Function
+
+    ' The sync stores the latest Outlook change plus one second; the stand-in moves an item's time on by a second
+    ' for each save within one second, so a sync can leave that mark some seconds ahead of the clock.
+    Shared Sub WaitPastLastChange(f As Outlook.MAPIFolder)
+        Dim last As Date = Appts(f).Max(Function(a) a.LastModificationTime)
+        Do While Date.Now < last.AddSeconds(2.1)
+            Threading.Thread.Sleep(200)
+        Loop
+    End Sub
+
+    Shared Function NewAppt(f As Outlook.MAPIFolder, subject As String, start As Date, Optional allDay As Boolean = False) As Outlook.AppointmentItem
+        Dim a As Outlook.AppointmentItem = f.Items.Add("IPM.Appointment")
+        a.Subject = subject : a.Start = start : a.End = If(allDay, start.AddDays(1), start.AddHours(1)) : a.AllDayEvent = allDay
+        a.Save()
+        Return a
+    End Function
+
+    ' Live server events of a calendar (own calendar id or group/app key), as "SUMMARY" texts joined in order.
+    Shared Function ServerSubjects(calId As String) As String
+        SyncLock EvdezaServer.Store.Lock
+            Return String.Join("|", EvdezaServer.Store.List("events").OfType(Of JObject).Where(Function(e) CStr(e("calId")) = calId AndAlso Not e.Value(Of Boolean)("deleted") AndAlso e.Value(Of String)("rid") = "") _
+                .Select(Function(e) Text.RegularExpressions.Regex.Match(CStr(e("ics")), "SUMMARY:([^\r\n]*)").Groups(1).Value).OrderBy(Function(s) s))
+        End SyncLock
+    End Function
+
+    ' Adds or changes (same uid) an event on the server as its web side would, stamped now.
+    Shared Sub ServerEvent(calId As String, uid As String, lines As String, Optional deleted As Boolean = False)
+        Threading.Thread.Sleep(20)
+        SyncLock EvdezaServer.Store.Lock
+            Dim e = EvdezaServer.Store.List("events").OfType(Of JObject).FirstOrDefault(Function(x) CStr(x("uid")) = uid AndAlso CStr(x("calId")) = calId)
+            If e Is Nothing Then
+                e = New JObject(New JProperty("id", EvdezaServer.Store.NewId()), New JProperty("calId", calId), New JProperty("uid", uid), New JProperty("rid", ""))
+                EvdezaServer.Store.List("events").Add(e)
+            End If
+            If lines <> "" Then e("ics") = "BEGIN:VEVENT" & vbCrLf & lines & vbCrLf & "UID:" & uid & vbCrLf & "END:VEVENT"
+            e("deleted") = deleted : e("modified") = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+            EvdezaServer.Store.Save()
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub CalendarListAndTickingAreStored()
+        Assert.Equal("GROUP_NOT_AVAILABLE", NoGroups)
+        Dim u = NewUser(True)
+        Assert.Equal("Support Desk", CType(Jayrock.Json.Conversion.JsonConvert.Import(u.Apps.ToString()), IDictionary)("41001"))
+        Assert.Equal("Project Team", CType(Jayrock.Json.Conversion.JsonConvert.Import(u.Cm.getGroupCalList().ToString()), IDictionary)("40001"))
+        Assert.Equal("NEW", u.Cm.ischeckedInGroupMapping("41001", "Support Desk", True))
+        Assert.Equal("0", u.Cm.ischeckedInGroupMapping("41001", "Support Desk", True))
+        Assert.Equal("NEW", u.Cm.ischeckedInGroupMapping("40001", "Project Team", False))
+        u.Cm.updateGrpDB("41001_APP", "1")
+        Assert.Equal("1", u.Cm.ischeckedInGroupMapping("41001", "Support Desk", True))
+        Dim sel = u.Cm.getGroupsInDB()
+        Assert.Equal(1, sel.Count)
+        Assert.Equal("Support Desk", sel("41001_APP"))
+        u.Cm.updateGrpDB("41001_APP", "0")
+        Assert.Equal(0, u.Cm.getGroupsInDB().Count)
+    End Sub
+
+    <Fact>
+    Public Sub DefaultCalendarSyncsBothWays()
+        Dim u = NewUser(False)
+        Dim d As Date = Date.Today.AddDays(3)
+        NewAppt(Cal(), "Plain", d.AddHours(10))
+        NewAppt(Cal(), "AllDay", d, True)
+        Dim w = NewAppt(Cal(), "Daily", d.AddDays(1).AddHours(9))
+        Dim p = w.GetRecurrencePattern() : p.RecurrenceType = Outlook.OlRecurrenceType.olRecursDaily : p.Occurrences = 4
+        w.Save()
+        w.GetRecurrencePattern().GetOccurrence(d.AddDays(2).AddHours(9)).Delete()
+        ServerEvent(u.CalId, "srv-a-" & u.Uid, "DTSTART:" & d.AddDays(5).ToString("yyyyMMdd") & "T080000Z" & vbCrLf & "DTEND:" & d.AddDays(5).ToString("yyyyMMdd") & "T090000Z" & vbCrLf & "SUMMARY:FromServer")
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("AllDay|Daily|FromServer|Plain", ServerSubjects(u.CalId))
+        Assert.Equal("AllDay|Daily|FromServer|Plain", Subjects(Cal()))
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(ServerIcs(u.CalId, "Daily"), "EXDATE").Count)
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("AllDay|Daily|FromServer|Plain", ServerSubjects(u.CalId))
+        Assert.Equal("AllDay|Daily|FromServer|Plain", Subjects(Cal()))
+        ' Edits and deletes on both sides.
+        WaitPastLastChange(Cal())
+        Dim plain = Appts(Cal()).First(Function(a) a.Subject = "Plain") : plain.Subject = "Plain edited" : plain.Save()
+        Appts(Cal()).First(Function(a) a.Subject = "AllDay").Delete()
+        ServerEvent(u.CalId, "srv-a-" & u.Uid, "DTSTART:" & d.AddDays(5).ToString("yyyyMMdd") & "T080000Z" & vbCrLf & "DTEND:" & d.AddDays(5).ToString("yyyyMMdd") & "T090000Z" & vbCrLf & "SUMMARY:FromServer edited")
+        SyncLock EvdezaServer.Store.Lock
+            ServerEvent(u.CalId, CStr(EvdezaServer.Store.List("events").OfType(Of JObject).First(Function(e) CStr(e("calId")) = u.CalId AndAlso CStr(e("ics")).Contains("SUMMARY:Daily"))("uid")), "", True)
+        End SyncLock
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("FromServer edited|Plain edited", ServerSubjects(u.CalId))
+        Assert.Equal("FromServer edited|Plain edited", Subjects(Cal()))
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("FromServer edited|Plain edited", ServerSubjects(u.CalId))
+        Assert.Equal("FromServer edited|Plain edited", Subjects(Cal()))
+    End Sub
+
+    Shared Function ServerIcs(calId As String, summary As String) As String
+        SyncLock EvdezaServer.Store.Lock
+            Return CStr(EvdezaServer.Store.List("events").OfType(Of JObject).First(Function(e) CStr(e("calId")) = calId AndAlso CStr(e("ics")).Contains("SUMMARY:" & summary))("ics"))
+        End SyncLock
+    End Function
+
+    <Fact>
+    Public Sub OutlookClosedEndsOnOutlookClosedPath()
+        Dim u = NewUser(False)
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", Path.Combine(Path.GetTempPath(), "no-such-store.json"))
+        Dim r = u.Cm.mainfun()
+        Assert.Equal("FAILURE", r("RESULT"))
+        Assert.Equal("OUTLOOK_CLOSED", r("MSG"))
+    End Sub
+
+    ' ICS import rules: a date-only DTEND makes an all-day item; RRULE with EXDATE makes a series without that day.
+    <Fact>
+    Public Sub ServerAllDayAndRecurringEventsImport()
+        Dim u = NewUser(False)
+        ServerEvent(u.CalId, "srv-d-" & u.Uid, "DTSTART;VALUE=DATE:20270210" & vbCrLf & "DTEND;VALUE=DATE:20270211" & vbCrLf & "SUMMARY:Holiday")
+        ServerEvent(u.CalId, "srv-r-" & u.Uid, "DTSTART:20270301T090000Z" & vbCrLf & "DTEND:20270301T093000Z" & vbCrLf & "SUMMARY:Standup" & vbCrLf & "RRULE:FREQ=DAILY;COUNT=5" & vbCrLf & "EXDATE:20270303")
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Dim hol = Appts(Cal()).Single(Function(a) a.Subject = "Holiday")
+        Assert.True(hol.AllDayEvent)
+        Assert.Equal(#2/10/2027#, hol.Start.Date)
+        Dim st = Appts(Cal()).Single(Function(a) a.Subject = "Standup")
+        Assert.True(st.IsRecurring)
+        Assert.Equal(Outlook.OlRecurrenceType.olRecursDaily, st.GetRecurrencePattern().RecurrenceType)
+        Assert.Equal(5, st.GetRecurrencePattern().Occurrences)
+        Dim start As Date = st.Start
+        st.GetRecurrencePattern().GetOccurrence(start.AddDays(1))
+        Assert.ThrowsAny(Of Exception)(Sub() st.GetRecurrencePattern().GetOccurrence(start.AddDays(2)))
+        Assert.Equal("Holiday|Standup", Subjects(Cal()))
+    End Sub
+
+    ' Per-row Sync / Sync All / auto-sync for each ticked calendar: GroupCalendarAvailability, then GroupEventSync.
+    Shared Function SyncTicked(u As User) As String
+        Dim r As String = ""
+        For Each key As String In u.Cm.getGroupsInDB().Keys
+            Dim av = u.Cm.GroupCalendarAvailability(key)
+            r &= key & ":" & av("GrpInEvdeza") & av("GrpInOutlook") & av("GrpEventSync")
+            If CBool(av("GrpEventSync")) Then r &= ":" & u.Cm.GroupEventSync(key)("RESULT")
+            r &= " "
+        Next
+        Return r.Trim()
+    End Function
+
+    <Fact>
+    Public Sub GroupAndAppCalendarsSyncBothWays()
+        Dim u = NewUser(True)
+        u.Cm.getGroupCalList()
+        u.Cm.ischeckedInGroupMapping("40001", "Project Team", False) : u.Cm.updateGrpDB("40001_GRP", "1")
+        u.Cm.ischeckedInGroupMapping("41001", "Support Desk", True) : u.Cm.updateGrpDB("41001_APP", "1")
+        Assert.Equal("40001_GRP:TrueTrueTrue:SUCCESS 41001_APP:TrueTrueTrue:SUCCESS", String.Join(" ", SyncTicked(u).Split(" "c).OrderBy(Function(s) s)))
+        Assert.Equal("Team planning", Subjects(Cal("Project Team")))
+        Assert.Equal("Support rota", Subjects(Cal("Support Desk")))
+        WaitPastLastChange(Cal("Project Team"))
+        NewAppt(Cal("Project Team"), "Grp from Outlook", Date.Today.AddDays(4).AddHours(14))
+        NewAppt(Cal("Support Desk"), "App from Outlook", Date.Today.AddDays(4).AddHours(15))
+        SyncTicked(u)
+        Assert.Equal("Grp from Outlook|Team planning", ServerSubjects("40001"))
+        Assert.Equal("App from Outlook|Support rota", ServerSubjects("41001"))
+        Assert.Equal("Grp from Outlook|Team planning", Subjects(Cal("Project Team")))
+        ' Deletes both ways, then nothing doubles on a further sync.
+        Appts(Cal("Project Team")).First(Function(a) a.Subject = "Team planning").Delete()
+        ServerEvent("41001", "evd-50002", "", True)
+        SyncTicked(u)
+        SyncTicked(u)
+        Assert.Equal("Grp from Outlook", ServerSubjects("40001"))
+        Assert.Equal("Grp from Outlook", Subjects(Cal("Project Team")))
+        Assert.Equal("App from Outlook", ServerSubjects("41001"))
+        Assert.Equal("App from Outlook", Subjects(Cal("Support Desk")))
+    End Sub
+
+    <Fact>
+    Public Sub CalendarRemovedOnServerIsReportedAndItsFolderRemoved()
+        Dim u = NewUser(True)
+        u.Cm.getGroupCalList()
+        u.Cm.ischeckedInGroupMapping("41001", "Support Desk", True) : u.Cm.updateGrpDB("41001_APP", "1")
+        Assert.Equal("41001_APP:TrueTrueTrue:SUCCESS", SyncTicked(u))
+        SyncLock EvdezaServer.Store.Lock
+            Dim members As JArray = EvdezaServer.Store.List("apps").OfType(Of JObject).First(Function(a) CStr(a("id")) = "31001")("members")
+            members.Remove(members.FirstOrDefault(Function(m) CStr(m) = u.Uid))
+        End SyncLock
+        Dim av = u.Cm.GroupCalendarAvailability("41001_APP")
+        Assert.False(CBool(av("GrpEventSync")))
+        Assert.False(CBool(av("GrpInEvdeza")))
+        Assert.Null(Cal("Support Desk"))
+        Assert.Equal(0, u.Cm.getGroupsInDB().Count)
+    End Sub
+End Class
