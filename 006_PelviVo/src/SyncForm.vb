@@ -1209,6 +1209,9 @@ Public Class SyncForm
                 ContactsAutoSyncWorker.RunWorkerAsync()
             End If
         End If
+        If getSelectedModules(2) = "1" Then Util.Task_Sync_Function()
+        Util.Notes_Sync_Function()
+        If getSelectedModules(5) = "1" Then Util.mailfetch()
     End Sub
 
     Private Sub Label17_Click(sender As Object, e As EventArgs)

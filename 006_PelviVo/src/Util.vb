@@ -69,6 +69,7 @@ Public Module Util
     Public arr As New JsonObject
     Public OutlookApp As Outlook.Application
     Public wms As New WMSInteg
+    Public calendarObject As CalendarMain
     Public zohologin As Boolean = False
     Public zohologout As Boolean = True
     Public isProfileDeleted As Boolean = False
@@ -102,8 +103,8 @@ Public Module Util
     Public wmsReadBool As Boolean = False
     Public wmsbool As Boolean = False
     Public StPath As String = Application.StartupPath
-    Public img_loc As String = StPath + "\images\Images\"
-    Public img_ins_loc As String = StPath + "\images\install\"
+    Public img_loc As String = Path.Combine(StPath, "images", "Images") & Path.DirectorySeparatorChar
+    Public img_ins_loc As String = Path.Combine(StPath, "images", "install") & Path.DirectorySeparatorChar
 
     Public setting As Boolean = True
     Public notific As Boolean

@@ -190,7 +190,7 @@ Public Class WMSInteg
                 End If
             End While
         Catch th_abort As Threading.ThreadAbortException
-            Util.sMsgDlg("Exception", 0)
+            Util.InitialLog("Exception", 0) ' not a dialog: Mono aborts this thread at exit, and a dialog kept the program open
             Thread.CurrentThread.Interrupt()
             Thread.CurrentThread.Abort()
         Catch ex As Exception

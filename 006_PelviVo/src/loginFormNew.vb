@@ -157,11 +157,13 @@ Public Class LoginFormNew
                 Util.InitialLog("Pelvivo.login : Login - 1.2", 0)
                 If Res = "NewAuth" And Util.isOlExist = True Then
                     Util.isOlExist = False
+                    Me.Enabled = True ' the Close calls below leave a disabled form open under Mono
                     Dim firstSync As Boolean
                     firstSync = Util.isFirstSync()
                     If Util.zohologin = True Then
                         Util.profile = Util.OutlookApp.GetNamespace("MAPI").CurrentProfileName
                         If Util.prfcheck = True Then
+                            If Split(RegistryEntry.getModules(), ",")(4) = "1" Then Util.wms.registerWMS()
                             If firstSync = True Then
                                 Util.setting = True
                                 Util.updateFirstSync()

@@ -104,7 +104,7 @@ Partial Class trayIcon
         Me.ShowIcon = False
         Me.ShowInTaskbar = False
         Me.SizeGripStyle = System.Windows.Forms.SizeGripStyle.Show
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Text = "Evdeza Mail-Suite "
         Me.ContextMenuStrip2.ResumeLayout(False)
         Me.ResumeLayout(False)

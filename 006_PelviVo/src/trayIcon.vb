@@ -36,7 +36,7 @@ Public Class trayIcon
             Call InitialLog("Pelvivo.icon : trayiconloaded")
             setServer()
             Dim modules = RegistryEntry.GetRegValue("Modules")
-            Dim firstsync = RegistryEntry.GetRegValue("IsFirstSync")
+            Dim firstsync = ReadRegEntry("IsFirstSync") ' GetRegValue would start the wizard a second time
             Call InitialLog("Pelvivo.icon : first sync " & firstsync)
             ' A Modules value of "null" hides the tray icon and opens no window.
             If modules = "null" Then
@@ -382,6 +382,9 @@ ErrHndlr:
                 Else
 
                 End If
+                If selectedModules(2) = "1" Then Task_Sync_Function()
+                Notes_Sync_Function()
+                If selectedModules(5) = "1" Then mailfetch()
 
             End If
         End If

@@ -1,0 +1,336 @@
+' The tray program's jobs through its own forms and handlers (issues 10 and 12), and the rules they rest on.
+Public Class TrayTests
+    Implements IDisposable
+    Shared ReadOnly OlStore As String = Path.Combine(Path.GetTempPath(), "traytests-outlook.json")
+    Shared ReadOnly Messages As New List(Of String)  ' texts of the message boxes the code showed; each is closed at once
+    Shared Closer As Threading.Timer
+    Const Alice As String = "alice@example.test"
+
+    Private Shared ReadOnly Property F As PelviVo.My.MyProject.MyForms
+        Get
+            Return PelviVo.My.MyProject.Forms
+        End Get
+    End Property
+
+    Public Sub New()
+        TestServer.Ensure()
+        ' Under dotnet test the program's folder (Application.StartupPath) is the test host's: the program's files go there.
+        Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
+        For Each f As String In {"server.txt", "tz.txt", "EvbeVik_Install_Wizard.exe"}.Concat(Directory.GetFiles(Path.Combine(bin, "images", "Images")).Select(Function(x) Path.Combine("images", "Images", Path.GetFileName(x))))
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Application.StartupPath, f)))
+            If Not File.Exists(Path.Combine(Application.StartupPath, f)) Then File.Copy(Path.Combine(bin, f), Path.Combine(Application.StartupPath, f))
+        Next
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", OutlookStore("Outlook"))
+        Environment.CurrentDirectory = Application.StartupPath
+        Registry.CurrentUser.CreateSubKey("Software\PelviVo").SetValue("Modules", "1,1,0,0,0,0")
+        If Directory.Exists(Path.Combine(Application.StartupPath, "data")) Then Directory.Delete(Path.Combine(Application.StartupPath, "data"), True)
+        Messages.Clear()
+        If Closer Is Nothing Then Closer = New Threading.Timer(AddressOf CloseDialogs, Nothing, 300, 300)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If PelviVo.Util.evdezaAuthToken <> "" Then PelviVo.SendReq.getLogout()
+        For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+            frm.Dispose()
+        Next
+    End Sub
+
+    Shared Function OutlookStore(profile As String) As String
+        Dim p As String = OlStore & "." & profile
+        File.WriteAllText(p, "{""Profile"":""" & profile & """,""Version"":""16.0.0.0"",""ProductCode"":""{90160000-000F-0000-0000-0000000FF1CE}""}")
+        Return p
+    End Function
+
+    Shared Sub CloseDialogs(state As Object)
+        Try
+            For Each d As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+                Dim text As String = CStr(d.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(d))
+                d.BeginInvoke(Sub()
+                                  If d.Visible Then Messages.Add(text)
+                                  d.Close()
+                              End Sub)
+            Next
+        Catch ex As InvalidOperationException  ' the form list changed meanwhile
+        End Try
+    End Sub
+
+    Shared Sub Click(c As Object)
+        c.GetType().GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    Shared Sub Pump(done As Func(Of Boolean), Optional seconds As Integer = 20)
+        Dim until As Date = Now.AddSeconds(seconds)
+        While Not done() AndAlso Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Shared Function Log() As String
+        Using r As New StreamReader(New FileStream(Path.Combine(Application.StartupPath, "zohoplugin.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return r.ReadToEnd()
+        End Using
+    End Function
+
+    ' Running processes whose command line names exe (under Mono a program's process name is mono's).
+    Shared Function Started(exe As String) As Process()
+        Return Process.GetProcesses().Where(Function(p) CmdLine(p.Id).Contains(exe)).ToArray()
+    End Function
+
+    Shared Function CmdLine(id As Integer) As String
+        Try
+            Return File.ReadAllText("/proc/" & id & "/cmdline")
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    Shared Function Start() As PelviVo.trayIcon
+        F.trayIcon.Show()
+        Return F.trayIcon
+    End Function
+
+    ' Types into the sign-in window and presses Sign in; the calendar list (SyncForm's Timer2) is left to the calendar tests.
+    Shared Function SignIn(user As String, pass As String) As PelviVo.LoginFormNew
+        Dim l As PelviVo.LoginFormNew = F.LoginFormNew
+        l.Show()
+        l.TextUName.Text = user
+        l.TextUpass.Text = pass
+        Click(l.SignInBtn)
+        If Application.OpenForms.OfType(Of PelviVo.SyncForm).Any Then F.SyncForm.Timer2.Enabled = False
+        Return l
+    End Function
+
+    <Fact>
+    Public Sub StartWithKeyShowsIconAndSignIn()
+        Dim t = Start()
+        Assert.True(t.NotifyIcon1.Visible)
+        Assert.True(t.Top < 0)
+        Assert.True(F.LoginFormNew.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub StartWithoutKeyStartsWizard()
+        Registry.CurrentUser.DeleteSubKeyTree("Software\PelviVo", False)
+        Dim t = Start()
+        Assert.False(t.NotifyIcon1.Visible)
+        Assert.False(Application.OpenForms.OfType(Of PelviVo.LoginFormNew).Any)
+        Pump(Function() Started("EvbeVik_Install_Wizard.exe").Any, 10)
+        Dim wizard = Started("EvbeVik_Install_Wizard.exe")
+        For Each p In wizard
+            p.Kill()
+        Next
+        Assert.Single(wizard)
+    End Sub
+
+    <Fact>
+    Public Sub SignInFlagsEmptyFields()
+        Start()
+        Dim l = F.LoginFormNew
+        Click(l.SignInBtn)
+        Assert.True(l.ErrLable.Visible)
+        Assert.True(l.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub SignInRefusesWrongPassword()
+        Start()
+        Dim l = SignIn(Alice, "wrong")
+        Assert.Contains(Messages, Function(m) m.Contains("invalid username or password"))
+        Assert.True(l.Enabled AndAlso l.TextUName.Enabled AndAlso l.ErrLable.Visible)
+        Assert.True(String.IsNullOrEmpty(PelviVo.Util.evdezaAuthToken))
+    End Sub
+
+    <Fact>
+    Public Sub SignInBuildsDatabasesOpensSyncWindowAndReusesThem()
+        Start()
+        Dim l = SignIn(Alice, "alice-pass")
+        Assert.True(l.IsDisposed)
+        Assert.True(File.Exists(Path.Combine(Application.StartupPath, "data", "PrfDetails.zip")))
+        Assert.True(File.Exists(Path.Combine(Application.StartupPath, "data", "10001", "data.zip")))
+        Assert.True(F.SyncForm.Visible)
+        Assert.Contains("NEW USER PRF DB CREATED", Log())
+        PelviVo.SendReq.getLogout()
+        SignIn(Alice, "alice-pass")
+        Assert.True(F.SyncForm.Visible)
+        Assert.Contains("EX-CON USER DB MIG-1", Log())           ' the user's data.zip is taken as it is
+        Assert.Contains("Pelvivo.SPACEConfig : profile check", Log())  ' the stored profile is looked up through Redemption
+    End Sub
+
+    <Fact>
+    Public Sub SignInWithOutlookClosedAsksToOpenIt()
+        Start()
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", OlStore & ".missing")
+        Dim l = SignIn(Alice, "alice-pass")
+        Assert.Contains(Messages, Function(m) m.Contains("Please open Microsoft Outlook"))
+        Assert.True(l.Enabled)
+        Assert.False(Application.OpenForms.OfType(Of PelviVo.SyncForm).Any)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsTogglesAreStoredPerUserAndShownNextTime()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        Click(s.setLbl)
+        Assert.True(CBool(s.calMDSelect.Tag))
+        Click(s.calMDSelect)
+        Click(s.conMd)
+        Assert.StartsWith("0,0,", PelviVo.RegistryEntry.getModules())
+        s.Close()
+        s = F.SyncForm
+        s.Show()
+        s.Timer2.Enabled = False
+        Click(s.setLbl)
+        Assert.False(CBool(s.calMDSelect.Tag))
+        Assert.False(CBool(s.conMd.Tag))
+        Click(s.calMDSelect)
+        Assert.StartsWith("1,0,", PelviVo.RegistryEntry.getModules())
+    End Sub
+
+    <Fact>
+    Public Sub UpdateTabShowsNoUpdateOrDownloadsAndStartsNewerVersion()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        Click(s.updateLabel)
+        Assert.False(s.updNews.Visible)
+        Dim v = EvdezaServer.Store.Obj("version")
+        SyncLock EvdezaServer.Store.Lock
+            v("version") = "4"
+            v("file") = Path.Combine(Application.StartupPath, "EvbeVik_Install_Wizard.exe")  ' a program to start
+        End SyncLock
+        Click(s.updateLabel)
+        Assert.Equal("Version 4 available", s.Label13.Text)
+        Assert.True(s.updateBtn.Enabled)
+        Click(s.updateBtn)
+        Pump(Function() Started("EvdezaMailSuiteSetup.exe").Any)
+        Dim setup = Started("EvdezaMailSuiteSetup.exe")
+        For Each p In setup
+            p.Kill()
+        Next
+        v.RemoveAll()
+        Assert.NotEmpty(setup)
+        Assert.True(File.Exists(Path.Combine(Application.StartupPath, "EvdezaMailSuiteSetup.exe")))
+        Assert.True(s.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub SignOutEndsSessionClosesWindowAndSignInWorksAgain()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim token As String = PelviVo.Util.evdezaAuthToken
+        Click(F.SyncForm.Signoutbtn)
+        Assert.Null(EvdezaServer.Store.Obj("sessions")(token))
+        Assert.False(Application.OpenForms.OfType(Of PelviVo.SyncForm).Any)
+        Assert.Equal("", PelviVo.Util.evdezaAuthToken)
+        SignIn(Alice, "alice-pass")
+        Assert.True(F.SyncForm.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ExitFromTrayMenuAndSignInCloseEndTheProgram()
+        Dim t = Start()
+        Dim l = F.LoginFormNew
+        t.ExitToolStripMenuItem.PerformClick()
+        Assert.True(t.IsDisposed AndAlso l.IsDisposed)
+        t = Start()
+        l = F.LoginFormNew
+        Click(l.Label1)
+        Assert.True(t.IsDisposed AndAlso l.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub SyncAllRunsMailSendReceiveOnlyWithMailOn()
+        Start()
+        SignIn(Alice, "alice-pass")
+        PelviVo.Util.updateModules("0,0,0,0,0,1,0,0")
+        Click(F.SyncForm.SyncAllbtn)
+        Assert.Contains("MAIL MESSAGE - Process Start", Log())
+        Assert.Contains("MAIL MESSAGE - Process Ended", Log())
+        File.WriteAllText(Path.Combine(Application.StartupPath, "zohoplugin.log"), "")
+        PelviVo.Util.updateModules("0,0,0,0,0,0,0,0")
+        Click(F.SyncForm.SyncAllbtn)
+        Assert.DoesNotContain("MAIL MESSAGE", Log())
+        PelviVo.Util.updateModules("0,1,0,0,0,1,0,0")  ' the auto-sync tick runs while calendar or contacts is on
+        GetType(PelviVo.trayIcon).GetMethod("Timer7_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(F.trayIcon, {Nothing, EventArgs.Empty})
+        Assert.Contains("MAIL MESSAGE - Process Ended", Log())
+        Pump(Function() Not F.trayIcon.ContactsAutoSyncWorker.IsBusy)
+    End Sub
+
+    <Fact>
+    Public Sub NotificationsRegisterAtSignInLogServerEventsAndStopAtSignOut()
+        Start()
+        SignIn(Alice, "alice-pass")
+        PelviVo.Util.updateModules("0,0,0,0,1,0,0,0")
+        PelviVo.SendReq.getLogout()
+        SignIn(Alice, "alice-pass")
+        Pump(Function() Log().Contains("WMS Event Calling"), 10)
+        Assert.True(PelviVo.Util.wmsbool)
+        Using c As New Net.WebClient()  ' an event made on the server
+            c.UploadString("https://localhost:" & TestServer.Port & "/outlook/api/private/addCalEvent?calid=20001&authtoken=" & PelviVo.Util.evdezaAuthToken,
+                           String.Join(vbCrLf, {"BEGIN:VCALENDAR", "BEGIN:VEVENT", "UID:wms-test", "SUMMARY:Lunch", "DTSTART:20270101T120000Z", "DTEND:20270101T130000Z", "END:VEVENT", "END:VCALENDAR"}))
+        End Using
+        Pump(Function() Log().Contains("mtype ===> 1"), 10)
+        Assert.Contains("mtype ===> 1", Log())
+        Click(F.SyncForm.Signoutbtn)
+        Pump(Function() Not PelviVo.Util.wmsbool, 10)
+        Assert.False(PelviVo.Util.wmsbool)
+    End Sub
+
+    <Fact>
+    Public Sub GetModulesDefaultsPerProfileAndUpdateModulesStoresPerUser()
+        Start()
+        PelviVo.database.checkAuthTable()
+        PelviVo.Util.EvdezaUserId = "10009"
+        PelviVo.Util.profile = "Work"
+        Assert.Equal("1,1,1,1,0,1,0,0", PelviVo.RegistryEntry.getModules())
+        PelviVo.Util.updateModules("0,1,0,0,1,1,0,0")
+        Assert.Equal("0,1,0,0,1,1,0,0", PelviVo.RegistryEntry.getModules())
+        PelviVo.Util.profile = "Home"
+        Assert.Equal("1,1,1,1,0,1,0,0", PelviVo.RegistryEntry.getModules())
+    End Sub
+
+    <Fact>
+    Public Sub ProfileCheckStoresNewProfileAndFlagsDeletedOne()
+        Start()
+        PelviVo.database.checkAuthTable()
+        PelviVo.Util.EvdezaUserId = "10001"
+        PelviVo.Util.profile = "Outlook"
+        PelviVo.Util.OutlookApp = New Microsoft.Office.Interop.Outlook.Application()
+        Assert.True(PelviVo.DBConfiguration.ProfileCheck())
+        Assert.True(PelviVo.DBConfiguration.ProfileCheck())
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", OutlookStore("Other"))
+        PelviVo.DBConfiguration.ProfileCheck()
+        Assert.True(PelviVo.Util.isProfileDeleted)
+        Assert.Contains(Messages, Function(m) m.Contains("deleted the Outlook profile"))
+        PelviVo.Util.isProfileDeleted = False
+    End Sub
+
+    <Fact>
+    Public Sub SignInRepliesMapToResults()
+        Start()
+        Assert.Equal("Invalid user", PelviVo.SendReq.getUserDetails(Alice, "wrong"))
+        Assert.Equal("10001", PelviVo.SendReq.getUserDetails(Alice, "alice-pass"))
+        Assert.Equal("NewAuth", PelviVo.SendReq.generateAuthToken(Alice, "alice-pass", "false"))
+        Assert.True(PelviVo.SendReq.getFldr(PelviVo.Util.evdezaAuthToken))
+        Assert.Equal("20001", PelviVo.Util.EvdezaFldrId)
+        Assert.True(PelviVo.SendReq.getLogout())
+        Assert.Null(PelviVo.SendReq.generateAuthToken(Alice, "wrong", "false"))
+        Assert.Contains(Messages, Function(m) m.Contains("invalid username or password"))
+    End Sub
+
+    <Fact>
+    Public Sub WmsRepliesParse()
+        Start()
+        Dim w As New PelviVo.WMSInteg
+        PelviVo.Util.wmsbool = True  ' polling counts as running: "0" only renews the registration
+        Assert.True(w.WMSjsonParse("[{""mtype"":""0"",""msg"":{""uid"":""10001"",""nname"":""Alice"",""sid"":""a b/c""}}]"))
+        Assert.Equal("10001", w.Wuid)
+        Assert.Equal("a+b%2fc", w.Wsid)
+        Assert.True(w.WMSjsonParse("[{""mtype"":""-5""}]"))
+        Assert.False(PelviVo.Util.wmsbool)
+        Assert.False(w.WMSjsonParse("Session Invalid"))
+        Assert.Contains(Messages, Function(m) m.Contains("not registered"))
+    End Sub
+End Class
