@@ -924,7 +924,7 @@ Public Class SyncForm
                 sync_work.ReportProgress(100)
             Catch exp As Exception
                 If exp.Message.Contains("The RPC server is unavailable.") Then
-                    If String.Equals(CType(dwsyncRes_obj("MSG"), Object).ToString, "OUTLOOK_CLOSED") Then
+                    If String.Equals(CType(If(dwsyncRes_obj("MSG"), "OUTLOOK_CLOSED"), Object).ToString, "OUTLOOK_CLOSED") Then
                         MsgBox("Kindly open Microsoft Outlook to start sync.")
                     End If
                 Else

@@ -415,8 +415,7 @@ Public Module Util
             Else
                 groupAvailable = False
             End If
-            ' The app calendar list wins over the group list; when both are available only APP is
-            ' returned. When neither is available the object is empty.
+            ' When neither list is available the object is empty.
             If Not String.Equals(appCalStr, "ERROR_OCCURED_OR_APP_NOT_AVAILABLE") And Not String.Equals("0", appCalStr) Then
                 appAvailable = True
                 appCalendars = Jayrock.Json.Conversion.JsonConvert.Import(appCalStr.ToString())
@@ -425,7 +424,8 @@ Public Module Util
             End If
             If appAvailable Then
                 calList.Put("APP", appCalendars)
-            ElseIf groupAvailable Then
+            End If
+            If groupAvailable Then
                 calList.Put("GRP", groupCalendars)
             End If
             ShowCalendarList = calList
@@ -767,12 +767,12 @@ Finish:
         Catch ex As Exception
             If ex.Message.Contains("The RPC server is unavailable.") Then
                 ' A closed Outlook surfaces from COM calls as this RPC message.
-                If String.Equals(taskSyncLog("MSG").ToString, "OUTLOOK_CLOSED") Then
+                If String.Equals(If(taskSyncLog("MSG"), "OUTLOOK_CLOSED").ToString, "OUTLOOK_CLOSED") Then
                     MsgBox("Kindly open Microsoft Outlook to start sync.")
                     trayIcon.Close()
                 End If
             Else
-                If String.Equals(taskSyncLog("MSG").ToString, "URL_EXCEPTION") Then
+                If String.Equals(If(taskSyncLog("MSG"), "").ToString, "URL_EXCEPTION") Then
                     trayIcon.Close()
                 Else
                     InitialLog("Pelvivo.util : some error occured while sync. kindly wait " + ex.Message)

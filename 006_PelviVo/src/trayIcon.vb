@@ -550,7 +550,7 @@ ErrHndlr:
             If (ex.Message.Contains("The RPC server is unavailable.")) Then
 
 
-                If (String.Equals(contactJSON("MSG").ToString(), "OUTLOOK_CLOSED")) Then
+                If (String.Equals(If(contactJSON("MSG"), "OUTLOOK_CLOSED").ToString(), "OUTLOOK_CLOSED")) Then
                     MsgBox("Kindly open Microsoft Outlook to start sync.")
                 End If
             Else
