@@ -6,17 +6,9 @@ Public Module Contacts
         Routes("/syncapi/contacts") = AddressOf Changed
         Routes("/syncapi/contact/add") = AddressOf Add
         Routes("/syncapi/contact/delete") = AddressOf Delete
-        Routes("/syncapi/getcurrenttime") = Function(r) If(UserOf(r) Is Nothing, "Session Invalid", CStr(Clock()))
+        Routes("/syncapi/getcurrenttime") = Function(r) If(UserOf(r) Is Nothing, "Session Invalid", CStr(Millis()))
         Routes("/syncapi/contact/photo") = AddressOf Photo
     End Sub
-
-    Private Function Clock() As Long
-        Return CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalMilliseconds)
-    End Function
-
-    Private Function Mine(ByVal u As JObject) As IEnumerable(Of JObject)
-        Return Store.List("contacts").OfType(Of JObject).Where(Function(c) CStr(c("uid")) = CStr(u("uid")))
-    End Function
 
     ' K1: the cards changed after updated_time (-1 = every live contact), 1-based inclusive [startIndex, noOfResults], joined by CRLF;
     ' "" past the end. A contact deleted since then comes as X-DELETED only if it existed at that time (the client has it). No organisation contacts.
@@ -25,7 +17,7 @@ Public Module Contacts
         If u Is Nothing Then Return "Session Invalid"
         If req.P("isOrg") = "true" Then Return ""
         Dim since As Long = CLng(Val(req.P("updated_time")))
-        Dim cards As List(Of JObject) = Mine(u).Where(Function(c) If(CLng(c("deleted")) = 0, since = -1 OrElse CLng(c("modified")) > since,
+        Dim cards As List(Of JObject) = Mine("contacts", CStr(u("uid"))).Where(Function(c) If(CLng(c("deleted")) = 0, since = -1 OrElse CLng(c("modified")) > since,
             since <> -1 AndAlso CLng(c("deleted")) > since AndAlso CLng(c("created")) <= since)).ToList()
         Dim first As Integer = Math.Max(CInt(Val(req.P("startIndex"))), 1)
         Dim count As Integer = Math.Min(CInt(Val(req.P("noOfResults"))), cards.Count) - first + 1
@@ -74,12 +66,12 @@ Public Module Contacts
     End Function
 
     Private Function Upsert(ByVal u As JObject, ByVal id As String, ByVal lines As List(Of String), ByVal photo As String) As String
-        Dim c As JObject = Mine(u).FirstOrDefault(Function(x) CStr(x("id")) = id AndAlso CLng(x("deleted")) = 0)
+        Dim c As JObject = Mine("contacts", CStr(u("uid"))).FirstOrDefault(Function(x) CStr(x("id")) = id AndAlso CLng(x("deleted")) = 0)
         If c Is Nothing Then
-            c = New JObject(New JProperty("id", Store.NewId()), New JProperty("uid", CStr(u("uid"))), New JProperty("created", Clock()), New JProperty("deleted", 0), New JProperty("photo", ""))
+            c = New JObject(New JProperty("id", Store.NewId()), New JProperty("uid", CStr(u("uid"))), New JProperty("created", Millis()), New JProperty("deleted", 0), New JProperty("photo", ""))
             Store.List("contacts").Add(c)
         End If
-        c("modified") = Clock()
+        c("modified") = Millis()
         c("lines") = New JArray(lines)
         If photo IsNot Nothing Then c("photo") = photo
         Return CStr(c("id"))
@@ -90,8 +82,8 @@ Public Module Contacts
         Dim u As JObject = UserOf(req)
         If u Is Nothing Then Return "Session Invalid"
         For Each id As String In req.P("contactIds").Replace("ORG-", "").Split(","c)
-            Dim c As JObject = Mine(u).FirstOrDefault(Function(x) CStr(x("id")) = id AndAlso CLng(x("deleted")) = 0)
-            If c IsNot Nothing Then c("deleted") = Clock()
+            Dim c As JObject = Mine("contacts", CStr(u("uid"))).FirstOrDefault(Function(x) CStr(x("id")) = id AndAlso CLng(x("deleted")) = 0)
+            If c IsNot Nothing Then c("deleted") = Millis()
         Next
         Store.Save()
         Return "SUCCESS"
@@ -101,7 +93,7 @@ Public Module Contacts
     Private Function Photo(ByVal req As Request) As String
         Dim u As JObject = UserOf(req)
         If u Is Nothing Then Return "Session Invalid"
-        Dim c As JObject = Mine(u).FirstOrDefault(Function(x) CStr(x("id")) = req.P("contactId"))
+        Dim c As JObject = Mine("contacts", CStr(u("uid"))).FirstOrDefault(Function(x) CStr(x("id")) = req.P("contactId"))
         If c IsNot Nothing AndAlso CStr(c("photo")) <> "" Then req.Bytes = Convert.FromBase64String(CStr(c("photo")))
         Return ""
     End Function

@@ -6,19 +6,10 @@ Public Module Notes
         Routes("/notes/SyncoutlookNotes") = AddressOf SyncNotes
     End Sub
 
-    Private Function Mine(ByVal key As String, ByVal uid As String) As List(Of JObject)
-        Return Store.List(key).OfType(Of JObject).Where(Function(o) CStr(o("uid")) = uid).ToList()
-    End Function
-
     Private Function AddCategory(ByVal uid As String, ByVal name As String, ByVal parent As String) As JObject
         Dim c As New JObject(New JProperty("id", Store.NewId()), New JProperty("uid", uid), New JProperty("name", name), New JProperty("parent", parent))
         Store.List("noteCategories").Add(c)
         Return c
-    End Function
-
-    ' Server time in milliseconds: "ctime" and the notes' "modified".
-    Private Function Millis() As Long
-        Return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
     End Function
 
     Private Function SyncNotes(ByVal req As Request) As String

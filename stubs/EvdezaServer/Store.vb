@@ -32,6 +32,16 @@ Public Module Store
         Return List(key).OfType(Of JObject).FirstOrDefault(Function(o) CStr(o(field)) = value)
     End Function
 
+    ' The items of List(key) that belong to the user uid.
+    Public Function Mine(ByVal key As String, ByVal uid As String) As List(Of JObject)
+        Return List(key).OfType(Of JObject).Where(Function(o) CStr(o("uid")) = uid).ToList()
+    End Function
+
+    ' Server time in milliseconds since 1970 (UTC).
+    Public Function Millis() As Long
+        Return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+    End Function
+
     ' A fresh numeric id (counter "nextId" in the data file).
     Public Function NewId() As String
         Dim n As Long = If(Data("nextId") Is Nothing, 100000, CLng(Data("nextId"))) + 1

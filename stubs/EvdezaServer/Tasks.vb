@@ -6,16 +6,12 @@ Public Module Tasks
         Routes("/tasks/SyncOutlookTasks") = AddressOf Sync
     End Sub
 
-    Private Function Ms() As Long
-        Return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
-    End Function
-
     Private Function Sync(ByVal req As Request) As String
         Dim u As JObject = UserOf(req, "ticket")
         If u Is Nothing Then Return "Session Invalid"
         Dim uid As String = CStr(u("uid"))
-        Dim cats As List(Of JObject) = Store.List("taskCategories").OfType(Of JObject).Where(Function(c) CStr(c("uid")) = uid).ToList()
-        Dim mine As List(Of JObject) = Store.List("tasks").OfType(Of JObject).Where(Function(t) CStr(t("uid")) = uid).ToList()
+        Dim cats As List(Of JObject) = Store.Mine("taskCategories", uid)
+        Dim mine As List(Of JObject) = Store.Mine("tasks", uid)
         Dim live As IEnumerable(Of JObject) = mine.Where(Function(t) t("deleted") Is Nothing)
         Dim cat As JObject = cats.FirstOrDefault(Function(c) CStr(c("id")) = req.P("catId"))
         Dim reply As String = "true"
@@ -32,11 +28,11 @@ Public Module Tasks
             Case "deleteTaskCategory"
                 If cat IsNot Nothing Then cat.Remove()
                 For Each t As JObject In live.Where(Function(x) CStr(x("catId")) = req.P("catId")).ToList()
-                    t("deleted") = Ms()
+                    t("deleted") = Millis()
                 Next
             Case "deltask"
                 For Each t As JObject In live.Where(Function(x) CStr(x("id")) = req.P("taskId")).ToList()
-                    t("deleted") = Ms()
+                    t("deleted") = Millis()
                 Next
             Case "getDeletedTasks"
                 Return String.Join(";", mine.Where(Function(t) t("deleted") IsNot Nothing AndAlso CLng(t("deleted")) > Val(req.P("from"))).Select(Function(t) CStr(t("id"))))
@@ -71,7 +67,7 @@ Public Module Tasks
                 t.Remove("TASKID")
                 Dim cat As JObject = If(cats.FirstOrDefault(Function(c) CStr(c("id")) = CStr(t("CATEGORYID"))), cats.FirstOrDefault(Function(c) CStr(c("name")) = CStr(t("CATEGORIES"))))
                 If cat Is Nothing Then cat = If(cats.FirstOrDefault(Function(c) CStr(c("name")) = "default"), NewCategory(uid, "default"))
-                t.AddFirst(New JProperty("modified", Ms()))
+                t.AddFirst(New JProperty("modified", Millis()))
                 t.AddFirst(New JProperty("catId", CStr(cat("id"))))
                 t.AddFirst(New JProperty("uid", uid))
                 t.AddFirst(New JProperty("id", If(old Is Nothing, Store.NewId(), CStr(old("id")))))

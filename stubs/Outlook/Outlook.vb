@@ -509,9 +509,10 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
     End Class
 
-    Public Class Recipients : Implements IEnumerable
-        Private ReadOnly L As List(Of Recipient)
-        Friend Sub New(l As List(Of Recipient))
+    ' A 1-based read-only collection, as Outlook's are.
+    Public Class OlList(Of T) : Implements IEnumerable
+        Private ReadOnly L As List(Of T)
+        Friend Sub New(l As List(Of T))
             Me.L = l
         End Sub
         Public ReadOnly Property Count As Integer
@@ -519,7 +520,7 @@ Namespace Microsoft.Office.Interop.Outlook
                 Return L.Count
             End Get
         End Property
-        Default Public ReadOnly Property Item(index As Object) As Recipient
+        Default Public ReadOnly Property Item(index As Object) As T
             Get
                 Return L(CInt(index) - 1)
             End Get
@@ -527,6 +528,12 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return L.GetEnumerator()
         End Function
+    End Class
+
+    Public Class Recipients : Inherits OlList(Of Recipient)
+        Friend Sub New(l As List(Of Recipient))
+            MyBase.New(l)
+        End Sub
     End Class
 
     Public Class Recipient
@@ -630,24 +637,10 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
     End Class
 
-    Public Class Exceptions : Implements IEnumerable
-        Private ReadOnly L As List(Of OccurrenceException)
+    Public Class Exceptions : Inherits OlList(Of OccurrenceException)
         Friend Sub New(l As List(Of OccurrenceException))
-            Me.L = l
+            MyBase.New(l)
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(index As Object) As OccurrenceException
-            Get
-                Return L(CInt(index) - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
-        End Function
     End Class
 
     <JsonObject(MemberSerialization.Fields)>
