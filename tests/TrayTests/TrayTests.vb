@@ -253,9 +253,55 @@ Public Class TrayTests
         Click(F.SyncForm.SyncAllbtn)
         Assert.DoesNotContain("MAIL MESSAGE", Log())
         PelviVo.Util.updateModules("0,1,0,0,0,1,0,0")  ' the auto-sync tick runs while calendar or contacts is on
-        GetType(PelviVo.trayIcon).GetMethod("Timer7_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(F.trayIcon, {Nothing, EventArgs.Empty})
+        Tick(F.trayIcon, "Timer7")
         Assert.Contains("MAIL MESSAGE - Process Ended", Log())
         Pump(Function() Not F.trayIcon.ContactsAutoSyncWorker.IsBusy)
+    End Sub
+
+    Shared Sub Tick(t As PelviVo.trayIcon, timer As String)
+        GetType(PelviVo.trayIcon).GetMethod(timer & "_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(t, {Nothing, EventArgs.Empty})
+    End Sub
+
+    ' Auto-sync after the window is closed: Timer7's tick (fired here instead of after 30 minutes) runs the default and the ticked
+    ' group calendar and contacts, then Timer1 arms Timer7 again; a second cycle pushes what was added in the group's new folder.
+    <Fact>
+    Public Sub ClosedWindowAutoSyncRunsCalendarsAndContactsAndArmsNextCycle()
+        Dim t = Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        PelviVo.Util.updateModules("1,1,0,0,0,0,0,0")
+        s.getAllGroupCalendar()
+        Click(s.GrpList.Controls("40001"))                        ' tick "Project Team"
+        Dim cal = PelviVo.Util.OutlookApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
+        AddAppt(cal, "Auto default")
+        Dim con As Outlook.ContactItem = PelviVo.Util.OutlookApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts).Items.Add("IPM.Contact")
+        con.FirstName = "Autosync" : con.Save()
+        Click(s.Label1)                                           ' close the window
+        Assert.False(s.Visible)
+        For cycle As Integer = 1 To 2
+            Assert.True(t.Timer7.Enabled AndAlso t.Timer7.Interval = 1800000)
+            Tick(t, "Timer7")
+            Pump(Function() Not t.CalendarAutoSyncWorker.IsBusy AndAlso Not t.ContactsAutoSyncWorker.IsBusy AndAlso t.Timer1.Enabled, 120)
+            Assert.True(t.Timer1.Enabled)
+            Tick(t, "Timer1")
+            If cycle = 1 Then AddAppt(cal.Folders.Cast(Of Outlook.MAPIFolder).First(Function(x) x.Name = "Project Team"), "Auto group")
+        Next
+        For Each line In {"Auto Sync Started", "CALENDAR AUTO-SYNC : Completed", "CONTACT AUTO-SYNC : Completed", "Auto Sync Ended"}
+            Assert.Contains(line, Log())
+        Next
+        SyncLock EvdezaServer.Store.Lock
+            Assert.Contains("SUMMARY:Auto default", EvdezaServer.Store.List("events").ToString())
+            Assert.Contains("SUMMARY:Auto group", EvdezaServer.Store.List("events").ToString())
+            Assert.Contains("FN:Autosync", EvdezaServer.Store.List("contacts").ToString())
+        End SyncLock
+    End Sub
+
+    ' An appointment made in Outlook after the folder's last sync mark (the last change plus a second).
+    Shared Sub AddAppt(f As Outlook.MAPIFolder, subject As String)
+        Dim last As Date = f.Items.Cast(Of Outlook.AppointmentItem).Select(Function(x) x.LastModificationTime).DefaultIfEmpty().Max()
+        Pump(Function() Now > last.AddSeconds(2.1), 10)
+        Dim a As Outlook.AppointmentItem = f.Items.Add("IPM.Appointment")
+        a.Subject = subject : a.Start = Date.Today.AddDays(3).AddHours(9) : a.End = a.Start.AddHours(1) : a.Save()
     End Sub
 
     <Fact>
