@@ -99,7 +99,7 @@ Public Class Modules
 
             ' All registry values are written before the sync application is started.
             Me.Close()
-            Process.Start(Util.StPath & "\Evdeza_Mail_Suite_Sync.exe")
+            Process.Start(IO.Path.Combine(Util.StPath, "Evdeza_Mail_Suite_Sync.exe")) ' a backslash path gives Mono the wrong folder to load its libraries from
             Application.Exit()
         Else
             MsgBox("Please Select Atleast One Module")
