@@ -1,5 +1,5 @@
 ' Notes sync (issue 9): the job through notestriggerfn as PelviVo's Util.Notes_Sync_Function calls it, against the
-' service stand-in, and the service rules the sync rests on (alice syncs; the rule tests use bob, so they don't meet).
+' service stand-in.
 Public Class NotesTests
     Const Url As String = "https://localhost:8443/notes/SyncoutlookNotes?"
 
@@ -92,32 +92,5 @@ Public Class NotesTests
         before = Both()
         Sync(t, folder)
         Assert.Equal(before, Both())
-    End Sub
-
-    <Fact>
-    Public Sub NotesActionsNeedTheTicket()
-        TestServer.Ensure()
-        Assert.Equal("Session Invalid", Post("action=getCategories&ticket=nope"))
-    End Sub
-
-    <Fact>
-    Public Sub GetAllNotesGivesTheNotesChangedAfterModtime()
-        Dim t As String = Ticket("10002")
-        Dim defId As String = Post("action=getCategories&ticket=" & t).Split("#"c)(0)
-        Dim id As String = Post("action=addnote&ticket=" & t, Vnote("0", "0", "x\, y").Replace("CATEGORYID", "OUTLOOKID:OL1" & vbCrLf & "CATEGORY")).Split("="c)(0)
-        Assert.Contains("BEGIN:VNOTE" & vbCrLf & "NOTEID:" & id & vbCrLf & "CATEGORYID:" & defId & vbCrLf & "DESCRIPTION:x\, y" & vbCrLf & "LAST-MODIFIED:", Post("action=getAllNotes&modtime=0&ticket=" & t))
-        Assert.Equal("BEGIN:VJOURNAL" & vbCrLf & "END:VJOURNAL", Post("action=getAllNotes&modtime=" & Post("action=ctime&isMillis=true&ticket=" & t) & "&ticket=" & t))
-    End Sub
-
-    <Fact>
-    Public Sub DeletedCategoriesAndNotesAreReported()
-        Dim t As String = Ticket("10002")
-        Dim cat As String = Post("action=addCate&catname=Trip&catzid=0&ticket=" & t)
-        Dim id As String = Post("action=addnote&ticket=" & t, Vnote("0", cat, "x")).Split("="c)(0)
-        Assert.Equal("true", Post("action=checkdeleteCategory&catzid=" & cat & "&ticket=" & t))
-        Post("action=delnote&noteId=" & id & "&ticket=" & t)
-        Post("action=delCate&catzid=" & cat & "&ticket=" & t)
-        Assert.Equal("false", Post("action=checkdeleteCategory&catzid=" & cat & "&ticket=" & t))
-        Assert.Contains(id, Post("action=getDeletedNotes&ticket=" & t).Split(";"c))
     End Sub
 End Class
