@@ -108,8 +108,8 @@ Module ICSParser
                             ObjMAPIItem.EndUTC = getICSDate(getICSValue(StrFromFile))
                         Else
                             If getICSValue(StrFromFile).Length = 8 Then
-                                ' A date-only DTEND is exclusive, so getICSDate with add = True
-                                ' subtracts one day: an end on the 11th becomes the 10th.
+                                ' A date-only DTEND is exclusive, as is Outlook's End of an all-day
+                                ' item, so the date is kept: an end on the 11th stays the 11th.
                                 Dim icsEnd As DateTime = getICSDate(getICSValue(StrFromFile), True)
                                 ObjMAPIItem.AllDayEvent = True
                                 ObjMAPIItem.End = icsEnd
@@ -262,9 +262,6 @@ Module ICSParser
                 iCsdat = CDate(Mid(str_Renamed, 1, 4) _
                                   & "-" & Mid(str_Renamed, 5, 2) _
                                   & "-" & Mid(str_Renamed, 7, 2))
-                iCsdat = DateAdd("d", -1, CDate(Mid(str_Renamed, 1, 4) _
-                                  & "-" & Mid(str_Renamed, 5, 2) _
-                                  & "-" & Mid(str_Renamed, 7, 2)))
             Else
                 iCsdat = CDate(Mid(str_Renamed, 1, 4) _
                                  & "-" & Mid(str_Renamed, 5, 2) _

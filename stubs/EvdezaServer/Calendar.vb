@@ -204,10 +204,12 @@ Public Module Calendar
             Dim calId As String = If(req.P("calkey") <> "", KeyOf(req.P("calkey")), If(req.P("calid") <> "", req.P("calid"), Prop(ev, "CALID")))
             If Own(u, calId) OrElse GroupCal(u, calId) IsNot Nothing Then
                 Dim eid As String = Prop(ev, "EVENTID"), uid As String = Prop(ev, "UID"), rid As String = Prop(ev, "RECURRENCE-ID")
-                Dim e As JObject = Store.Find("events", "id", eid)
+                ' A changed occurrence carries its series' EVENTID: an id match counts only where RECURRENCE-ID agrees.
+                Dim byId As JObject = Store.Find("events", "id", eid)
+                Dim e As JObject = If(byId IsNot Nothing AndAlso byId.Value(Of String)("rid") = rid, byId, Nothing)
                 If e Is Nothing AndAlso uid <> "" Then e = Evs().FirstOrDefault(Function(x) CStr(x("calId")) = calId AndAlso CStr(x("uid")) = uid AndAlso x.Value(Of String)("rid") = rid)
                 If e Is Nothing Then
-                    e = New JObject(New JProperty("id", If(eid <> "0" AndAlso Regex.IsMatch(eid, "^\d+$"), eid, Store.NewId())))
+                    e = New JObject(New JProperty("id", If(byId Is Nothing AndAlso eid <> "0" AndAlso Regex.IsMatch(eid, "^\d+$"), eid, Store.NewId())))
                     Store.List("events").Add(e)
                 End If
                 e("calId") = calId : e("uid") = If(uid = "", CStr(e("id")), uid) : e("rid") = rid

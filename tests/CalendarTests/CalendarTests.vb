@@ -190,6 +190,7 @@ Public Class CalendarTests
         Dim hol = Appts(Cal()).Single(Function(a) a.Subject = "Holiday")
         Assert.True(hol.AllDayEvent)
         Assert.Equal(#2/10/2027#, hol.Start.Date)
+        Assert.Equal(#2/11/2027#, hol.End)
         Dim st = Appts(Cal()).Single(Function(a) a.Subject = "Standup")
         Assert.True(st.IsRecurring)
         Assert.Equal(Outlook.OlRecurrenceType.olRecursDaily, st.GetRecurrencePattern().RecurrenceType)
@@ -198,6 +199,21 @@ Public Class CalendarTests
         st.GetRecurrencePattern().GetOccurrence(start.AddDays(1))
         Assert.ThrowsAny(Of Exception)(Sub() st.GetRecurrencePattern().GetOccurrence(start.AddDays(2)))
         Assert.Equal("Holiday|Standup", Subjects(Cal()))
+    End Sub
+
+    ' A moved occurrence goes up with its series' EVENTID and a RECURRENCE-ID; the series stays a series.
+    <Fact>
+    Public Sub SeriesWithMovedOccurrenceKeepsItsRuleOnServer()
+        Dim u = NewUser(False)
+        Dim d As Date = Date.Today.AddDays(7).AddHours(9)
+        Dim w = NewAppt(Cal(), "Weekly standup", d)
+        Dim p = w.GetRecurrencePattern() : p.RecurrenceType = Outlook.OlRecurrenceType.olRecursWeekly : p.Occurrences = 5
+        w.Save()
+        Dim o = w.GetRecurrencePattern().GetOccurrence(d.AddDays(7)) : o.Start = d.AddDays(8) : o.End = d.AddDays(8).AddHours(1) : o.Save()
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("Weekly standup", ServerSubjects(u.CalId))
+        Assert.Contains("RRULE:", ServerIcs(u.CalId, "Weekly standup"))
     End Sub
 
     ' Per-row Sync / Sync All / auto-sync for each ticked calendar: GroupCalendarAvailability, then GroupEventSync.
@@ -221,6 +237,7 @@ Public Class CalendarTests
         Assert.Equal("40001_GRP:TrueTrueTrue:SUCCESS 41001_APP:TrueTrueTrue:SUCCESS", String.Join(" ", SyncTicked(u).Split(" "c).OrderBy(Function(s) s)))
         Assert.Equal("Team planning", Subjects(Cal("Project Team")))
         Assert.Equal("Support rota", Subjects(Cal("Support Desk")))
+        Assert.Equal(#1/8/2027#, Appts(Cal("Support Desk")).Single().End)
         WaitPastLastChange(Cal("Project Team"))
         NewAppt(Cal("Project Team"), "Grp from Outlook", Date.Today.AddDays(4).AddHours(14))
         NewAppt(Cal("Support Desk"), "App from Outlook", Date.Today.AddDays(4).AddHours(15))
