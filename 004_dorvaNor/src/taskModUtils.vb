@@ -429,7 +429,7 @@ ErrHandler:
                     oolAppt.Subject = CStr(taskObj.Item("summary"))
                     oolAppt.ContactNames = CStr(taskObj.Item("attendee"))
                     oolAppt.Owner = CStr(taskObj.Item("owner"))
-                    oolAppt.PercentComplete = CInt(taskObj.Item("pre-comp"))
+                    oolAppt.PercentComplete = CInt(taskObj.Item("per-comp"))
                     ' addedCnt counts only tasks written into Outlook; tasks where Outlook wins
                     ' are not counted.
                     addedCnt = addedCnt + 1
@@ -482,7 +482,7 @@ ErrHandler:
                     oolAppt.Subject = CStr(taskObj.Item("summary"))
                     oolAppt.ContactNames = CStr(taskObj.Item("attendee"))
                     oolAppt.Owner = CStr(taskObj.Item("owner"))
-                    oolAppt.PercentComplete = CInt(taskObj.Item("pre-comp"))
+                    oolAppt.PercentComplete = CInt(taskObj.Item("per-comp"))
                     addedCnt = addedCnt + 1
                     oolAppt.Save()
                     TasksIcsParser.addzohotasksinoutlook(oolAppt.EntryID, zoId, olFolderobj.EntryID)

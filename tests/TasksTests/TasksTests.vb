@@ -60,7 +60,7 @@ Public Class TasksTests
             Srv.List("taskCategories").Add(New JObject From {{"id", Srv.NewId()}, {"uid", "10001"}, {"name", "Home"}})
             mom = ServerTask("Call mom", CatId("Home"))
             milk = ServerTask("Buy milk", CatId("Home"))
-            ServerTask("Water plants", CatId("Home"))
+            ServerTask("Water plants", CatId("Home"))("PERCENT-COMPLETE") = "30"
         End SyncLock
         Dim tasks As MAPIFolder = NewStore("job.json")
         Dim bills As TaskItem = tasks.Items.Add(OlItemType.olTaskItem)
@@ -82,6 +82,7 @@ Public Class TasksTests
         Dim home As MAPIFolder = tasks.Folders.Cast(Of MAPIFolder).Single(Function(f) f.Name = "Home")
         Assert.Equal("Buy milk,Call mom,Water plants", Subjects(home))
         Assert.Equal(OlTaskStatus.olTaskInProgress, CType(home.Items(1), TaskItem).Status)
+        Assert.Equal(30, home.Items.Cast(Of TaskItem).Single(Function(i) i.Subject = "Water plants").PercentComplete)
 
         Dim before As String = Srv.Data.ToString() & File.ReadAllText(Path.Combine(Tmp, "job.json"))
         sync()
