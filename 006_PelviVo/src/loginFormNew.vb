@@ -163,7 +163,7 @@ Public Class LoginFormNew
                     If Util.zohologin = True Then
                         Util.profile = Util.OutlookApp.GetNamespace("MAPI").CurrentProfileName
                         If Util.prfcheck = True Then
-                            If Split(RegistryEntry.getModules(), ",")(4) = "1" Then Util.wms.registerWMS()
+                            If Split(RegistryEntry.GetRegValue("Modules"), ",")(4) = "1" Then Util.wms.registerWMS()
                             If firstSync = True Then
                                 Util.setting = True
                                 Util.updateFirstSync()

@@ -306,10 +306,8 @@ Public Class TrayTests
 
     <Fact>
     Public Sub NotificationsRegisterAtSignInLogServerEventsAndStopAtSignOut()
+        Registry.CurrentUser.CreateSubKey("Software\PelviVo").SetValue("Modules", "1,1,0,0,1,0")  ' the wizard's "Show notification" ticked
         Start()
-        SignIn(Alice, "alice-pass")
-        PelviVo.Util.updateModules("0,0,0,0,1,0,0,0")
-        PelviVo.SendReq.getLogout()
         SignIn(Alice, "alice-pass")
         Pump(Function() Log().Contains("WMS Event Calling"), 10)
         Assert.True(PelviVo.Util.wmsbool)
