@@ -665,8 +665,8 @@ es:
                        valueEnteredString = valueEnteredString & vbNewLine & "DTEND" & ":" & cal.FormatICalDateTime(item.EndUTC)
 
                    Else
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTSTART;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalDate(item.StartInStartTimeZone, False)
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTEND;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalDate(item.EndInEndTimeZone, True)
+                       valueEnteredString = valueEnteredString & vbNewLine & "DTSTART;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalTZDateTime(item.StartInStartTimeZone)
+                       valueEnteredString = valueEnteredString & vbNewLine & "DTEND;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalTZDateTime(item.EndInEndTimeZone)
                    End If
                Else
 

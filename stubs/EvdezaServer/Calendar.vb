@@ -204,6 +204,7 @@ Public Module Calendar
             Dim calId As String = If(req.P("calkey") <> "", KeyOf(req.P("calkey")), If(req.P("calid") <> "", req.P("calid"), Prop(ev, "CALID")))
             If Own(u, calId) OrElse GroupCal(u, calId) IsNot Nothing Then
                 Dim eid As String = Prop(ev, "EVENTID"), uid As String = Prop(ev, "UID"), rid As String = Prop(ev, "RECURRENCE-ID")
+                rid = rid.Substring(rid.IndexOf(":"c) + 1) ' the value alone, without parameters such as TZID
                 ' A changed occurrence carries its series' EVENTID: an id match counts only where RECURRENCE-ID agrees.
                 Dim byId As JObject = Store.Find("events", "id", eid)
                 Dim e As JObject = If(byId IsNot Nothing AndAlso byId.Value(Of String)("rid") = rid, byId, Nothing)

@@ -216,6 +216,20 @@ Public Class CalendarTests
         Assert.Contains("RRULE:", ServerIcs(u.CalId, "Weekly standup"))
     End Sub
 
+    <Fact>
+    Public Sub TimedSeriesEditedInOutlookKeepsItsTimeOnServer()
+        Dim u = NewUser(False)
+        Dim w = NewAppt(Cal(), "Book club", Date.Today.AddDays(7).AddHours(19.5))
+        Dim p = w.GetRecurrencePattern() : p.RecurrenceType = Outlook.OlRecurrenceType.olRecursWeekly : p.Occurrences = 2
+        w.Save()
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        WaitPastLastChange(Cal())
+        w = Appts(Cal()).Single() : w.Location = "Library" : w.Save()
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Contains("LOCATION:Library", ServerIcs(u.CalId, "Book club"))
+        Assert.Matches("DTSTART[^:\r\n]*:\d{8}T193000", ServerIcs(u.CalId, "Book club"))
+    End Sub
+
     ' Per-row Sync / Sync All / auto-sync for each ticked calendar: GroupCalendarAvailability, then GroupEventSync.
     Shared Function SyncTicked(u As User) As String
         Dim r As String = ""
