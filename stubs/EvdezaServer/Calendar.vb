@@ -153,10 +153,10 @@ Public Module Calendar
         Return r
     End Function
 
-    ' Value of property name: after "name:", or from ";" on when it has parameters; "" when absent.
+    ' Value of property name: the text after the colon that ends its name and any parameters (such as TZID); "" when absent.
     Private Function Prop(ByVal ev As List(Of String), ByVal name As String) As String
         Dim l As String = ev.FirstOrDefault(Function(x) x.StartsWith(name & ":") OrElse x.StartsWith(name & ";"))
-        Return If(l Is Nothing, "", l.Substring(name.Length + If(l(name.Length) = ":"c, 1, 0)))
+        Return If(l Is Nothing, "", l.Substring(l.IndexOf(":"c) + 1))
     End Function
 
     ' The events as ICS for the client's parsers (§4.6): CALID, EVENTID, the stored lines, the server's LAST-MODIFIED; no STATUS, no folding.
@@ -204,7 +204,6 @@ Public Module Calendar
             Dim calId As String = If(req.P("calkey") <> "", KeyOf(req.P("calkey")), If(req.P("calid") <> "", req.P("calid"), Prop(ev, "CALID")))
             If Own(u, calId) OrElse GroupCal(u, calId) IsNot Nothing Then
                 Dim eid As String = Prop(ev, "EVENTID"), uid As String = Prop(ev, "UID"), rid As String = Prop(ev, "RECURRENCE-ID")
-                rid = rid.Substring(rid.IndexOf(":"c) + 1) ' the value alone, without parameters such as TZID
                 ' A changed occurrence carries its series' EVENTID: an id match counts only where RECURRENCE-ID agrees.
                 Dim byId As JObject = Store.Find("events", "id", eid)
                 Dim e As JObject = If(byId IsNot Nothing AndAlso byId.Value(Of String)("rid") = rid, byId, Nothing)
