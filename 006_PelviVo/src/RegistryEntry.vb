@@ -5,12 +5,17 @@ Imports Jayrock.Json
 
 
 Module RegistryEntry
+    ' Auto-sync writes IsFirstSync from the contacts worker and the UI thread at once; under Mono the
+    ' two opens of one key share a handle, and one thread's Close makes the other's SetValue throw.
+    Private ReadOnly RegLock As New Object
     Public Function AddRegEntry(ByVal mdul As String, ByVal val As String)
-        CreateRegEntry()
-        ' CreateRegEntry runs first so this writable open finds the key.
-        Dim regHome = Registry.CurrentUser.OpenSubKey("Software\PelviVo", True)
-        regHome.SetValue(mdul, val)
-        regHome.Close()
+        SyncLock RegLock
+            CreateRegEntry()
+            ' CreateRegEntry runs first so this writable open finds the key.
+            Dim regHome = Registry.CurrentUser.OpenSubKey("Software\PelviVo", True)
+            regHome.SetValue(mdul, val)
+            regHome.Close()
+        End SyncLock
         Return vbNull
     End Function
     Public Function CreateRegEntry()
