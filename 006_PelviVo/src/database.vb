@@ -20,6 +20,7 @@ Module database
             InitialLog("Pelvivo.DBSPACE : Adding Extra tables ", 0)
             path = Application.StartupPath + "\data\" + EvdezaUserId + "\data.zip"
             ofdFileName.FileName = path
+            MigrateTable = File.Exists(path)
         Else
             InitialLog("Pelvivo.DBSPACE : Database migration ", 0)
             Dim pSplArr As String() = frmPath.Split("\")
@@ -49,8 +50,6 @@ Module database
                     End If
             End If
         End If
-        ' The "0" branch never sets the return value, so it stays False and goes to the Else
-        ' block, which only creates the database when data.zip is missing.
         If MigrateTable = True Then
             Dim conn As SQLiteConnection = New SQLiteConnection()
 
@@ -62,7 +61,7 @@ Module database
 
             ' isTableExist returns one row per matching table, so 1 means TABLE7 is present. It
             ' always reads the current user's data.zip under StPath.
-            If (isTableExist("TABLE7").Count() = 1) Then
+            If (isTableExist("TABLE7").Count() = 1 AndAlso columnCount("TABLE7", ofdFileName.FileName) = 5) Then
                 ' These two columns bring an older five-column TABLE7 up to the seven columns that
                 ' createTable makes.
                 cmd.CommandText = "alter table TABLE7 add column FF7 varchar(50)"
@@ -435,8 +434,6 @@ Cont:
 
             cmd.CommandText = qry
 
-            cmd.ExecuteNonQuery()
-
             rdr = cmd.ExecuteReader()
 
             fcount = rdr.FieldCount
@@ -456,6 +453,9 @@ Cont:
             End If
 
             rdr.Close()
+            cmd.Dispose()
+            conn.Close()
+            ofdFileName.Dispose()
             If rtn Then
                 Return dataCol
             Else
@@ -514,6 +514,7 @@ Cont:
                 dataCol.Put(New JsonArray(rowData))
                 rowData.Clear()
             End While
+            rdr.Close()
 
             ' This is only set when the query runs, so after an SQLiteException the result is
             ' Nothing.
@@ -524,6 +525,8 @@ Cont:
             InitialLog("Pelvivo.DBSPACE : Error while updating table source " & Err.Source, 0)
             InitialLog("Pelvivo.DBSPACE : Error while updating table ERL " & Err.Erl, 0)
         Finally
+            cmd.Dispose()
+            conn.Close()
             ofdFileName.Dispose()
         End Try
 
@@ -552,14 +555,14 @@ Cont:
 
         Dim cmd As SQLiteCommand = conn.CreateCommand()
 
-        If (isTableExist("TABLE7").Count() = 1 AndAlso columnCount("TABLE7", Application.StartupPath + "\data\" + EvdezaUserId + "\data.zip") = 5) Then
+        If (columnCount("TABLE7", ofdFileName.FileName) = 5) Then
             cmd.CommandText = "alter table TABLE7 add column FF7 varchar(50)"
             cmd.ExecuteNonQuery()
             cmd.CommandText = "alter table TABLE7 add column GG7 varchar(50)"
             cmd.ExecuteNonQuery()
         End If
 
-        If (isTableExist("TABLE21").Count() = 0) Then
+        If (columnCount("TABLE21", ofdFileName.FileName) = 0) Then
             cmd.CommandText = "create table TABLE21(AA21 VARCHAR(70) , BB21 VARCHAR(70),CC21 VARCHAR(70),DD21 VARCHAR(70))"
             cmd.ExecuteNonQuery()
         End If
@@ -590,7 +593,7 @@ Cont:
             cmd.ExecuteNonQuery()
         End If
 
-        If isTableExistInPRFDB("TABLE1").Count() = 1 Then
+        If isTableExistInPRFDB("TABLE1").Count() = 1 AndAlso columnCount("TABLE1", ofdFileName.FileName) < 5 Then
             cmd.CommandText = "alter table TABLE1 add column DD1 varchar(70)"
             cmd.ExecuteNonQuery()
             cmd.CommandText = "alter table TABLE1 add column EE1 varchar(70)"

@@ -377,4 +377,64 @@ Public Class TrayTests
         Assert.False(w.WMSjsonParse("Session Invalid"))
         Assert.Contains(Messages, Function(m) m.Contains("not registered"))
     End Sub
+
+    ' The database helpers (issues 24 and 29): an older database is brought up to date, once or again; each call runs its
+    ' statement once and lets go of the file.
+    Shared Function UserDb(uid As String, ParamArray sql As String()) As String
+        Dim db As String = Path.Combine(Application.StartupPath, "data", uid, "data.zip")
+        Directory.CreateDirectory(Path.GetDirectoryName(db))
+        For Each q As String In sql
+            PelviVo.database.readdata(db, q)
+        Next
+        Return db
+    End Function
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Shared Function readlink(path As String, buf As Byte(), size As IntPtr) As IntPtr
+    End Function
+
+    ' How many of this process's open files are db.
+    Shared Function OpenHandles(db As String) As Integer
+        Dim buf(4095) As Byte
+        Return Directory.GetFiles("/proc/self/fd").Count(Function(fd) Text.Encoding.UTF8.GetString(buf, 0, Math.Max(0, readlink(fd, buf, New IntPtr(buf.Length)).ToInt32())) = Path.GetFullPath(db))
+    End Function
+
+    <Fact>
+    Public Sub MigrateTableAddsMissingTablesToTheUsersDatabaseOnEveryRun()
+        Start()
+        PelviVo.Util.EvdezaUserId = "10007"
+        Dim db = UserDb("10007", "create table TABLE7(AA7,BB7,CC7,DD7,EE7)")
+        PelviVo.database.MigrateTable("0")
+        Assert.Equal(7, PelviVo.database.columnCount("TABLE7", db))
+        Assert.Equal(1, PelviVo.database.isTableExist("TABLE10").Count)
+        PelviVo.database.readdata(db, "drop table TABLE10")
+        PelviVo.database.MigrateTable("0")                                     ' TABLE7 has its seven columns now
+        Assert.Equal(1, PelviVo.database.isTableExist("TABLE10").Count)
+    End Sub
+
+    <Fact>
+    Public Sub AlterTablesUpdateTheDatabaseTheyAreGivenAndCanRunAgain()
+        Start()
+        PelviVo.Util.EvdezaUserId = "10001"
+        UserDb("10001", "create table TABLE7(AA7,BB7,CC7,DD7,EE7,FF7,GG7)", "create table TABLE21(AA21)")
+        Dim other = UserDb("10007", "create table TABLE7(AA7,BB7,CC7,DD7,EE7)")
+        PelviVo.database.AlterTableinUDB("10007")
+        Assert.Equal(7, PelviVo.database.columnCount("TABLE7", other))
+        Assert.Equal(4, PelviVo.database.columnCount("TABLE21", other))
+        Dim prf = Path.Combine(Application.StartupPath, "data", "PrfDetails.zip")
+        PelviVo.database.readdata(prf, "create table TABLE1(AA1,BB1,CC1)")       ' a one-table profile database
+        PelviVo.database.AlterTableinPRFDB()
+        PelviVo.database.AlterTableinPRFDB()
+        Assert.Equal(5, PelviVo.database.columnCount("TABLE1", prf))
+    End Sub
+
+    <Fact>
+    Public Sub ExeQueryRunsAStatementOnceAndDatabaseCallsLetGoOfTheFile()
+        Start()
+        Dim db = UserDb("10007", "create table TABLE9(AA9,BB9)")
+        Assert.Equal("TRUE", PelviVo.database.exeQuery("insert into TABLE9 values('a','1')", False, Path.GetDirectoryName(db)))
+        Assert.Equal(1, PelviVo.database.exeQuery("select * from TABLE9", True, Path.GetDirectoryName(db)).Count)
+        Assert.Equal(1, PelviVo.database.readdata(db, "select * from TABLE9").Count)
+        Assert.Equal(0, OpenHandles(db))
+    End Sub
 End Class
