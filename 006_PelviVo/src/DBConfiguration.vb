@@ -143,15 +143,18 @@ Public Module DBConfiguration
                     End If
                     trayIcon.Close()
                     Dim exitCode As Integer = Environment.ExitCode
+                    prfcheck = False
+                    Exit Try
                 End If
             Else
                 'To check ifthis profile is used other user
-                queryStr = "select * from TABLE1 where BB1='" & SqlValue(profile) & "' and AA1='" & SqlValue(EvdezaUserId.TrimEnd(New Char() {})) & "'"
+                queryStr = "select * from TABLE1 where BB1='" & SqlValue(profile) & "' and AA1<>'" & SqlValue(EvdezaUserId.TrimEnd(New Char() {})) & "'"
                 Dim dtdata As JsonArray = database.readdata(profilepath, queryStr, True)
                 If dtdata.Count > 0 Then
                     sMsgDlg("Another user has been using this profile. Kindly select another profile in outlook to start sync.", 0)
                     getLogout()
                     anotherProfile = True
+                    prfcheck = False
                     ' Exit Try skips the version step and the return assignment, so the function
                     ' returns False.
                     Exit Try

@@ -379,7 +379,7 @@ Public Class TrayTests
     End Sub
 
     ' The database helpers (issues 24 and 29): an older database is brought up to date, once or again; each call runs its
-    ' statement once and lets go of the file.
+    ' statement once and lets go of the file; a profile is kept to one user.
     Shared Function UserDb(uid As String, ParamArray sql As String()) As String
         Dim db As String = Path.Combine(Application.StartupPath, "data", uid, "data.zip")
         Directory.CreateDirectory(Path.GetDirectoryName(db))
@@ -436,5 +436,27 @@ Public Class TrayTests
         Assert.Equal(1, PelviVo.database.exeQuery("select * from TABLE9", True, Path.GetDirectoryName(db)).Count)
         Assert.Equal(1, PelviVo.database.readdata(db, "select * from TABLE9").Count)
         Assert.Equal(0, OpenHandles(db))
+    End Sub
+
+    <Fact>
+    Public Sub ProfileCheckRefusesAnotherUsersProfileAndADeletedOne()
+        Start()
+        PelviVo.database.checkAuthTable()
+        PelviVo.Util.OutlookApp = New Microsoft.Office.Interop.Outlook.Application()
+        PelviVo.Util.profile = "Outlook"
+        PelviVo.Util.EvdezaUserId = "10001"
+        Assert.True(PelviVo.DBConfiguration.ProfileCheck())
+        PelviVo.Util.EvdezaUserId = "10002"                                    ' another user on the same profile
+        Assert.False(PelviVo.DBConfiguration.ProfileCheck())
+        Dim refused As Boolean = PelviVo.Util.anotherProfile
+        PelviVo.Util.anotherProfile = False
+        Assert.True(refused AndAlso Not PelviVo.Util.prfcheck)
+        Assert.Contains(Messages, Function(m) m.Contains("Another user"))
+        PelviVo.Util.EvdezaUserId = "10001"
+        Assert.True(PelviVo.DBConfiguration.ProfileCheck())
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", OutlookStore("Other"))
+        Dim result As Boolean = PelviVo.DBConfiguration.ProfileCheck()         ' the stored profile is gone from Outlook
+        PelviVo.Util.isProfileDeleted = False
+        Assert.False(result OrElse PelviVo.Util.prfcheck)
     End Sub
 End Class
