@@ -63,6 +63,11 @@ Module Encryption
             ' gives Length + 1 bytes, which is enough.
             Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length) {}
             Dim decryptedByteCount As Integer = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+            Dim readCount As Integer = decryptedByteCount
+            While readCount > 0
+                readCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+                decryptedByteCount += readCount
+            End While
             memoryStream.Close()
             cryptoStream.Close()
             ' Only the bytes actually read are decoded, so the spare bytes at the end of the
