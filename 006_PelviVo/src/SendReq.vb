@@ -270,8 +270,8 @@ Module SendReq
         strpost.Append("&authtoken=" & Trim(sessionId))
         strres = urlAccess(SCHM_URL, strpost.ToString, False)
         Try
-            ' Returns True whenever no exception occurs, including the "Session Invalid" and
-            ' empty-reply branches. It returns False only through the Catch.
+            ' Returns True only for a folder reply that parses; "Session Invalid", the HTML error,
+            ' an empty reply and the Catch return False.
             If Not String.IsNullOrEmpty(strres) Then
                 If strres = "Session Invalid" Then
 
@@ -302,10 +302,11 @@ Module SendReq
                             EvdezaUserId = values("ZUID").ToString().TrimEnd()
                         End While
                     End If
+                    getfolders = True
 
                 End If
             End If
-            Return True
+            Return getfolders
         Catch ex As Exception
 
             InitialLog("Pelvivo.SREQ : GET folder exception  " + ex.Source, 0)
@@ -323,7 +324,7 @@ Module SendReq
         ' urlAccess is empty.
         Dim strpost As New StringBuilder(SCHM_URL + CAL_URL + "/api/private/json/addEvent?")
         strpost.Append("all=" & Int(all))
-        strpost.Append("&sum=" & tit)
+        strpost.Append("&sum=" & HttpUtility.UrlEncode(tit))
         ' Start and end are sent as separate local date parts: month 1-12, hour 0-23.
         strpost.Append("&sday=" & d.Day)
         strpost.Append("&smonth=" & d.Month)
@@ -350,13 +351,13 @@ Module SendReq
         Dim strpost As New StringBuilder
         Dim BIZ_URL As String
         BIZ_URL = SCHM_URL & Util.BIZ_URL & "/api/task/addSimpleTask?"
-        strpost.Append("title=" & tit)
+        strpost.Append("title=" & HttpUtility.UrlEncode(tit))
         strpost.Append("&startdate=" & st)
         strpost.Append("&duedate=" & et)
         strpost.Append("&authtoken=" & evdezaAuthToken)
         xmlResponse = urlAccess(BIZ_URL.ToString, strpost.ToString, False)
 
-        If InStr(xmlResponse, "success") >= 0 Then
+        If InStr(xmlResponse, "success") > 0 Then
             Return True
         Else
             Return False
@@ -375,7 +376,7 @@ Module SendReq
         strpost.Append("&authtoken=" & evdezaAuthToken)
         Dim xmlResponse As String
         xmlResponse = urlAccess(BIZ_URL.ToString, strpost.ToString, False)
-        If InStr(xmlResponse, "00") >= 0 Then
+        If InStr(xmlResponse, "00") > 0 Then
             Return True
         Else
             Return False
@@ -405,7 +406,7 @@ exp:
         xmlResponse = urlAccess(CAL_URL.ToString, strpost.ToString, False)
         xmlResponse = Replace(xmlResponse, vbCrLf, "")
 
-        xmlResponse = xmlResponse.TrimEnd()
+        xmlResponse = If(xmlResponse, "").TrimEnd()
 
         ' The token is cleared and the sync form closed before the reply is inspected, so this
         ' happens even when logout fails.

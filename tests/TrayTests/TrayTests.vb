@@ -459,4 +459,48 @@ Public Class TrayTests
         PelviVo.Util.isProfileDeleted = False
         Assert.False(result OrElse PelviVo.Util.prfcheck)
     End Sub
+
+    ' Has the service stand-in answer path with f while body runs, then gives it back its own answer (or none).
+    Shared Sub Answering(path As String, f As Func(Of EvdezaServer.Request, String), body As Action)
+        Dim old As Func(Of EvdezaServer.Request, String) = Nothing
+        SyncLock EvdezaServer.Store.Lock
+            EvdezaServer.Server.Routes.TryGetValue(path, old)
+            EvdezaServer.Server.Routes(path) = f
+        End SyncLock
+        Try
+            body()
+        Finally
+            SyncLock EvdezaServer.Store.Lock
+                If old Is Nothing Then EvdezaServer.Server.Routes.Remove(path) Else EvdezaServer.Server.Routes(path) = old
+            End SyncLock
+        End Try
+    End Sub
+
+    ' Quick adds (issues 24, 29): the event's title reaches the service whole; a refused task or note is no success.
+    <Fact>
+    Public Sub QuickAddsSendTitleWholeAndReportRefusals()
+        Start()
+        PelviVo.SendReq.generateAuthToken(Alice, "alice-pass", "false")
+        Dim title As String = Nothing
+        Answering("/api/private/json/addEvent", Function(r)
+                                                    title = r.P("sum")
+                                                    Return "{""eventId"":""1""}"
+                                                End Function,
+                  Sub() Assert.True(PelviVo.SendReq.addEvent("Lunch & learn #2 = fun", Date.Today.AddHours(12), Date.Today.AddHours(13), False)))
+        Assert.Equal("Lunch & learn #2 = fun", title)
+        Answering("/api/task/addSimpleTask", Function(r) "{""error"":""not added""}", Sub() Assert.False(PelviVo.SendReq.addTaskApi("Call Bob", "01/02/2027", "01/02/2027")))
+        Answering("/api/note/addNotes", Function(r) "{""error"":""not added""}", Sub() Assert.False(PelviVo.SendReq.addNotesApi("Buy milk")))
+    End Sub
+
+    ' Issue 24: a dead session or an empty reply is no folder lookup; issue 29: an empty logout reply still signs out.
+    <Fact>
+    Public Sub FolderLookupRefusesDeadSessionAndEmptyReplyAndLogoutTakesEmptyReply()
+        Start()
+        Assert.False(PelviVo.SendReq.getFldr("no-such-token"))
+        Assert.Contains(Messages, Function(m) m.Contains("Session is Expired"))
+        PelviVo.SendReq.generateAuthToken(Alice, "alice-pass", "false")
+        Answering("/outlook/api/private/json/allCalendar", Function(r) "", Sub() Assert.False(PelviVo.SendReq.getFldr(PelviVo.Util.evdezaAuthToken)))
+        Answering("/outlook/api/private/json/logout", Function(r) "", Sub() PelviVo.SendReq.getLogout())
+        Assert.Equal("", PelviVo.Util.evdezaAuthToken)
+    End Sub
 End Class
