@@ -276,6 +276,7 @@ Public Module Util
             Dim errResponse As HttpWebResponse = CType(ex.Response, HttpWebResponse)
             If errResponse IsNot Nothing Then
                 responseText = processErrorStream(New StreamReader(errResponse.GetResponseStream()), url, content, gets)
+                errResponse.Close()
             End If
             InitialLog("Pelvivo.util : URL exception  " & ex.ToString())
             InitialLog("Pelvivo.util : URL exception  " & ex.StackTrace)
@@ -360,11 +361,12 @@ Public Module Util
     Public Function properMailcheck() As Boolean
         ' The reply is split on commas, then each part on colons. Part 0 sets isImap, part 1 sets
         ' the mail address with quotes removed, and every later part overwrites accountId, so the
-        ' last one wins. Each part must contain a colon or pair(1) throws.
+        ' last one wins. A part without a colon, as in an error reply, returns False.
         Dim details As String() = urlAccess(SCHM_URL & "z" & MAL_URL & "/mail/MailAPI?", "action=getEvdezaAccountDetails&authtoken=" & evdezaAuthToken, True).Split(","c)
         Dim pair As String()
         For i As Integer = 0 To details.Length - 1
             pair = details(i).Split(":"c)
+            If UBound(pair) < 1 Then Return False
             If i = 0 Then
                 isImap = pair(1)
             ElseIf i = 1 Then
@@ -645,11 +647,11 @@ Finish:
     '*******************CALSYNCFUNCTION*****************
     Public Function processErrorStream(ByVal errStream As StreamReader, ByVal url As String, ByVal content As String, ByVal gets As Boolean) As String
 
-        Dim resp As String = Nothing
+        Dim resp As String = ""
         While Not errStream.EndOfStream
             ' Only a line exactly equal to INVALID_AUTHTOKEN triggers a new token and a retry.
-            ' Other lines are read and dropped, and when no retry runs the result is Nothing, so
-            ' urlAccess returns Nothing rather than "" for such error responses.
+            ' Other lines are read and dropped, and when no retry runs the result is "", so
+            ' urlAccess returns "" for such error responses as for a failed connection.
             If String.Equals(errStream.ReadLine(), "INVALID_AUTHTOKEN") Then
                 If regenerateAuthToken() = "NewAuth" Then
 

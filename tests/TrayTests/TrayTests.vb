@@ -503,4 +503,12 @@ Public Class TrayTests
         Answering("/outlook/api/private/json/logout", Function(r) "", Sub() PelviVo.SendReq.getLogout())
         Assert.Equal("", PelviVo.Util.evdezaAuthToken)
     End Sub
+
+    ' Issue 29: an error reply reads as "" like a failed connection, and the mail check says no to it instead of throwing.
+    <Fact>
+    Public Sub ErrorRepliesReadEmptyAndMailCheckSaysNo()
+        Start()
+        Assert.Equal("", PelviVo.Util.urlAccess("https://localhost:" & TestServer.Port & "/no/such/api?", "a=1&authtoken=x", True))
+        Assert.False(PelviVo.Util.properMailcheck())  ' the mail host (z + MAL_URL) is out of reach here
+    End Sub
 End Class
