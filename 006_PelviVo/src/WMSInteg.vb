@@ -118,6 +118,7 @@ Public Class WMSInteg
                         registerWMS()
                     ElseIf (mtype = "-2") Then
                         Util.sMsgDlg("User Authentication Failed, Relogin Again !", 0)
+                        Util.wmsbool = False
                     ElseIf (mtype = "-3") Then
                         Util.InitialLog("Re-registerWMS again ", 0)
                     ElseIf (mtype = "-5") Then
@@ -126,11 +127,13 @@ Public Class WMSInteg
                     Else
                         ' Any other mtype queues the whole response array. ReadWMSValue
                         ' consumes the queue oldest first from index 0.
-                        wlist.Add(wmsEventJsonarray)
-                        Dim string1 = ""
-                        For Each e As Jayrock.Json.JsonArray In wlist
-                            string1 += e.ToString()
-                        Next
+                        SyncLock wlist
+                            wlist.Add(wmsEventJsonarray)
+                            Dim string1 = ""
+                            For Each e As Jayrock.Json.JsonArray In wlist
+                                string1 += e.ToString()
+                            Next
+                        End SyncLock
                     End If
                 End If
             Catch e As WebException
@@ -182,9 +185,11 @@ Public Class WMSInteg
                 ' With an empty queue the reader sleeps 30 s. A new item can therefore wait up
                 ' to 30 s, and shutdown through wmsbool can lag as long.
                 If wlist.Count >= 1 Then
-                    Util.InitialLog(wlist(0).ToString() + " ----------------------", 0)
-                    strvalue = wlist(0).ToString()
-                    wlist.RemoveAt(0)
+                    SyncLock wlist
+                        Util.InitialLog(wlist(0).ToString() + " ----------------------", 0)
+                        strvalue = wlist(0).ToString()
+                        wlist.RemoveAt(0)
+                    End SyncLock
                 Else
                     Thread.Sleep(30000)
                 End If
@@ -200,13 +205,11 @@ Public Class WMSInteg
     End Sub
 
     ''' <summary>
-    ''' This acts on the calling thread only. The worker threads stop when wmsbool becomes
-    ''' False.
+    ''' This clears wmsbool and returns; the worker threads stop at their next check of it.
     ''' </summary>
     Public Function shutdown() As Boolean
         Try
-            Thread.CurrentThread.Interrupt()
-            Thread.CurrentThread.Abort()
+            Util.wmsbool = False
         Catch th_abort As Threading.ThreadAbortException
 
         Catch th_interrupt As Threading.ThreadInterruptedException

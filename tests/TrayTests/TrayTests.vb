@@ -511,4 +511,36 @@ Public Class TrayTests
         Assert.Equal("", PelviVo.Util.urlAccess("https://localhost:" & TestServer.Port & "/no/such/api?", "a=1&authtoken=x", True))
         Assert.False(PelviVo.Util.properMailcheck())  ' the mail host (z + MAL_URL) is out of reach here
     End Sub
+
+    ' Issues 24, 29: notifications stop after one dialog when the service keeps refusing the token, and shutdown returns and stops them.
+    <Fact>
+    Public Sub WmsStopsOnRefusedTokenAndAtShutdown()
+        Start()
+        Dim w As New PelviVo.WMSInteg
+        Dim ended As Boolean
+        Answering("/wmsevent", Function(r) "[{""mtype"":""-2""}]", Sub()
+                                                                      PelviVo.Util.wmsbool = True
+                                                                      Dim poll As New Threading.Thread(AddressOf w.wmsEvent) With {.IsBackground = True}
+                                                                      poll.Start()
+                                                                      ended = poll.Join(10000)
+                                                                      PelviVo.Util.wmsbool = False
+                                                                      poll.Join(5000)
+                                                                  End Sub)
+        Assert.True(ended)
+        Assert.Single(Messages.Where(Function(m) m.Contains("User Authentication Failed")))
+        PelviVo.Util.wmsbool = True
+        Dim returned, sleptAfter As Boolean
+        Dim caller As New Threading.Thread(Sub()
+                                               Try
+                                                   returned = w.shutdown()
+                                                   Threading.Thread.Sleep(1)
+                                                   sleptAfter = True
+                                               Catch ex As Exception
+                                               End Try
+                                           End Sub)
+        caller.Start()
+        caller.Join(5000)
+        Assert.True(returned AndAlso sleptAfter)
+        Assert.False(PelviVo.Util.wmsbool)
+    End Sub
 End Class
