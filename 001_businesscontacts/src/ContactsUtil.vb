@@ -15,7 +15,7 @@ Module ContactsUtil
 
     ''' <summary>
     ''' Looks up TABLE2 by Outlook id (AA2) and returns BB2 from the first matching row, or "0" when
-    ''' there is none. The id "0" is never looked up; it takes the count branch instead.
+    ''' there is none. The id "0" is never looked up; it gives the number of TABLE2 rows instead.
     ''' </summary>
     Function getzohoId(ByVal OlId As String) As String        'Get evdeza calender id based on outlook id
         Dim res As String
@@ -39,7 +39,7 @@ Module ContactsUtil
             data = readdata(dbpath, qry)
             n = data.Count
             If n > 0 Then
-                res = n
+                res = data(0)(0)
             Else
                 res = "0"
             End If
@@ -151,14 +151,14 @@ L0:
             dbpath = gsEvdezaUserFolder + "\data.zip"
             qry = "select DD3 from TABLE3 where AA3=1"
             data3 = readdata(dbpath, qry)
-            zTimeDiff = data3(0)(1)
+            zTimeDiff = data3(0)(0)
 
-            UTCtime = CDate(Format(CDate(EvdezaModTime), "YYYY-MM-DD HH:MM:SS"))
+            UTCtime = CDate(Format(CDate(EvdezaModTime), "yyyy-MM-dd HH:mm:ss"))
 
-            ' The offset is a count of seconds added to the second column of the first TABLE4 row.
-            ' For example, 19800 moves it 5.5 hours later before the comparison.
-            diff = DateAdd(DateInterval.Second, CDbl(zTimeDiff), CDate(data2(1)))
-            OlTime = CDate(Format(diff, "YYYY-MM-DD HH:MM:SS"))
+            ' The offset is a count of seconds added to the stored Outlook time (CC4) of the first
+            ' matching TABLE4 row. For example, 19800 moves it 5.5 hours later before the comparison.
+            diff = DateAdd(DateInterval.Second, CDbl(zTimeDiff), CDate(data2(0)))
+            OlTime = CDate(Format(diff, "yyyy-MM-dd HH:mm:ss"))
 
 
             If OlTime > UTCtime Then

@@ -81,9 +81,11 @@ Module VCFParser
                 sLine = oSR.ReadLine()
                 Try
                     ' InStr(...) = 1 means the line starts with the prefix. Every BEGIN:VCARD
-                    ' counts toward ZIP, and a deletion subtracts it again.
+                    ' counts toward ZIP, and a deletion subtracts it again. A new card starts
+                    ' undeleted.
                     If InStr(sLine, "BEGIN:VCARD") = 1 Then
                         totalzip = totalzip + 1
+                        valueDeleted = False
                     ElseIf InStr(sLine, "X-ZCONTACT-ID:") = 1 Then
                         If isorg = True Then
                             zohouid = "ORG-" & getVCFValue(sLine)
@@ -114,7 +116,7 @@ Module VCFParser
                             End If
                         End If
                     ElseIf InStr(sLine, "X-DELETED") = 1 Then
-                        valueDeleted = True
+                        valueDeleted = (InStr(sLine, "X-DELETED:TRUE") = 1)
                     End If
 
                     ' itm has to be deleted here.
@@ -335,8 +337,8 @@ Module VCFParser
                                         LogTheMessage("Birth day :: " & dateStr, 0)
                                         If Not String.IsNullOrEmpty(dateStr) Then
                                             xdate = CDate(dateStr)
+                                            itm.Birthday = xdate
                                         End If
-                                        itm.Birthday = xdate
                                     ElseIf InStr(sLine, "ADR;TYPE=") = 1 Then
                                         Dim Emp6 As Object      'Declare a variable
                                         Dim str6 As String      'Declare a variable

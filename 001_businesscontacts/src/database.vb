@@ -53,6 +53,9 @@ Module database
             LogTheMessage("EvdezaContacts.contactDB : Error while updating table source " & Err.Source, 0)
             LogTheMessage("EvdezaContacts.contactDB : Error while updating table ERL " & Err.Erl, 0)
         Finally
+            If r IsNot Nothing Then r.Close()
+            cmd.Dispose()
+            cn.Dispose()
             o.dispose()
         End Try
 

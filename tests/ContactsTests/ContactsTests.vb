@@ -171,4 +171,53 @@ Public Class ContactsTests
         main.userProfile(folder, "10001")
         Assert.Equal({"10001|Outlook"}, Sql(folder & "/data.zip", "select * from TABLE20"))
     End Sub
+
+    ' The service's cards as the parser reads them: only X-DELETED:TRUE deletes, each card starts undeleted (so a deleted card
+    ' this client never had touches neither the next mapped card nor a new one), and an empty BDAY keeps the contact's birthday.
+    <Fact>
+    Public Sub ParsedCardsDeleteOnlyWhenMarkedAndKeepBirthdays()
+        Dim folder As String = Nothing, app As Application = Setup(folder)
+        businesscontacts.ModUtils.gsEvdezaUserFolder = folder
+        businesscontacts.ModUtils.oXMLOrgGetEventHttp = ""
+        Dim items As Items = app.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderContacts).Items
+        Dim ann As ContactItem = items.Add("IPM.Contact"), bob As ContactItem = items.Add("IPM.Contact")
+        ann.FirstName = "Ann" : ann.Save() : bob.FirstName = "Bob" : bob.Save()
+        Sql(folder & "/data.zip", "insert into conMapping values('" & ann.EntryID & "','1','S','evdeza'),('" & bob.EntryID & "','2','S','evdeza')")
+        File.WriteAllText(Path.Combine(folder, "Zohocontact.vcf"), String.Join(vbCrLf, Card("X-ZCONTACT-ID:9", "X-DELETED:TRUE"),
+            Card("X-ZCONTACT-ID:1", "X-DELETED:FALSE", "BDAY:1990-3-7", "TITLE:Boss"), Card("X-ZCONTACT-ID:2", "BDAY:", "TITLE:Chief"), Card("X-ZCONTACT-ID:3", "N:Lee;Cy;;")))
+        businesscontacts.Contacts.CompleteContactTask("cards")
+        Assert.Equal({"Ann|Boss|1990", "Bob|Chief|4501", "Cy||4501"}, Contacts(app).Select(Function(c) c.FirstName & "|" & c.JobTitle & "|" & c.Birthday.Year).OrderBy(Function(n) n))
+        Assert.Equal(3, Sql(folder & "/data.zip", "select * from conMapping").Count)
+    End Sub
+
+    ' getzohoId("0") gives the number of TABLE2 rows; chkConf shifts TABLE4's stored Outlook time by TABLE3's offset (seconds) and
+    ' answers "False" when that is later than the service's time, "Check" when not, "Nothing" for an id without a TABLE4 row.
+    <Fact>
+    Public Sub MappingCountAndConflictCheck()
+        Dim folder As String = Nothing
+        Setup(folder)
+        businesscontacts.ModUtils.gsEvdezaUserFolder = folder
+        Sql(folder & "/data.zip", "create table TABLE2(AA2 VARCHAR(70),BB2 VARCHAR(70),CC2 VARCHAR(70),DD2 VARCHAR(70),EE2 VARCHAR(70))",
+            "create table TABLE3(AA3 INTEGER PRIMARY KEY AUTOINCREMENT , BB3 VARCHAR(70),CC3 VARCHAR(70),DD3 VARCHAR(20))",
+            "create table TABLE4(AA4 VARCHAR(70) , BB4 VARCHAR(70) ,CC4 VARCHAR(70),PRIMARY KEY (AA4 , BB4))",
+            "insert into TABLE2 values('o1','e1','f','u','OUTLOOK'),('o2','e2','f','u','OUTLOOK'),('o3','e3','f','u','OUTLOOK')",
+            "insert into TABLE3 values(1,'','','3600')", "insert into TABLE4 values('o1','e1','2024-01-01 10:00:00')")
+        Assert.Equal("3", businesscontacts.ContactsUtil.getzohoId("0"))
+        Assert.Equal({"False", "Check", "Nothing"}, {businesscontacts.ContactsUtil.chkConf("o1", "e1", "2024-01-01 10:30:00"),
+            businesscontacts.ContactsUtil.chkConf("o1", "e1", "2024-01-01 11:30:00"), businesscontacts.ContactsUtil.chkConf("o9", "e9", "2024-01-01 10:30:00")})
+    End Sub
+
+    Declare Function readlink Lib "libc" (path As String, buf As Byte(), size As Integer) As Integer
+
+    ' readdata leaves no file handle open on the database it read.
+    <Fact>
+    Public Sub ReaddataClosesTheDatabase()
+        Dim folder As String = Nothing
+        Setup(folder)
+        For i As Integer = 1 To 3
+            businesscontacts.database.readdata(folder & "/data.zip", "select * from conMapping")
+        Next
+        Dim buf(4095) As Byte
+        Assert.Empty(Directory.GetFiles("/proc/self/fd").Where(Function(fd) Text.Encoding.UTF8.GetString(buf, 0, Math.Max(0, readlink(fd, buf, buf.Length))).StartsWith(folder)))
+    End Sub
 End Class
