@@ -132,6 +132,10 @@ Module Events
                                    If (UBound(muidArray) = 0) Then
                                        LogTheMessage("EvdezaCalendar.calEvent : first if conditon", 0)
                                        For Each Folderitem In FolderItems
+                                           ' The item's text starts at this length, so a
+                                           ' failing item leaves no half-written VEVENT.
+                                           Dim icsLen As Integer = Len(eventsIcs)
+                                           recrBool = False
                                            Try
                                                Dim valueEnteredRegex As String = "\) "
                                                ' Outlook zone names look like "(UTC+01:00)
@@ -269,6 +273,7 @@ Module Events
                                            Catch ex As Exception
                                                ' The per-item catch lets the remaining items of the
                                                ' folder still be exported.
+                                               eventsIcs = Left(eventsIcs, icsLen)
                                                evdezaEveExp = evdezaEveExp & vbNewLine + vbNewLine & ex.ToString
                                                LogTheMessage("EvdezaCalendar.calEvent : Excepiton in generating ics from outlook " & ex.Message, 0)
                                            End Try
@@ -277,6 +282,8 @@ Module Events
 
                                    Else
                                        For Each Folderitem In FolderItems
+                                           Dim icsLen As Integer = Len(OutlookStr)
+                                           recrBool = False
                                            Try
                                                Dim valueEnteredRegex As String = "\) "
                                                Dim TimeZnArray() As String = Regex.Split(Folderitem.StartTimeZone.Name, valueEnteredRegex)
@@ -394,6 +401,7 @@ Module Events
                                                LogTheMessage("EvdezaCalendar.calEvent : Exception while generating ics stktrace" & ex.StackTrace, 0)
                                                LogTheMessage("EvdezaCalendar.calEvent : Exception while generating ics src" & ex.Source, 0)
                                                LogTheMessage("EvdezaCalendar.calEvent : Exception while generating ics msg" & ex.Message, 0)
+                                               OutlookStr = Left(OutlookStr, icsLen)
                                                evdezaEveExp = evdezaEveExp & vbNewLine + vbNewLine & ex.ToString
                                            End Try
                                            Folderitem = Nothing
@@ -622,14 +630,13 @@ es:
    ''' </summary>
    Public Function reAdd(ByVal OlId As String, ByVal ZFldId As String, ByVal EvdezaId As String, ByVal OlFldId As String) As Boolean
        'this function readd event in evdeza if deleted
-
+       Dim FileNo As Int16
        Try
            Dim OlTimeZone As System.TimeZone = System.TimeZone.CurrentTimeZone
            Dim valueEnteredRegex As String = "\) "
            Dim item As Microsoft.Office.Interop.Outlook.AppointmentItem = ModUtil.getMapiItem(OlId)
            Dim valueEnteredString As Object
            Dim recurrBool As Boolean = False
-           Dim FileNo As Int16
            Dim Strdate As String
            FileNo = FreeFile()
            Dim TimeZnArray() As String = Regex.Split(item.StartTimeZone.Name, valueEnteredRegex)
@@ -744,6 +751,9 @@ es:
            LogTheMessage("EvdezaCalendar.calEvent : Exception while generating ics in readd stktrace" & ex.StackTrace, 0)
            LogTheMessage("EvdezaCalendar.calEvent : Exception while generating ics  in readd src" & ex.Source, 0)
            LogTheMessage("EvdezaCalendar.calEvent : Exception while generating ics  in readd msg" & ex.Message, 0)
+           ' A failure between FileOpen and FileClose would otherwise leave confcalendar.ics open, and
+           ' every later FileOpen of it would fail.
+           FileClose(FileNo)
        End Try
    End Function
 
