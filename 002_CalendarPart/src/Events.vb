@@ -97,9 +97,9 @@ Module Events
                    ' Each can treat every item as an AppointmentItem.
                    FolderItems = FolderItems.Restrict("[MessageClass] = 'IPM.Appointment'")
 
-                   ' OpenOrCreate does not truncate the file. It is emptied after each upload so
-                   ' that the next pass does not leave old text after its own.
-                   Using fs As FileStream = New FileStream(ModUtil.gsEvdezaUserFolder & "\" & "Outlookcalendar.ics", FileMode.OpenOrCreate)
+                   ' Create truncates the file, so no text of an earlier pass remains after this
+                   ' one's, even when that pass's upload failed before the file was emptied.
+                   Using fs As FileStream = New FileStream(ModUtil.gsEvdezaUserFolder & "\" & "Outlookcalendar.ics", FileMode.Create)
                        Using sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.UTF8)
                            Try
                                sw.WriteLine("BEGIN:VCALENDAR")
@@ -1203,7 +1203,7 @@ es:
 
        Try
            FileNo = FreeFile()
-           Using fs As FileStream = New FileStream(ModUtil.gsEvdezaUserFolder & "\" & "OutlookGroupUser.ics", FileMode.OpenOrCreate)
+           Using fs As FileStream = New FileStream(ModUtil.gsEvdezaUserFolder & "\" & "OutlookGroupUser.ics", FileMode.Create)
                Using sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.UTF8)
                    OutlookStr = "BEGIN:VCALENDAR"
                    OutlookStr = OutlookStr & vbNewLine & "X-WR-TIMEZONE:" & System.TimeZoneInfo.Local.DisplayName

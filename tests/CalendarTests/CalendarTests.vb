@@ -331,4 +331,26 @@ Public Class CalendarTests
         Assert.All(uploads, Sub(b) Assert.Equal(Count(b, "BEGIN:VEVENT"), Count(b, "END:VEVENT")))
         Assert.Contains(readded, Function(b) b.Contains("SUMMARY:Short"))
     End Sub
+
+    ' Edited group events are re-added one after another; each upload holds its own calendar text only.
+    <Fact>
+    Public Sub GroupReAddSendsOnlyItsOwnEvent()
+        Dim u = NewUser(True)
+        u.Cm.getGroupCalList()
+        u.Cm.ischeckedInGroupMapping("40001", "Project Team", False) : u.Cm.updateGrpDB("40001_GRP", "1")
+        SyncTicked(u)
+        WaitPastLastChange(Cal("Project Team"))
+        Dim a = NewAppt(Cal("Project Team"), "Long notes", Date.Today.AddDays(4).AddHours(9))
+        a.Body = New String("n"c, 500) : a.Save()
+        NewAppt(Cal("Project Team"), "Short", Date.Today.AddDays(4).AddHours(11))
+        SyncTicked(u)
+        WaitPastLastChange(Cal("Project Team"))
+        For Each x In Appts(Cal("Project Team")).Where(Function(i) i.Subject <> "Team planning")
+            x.Location = "Hall" : x.Save()
+        Next
+        WaitPastLastChange(Cal("Project Team"))
+        Dim uploads = Sent("addCalEvent", Sub() SyncTicked(u))
+        Assert.Contains(uploads, Function(b) b.Contains("SUMMARY:Short") AndAlso Not b.Contains("SUMMARY:Long notes"))
+        Assert.All(uploads, Sub(b) Assert.Equal(1, Count(b, "END:VCALENDAR")))
+    End Sub
 End Class
