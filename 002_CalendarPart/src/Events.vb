@@ -160,7 +160,7 @@ Module Events
                                                        ' The Date is turned into text with the current
                                                        ' culture, and chkConf parses it back with
                                                        ' DateTime.Parse, so both must run under the same
-                                                       ' culture. A new row is added on every call.
+                                                       ' culture. The item's row is replaced on every call.
                                                        AddtoConf(Folderitem.EntryID, ReadICS, Folderitem.LastModificationTime)
                                                        eventsIcs = eventsIcs & vbNewLine & "EVENTID:" & ReadICS
                                                        EveCount = EveCount + 1
@@ -567,7 +567,7 @@ es:
        Dim sqlQuery As Object
 
        dbPath = ModUtil.gsEvdezaUserFolder & "\" & "data.zip"
-       sqlQuery = "insert into TABLE4 values('" & EscapeSql(OutlookStr) & "','" & EscapeSql(Trim(EvdezaStr.TrimEnd())) & "','" & EscapeSql(OlModTime.TrimEnd()) & "')"
+       sqlQuery = "insert or replace into TABLE4 values('" & EscapeSql(OutlookStr) & "','" & EscapeSql(Trim(EvdezaStr.TrimEnd())) & "','" & EscapeSql(OlModTime.TrimEnd()) & "')"
 
        Dim res As Jayrock.Json.JsonArray = Database.ReadData(dbPath, sqlQuery, True)
        AddtoConf = True
