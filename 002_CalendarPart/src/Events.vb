@@ -1312,11 +1312,11 @@ es:
        ' as "+0200".
        offsetHour = offsetHour + 1
        If offsetHour >= 0 Then
-           If offsetHour > 0 And offsetHour < 10 Then
+           If offsetHour < 10 Then
                tmpoffsetHour = "+0" & offsetHour
 
            Else
-               tmpoffsetHour = offsetHour
+               tmpoffsetHour = "+" & offsetHour
            End If
        Else
            Dim myString As Object
@@ -1363,7 +1363,7 @@ es:
                        ltimezone = ltimezone & "TZOFFSETTO:" & tmpoffsetHour & strTemp2(1) & vbNewLine
 
                        If transition1.IsFixedDateRule = True Then
-                           ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition1.Month & ";BYMONTHDAY=" & transition1.Day
+                           ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition1.Month & ";BYMONTHDAY=" & transition1.Day & vbNewLine
                        Else
                            ltimezone = ltimezone & DisplayTransitionInfo(transition1, sDate.Year) & vbNewLine
                        End If
@@ -1386,11 +1386,11 @@ es:
                        ltimezone = ltimezone & "TZOFFSETFROM:" & tmpoffsetHour & strTemp2(1) & vbNewLine
                        ltimezone = ltimezone & "TZOFFSETTO:" & Regex.Replace(strTemp1(0), ":", "") & vbNewLine
                        If transition2.IsFixedDateRule = True Then
-                           ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition2.Month & ";BYMONTHDAY=" & transition2.Day
+                           ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition2.Month & ";BYMONTHDAY=" & transition2.Day & vbNewLine
                        Else
                            ltimezone = ltimezone & DisplayTransitionInfo(transition2, endYear) & vbNewLine
-                           ltimezone = ltimezone & "END:STANDARD" & vbNewLine
                        End If
+                       ltimezone = ltimezone & "END:STANDARD" & vbNewLine
                        ltimezone = ltimezone & "END:VTIMEZONE" & vbNewLine
                    End If
                End If
@@ -1415,24 +1415,37 @@ es:
                        Else
                            Dim transition1 As TimeZoneInfo.TransitionTime = adjratingObj1.DaylightTransitionStart
                            ltimezone = ltimezone & "BEGIN:VTIMEZONE" & vbNewLine
+                           ' The zone has daylight time even while it is not in effect today, so
+                           ' the block is the same as in the branch above: TZID, DAYLIGHT, STANDARD.
+                           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, "\) ")
+                           ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
+                           ltimezone = ltimezone & "BEGIN:DAYLIGHT" & vbNewLine
+                           ltimezone = ltimezone & "TZOFFSETFROM:" & Regex.Replace(strTemp1(0), ":", "") & vbNewLine
+                           ltimezone = ltimezone & "TZOFFSETTO:" & tmpoffsetHour & strTemp2(1) & vbNewLine
+                           If transition1.IsFixedDateRule = True Then
+                               ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition1.Month & ";BYMONTHDAY=" & transition1.Day & vbNewLine
+                           Else
+                               ltimezone = ltimezone & DisplayTransitionInfo(transition1, sDate.Year) & vbNewLine
+                           End If
+                           ltimezone = ltimezone & "END:DAYLIGHT" & vbNewLine
 
                            ltimezone = ltimezone & "BEGIN:STANDARD" & vbNewLine
-                           Dim transition2 As TimeZoneInfo.TransitionTime
+                           Dim transition2 As TimeZoneInfo.TransitionTime = adjratingObj1.DaylightTransitionEnd
                            If transition2.Month < transition1.Month Then
                                LogTheMessage("EvdezaCalendar.calEvent : getting end transiotion", 0)
                                transition2 = GetAdjustment(adjratingobj, Now.Year + 1).DaylightTransitionEnd
 
                                endYear = endYear + 1
                            End If
-                           ltimezone = ltimezone & "TZOFFSETFROM:" & strTemp1(0) & vbNewLine
-                           ltimezone = ltimezone & "TZOFFSETTO:" & strTemp1(0) & vbNewLine
+                           ltimezone = ltimezone & "TZOFFSETFROM:" & tmpoffsetHour & strTemp2(1) & vbNewLine
+                           ltimezone = ltimezone & "TZOFFSETTO:" & Regex.Replace(strTemp1(0), ":", "") & vbNewLine
 
                            If transition2.IsFixedDateRule = True Then
-                               ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition2.Month & ";BYMONTHDAY=" & transition2.Day
+                               ltimezone = ltimezone & "RRULE:FREQ=YEARLY;BYMONTH=" & transition2.Month & ";BYMONTHDAY=" & transition2.Day & vbNewLine
                            Else
                                ltimezone = ltimezone & DisplayTransitionInfo(transition2, endYear) & vbNewLine
-                               ltimezone = ltimezone & "END:STANDARD" & vbNewLine
                            End If
+                           ltimezone = ltimezone & "END:STANDARD" & vbNewLine
 
                            ltimezone = ltimezone & "END:VTIMEZONE"
                        End If

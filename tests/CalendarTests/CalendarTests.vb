@@ -353,4 +353,26 @@ Public Class CalendarTests
         Assert.Contains(uploads, Function(b) b.Contains("SUMMARY:Short") AndAlso Not b.Contains("SUMMARY:Long notes"))
         Assert.All(uploads, Sub(b) Assert.Equal(1, Count(b, "END:VCALENDAR")))
     End Sub
+
+    ' A timed series in a daylight-saving zone goes up with a full VTIMEZONE, whether or not daylight time
+    ' is in effect today: TZID, DAYLIGHT and STANDARD parts each ended on its own line, signed four-digit offsets.
+    <Fact>
+    Public Sub SeriesInDaylightSavingZoneSendsItsZone()
+        Dim u = NewUser(False)
+        For Each z In {"Europe/Berlin", "Australia/Sydney"}
+            Dim w = NewAppt(Cal(), "In " & z, Date.Today.AddDays(6).AddHours(8))
+            w.StartTimeZone = Ol.TimeZones(z) : w.EndTimeZone = Ol.TimeZones(z)
+            Dim p = w.GetRecurrencePattern() : p.RecurrenceType = Outlook.OlRecurrenceType.olRecursWeekly : p.Occurrences = 3
+            w.Save()
+        Next
+        Dim body = String.Join("", Sent("addCalEvent", Sub() Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))))
+        For Each z In {"Europe/Berlin +0100 +0200", "Australia/Sydney +1000 +1100"}
+            Dim f = z.Split(" "c)
+            Dim block = Text.RegularExpressions.Regex.Match(body, "TZID:" & f(0) & "\r\n[\s\S]*?END:VTIMEZONE").Value
+            Assert.Contains("BEGIN:DAYLIGHT" & vbCrLf & "TZOFFSETFROM:" & f(1) & vbCrLf & "TZOFFSETTO:" & f(2) & vbCrLf, block)
+            Assert.Contains("BEGIN:STANDARD" & vbCrLf & "TZOFFSETFROM:" & f(2) & vbCrLf & "TZOFFSETTO:" & f(1) & vbCrLf, block)
+            Assert.Contains(vbCrLf & "END:DAYLIGHT" & vbCrLf, block)
+            Assert.Contains(vbCrLf & "END:STANDARD" & vbCrLf, block)
+        Next
+    End Sub
 End Class
