@@ -1536,22 +1536,22 @@ es:
            ltimezone = ltimezone & "SU;"
 
        ElseIf transition.DayOfWeek = DayOfWeek.Saturday Then
-           ltimezone = ltimezone & "SAT;"
+           ltimezone = ltimezone & "SA;"
 
        ElseIf transition.DayOfWeek = DayOfWeek.Monday Then
-           ltimezone = ltimezone & "MON;"
+           ltimezone = ltimezone & "MO;"
 
        ElseIf transition.DayOfWeek = DayOfWeek.Tuesday Then
-           ltimezone = ltimezone & "TUE;"
+           ltimezone = ltimezone & "TU;"
        ElseIf transition.DayOfWeek = DayOfWeek.Wednesday Then
-           ltimezone = ltimezone & "WED;"
+           ltimezone = ltimezone & "WE;"
 
        ElseIf transition.DayOfWeek = DayOfWeek.Thursday Then
-           ltimezone = ltimezone & "THUR;"
+           ltimezone = ltimezone & "TH;"
 
 
        ElseIf transition.DayOfWeek = DayOfWeek.Friday Then
-           ltimezone = ltimezone & "FRI;"
+           ltimezone = ltimezone & "FR;"
 
        End If
        Return ltimezone
