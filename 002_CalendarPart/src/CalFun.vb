@@ -51,7 +51,7 @@ Public Class CalFun
     ''' leading space after every 72 characters.
     ''' </summary>
     Public Function wrapText(ByRef theText As String)
-        Dim x As Short
+        Dim x As Integer
         Dim count As Short
         Dim aChar As String
         Dim newText As String
@@ -60,7 +60,6 @@ Public Class CalFun
             newText = theText
         Else
             count = 0
-            ' The Short counter limits input to 32767 characters; longer text overflows.
             For x = 1 To Len(theText)
                 aChar = Mid(theText, x, 1)
                 count = count + 1
@@ -80,12 +79,13 @@ Public Class CalFun
     ''' Changes the caller's string as well, since it is passed ByRef.
     ''' </summary>
     Public Function RemoveCR(ByRef thestr As String) As String
+        thestr = Replace(thestr, "\", "\\")
         thestr = Replace(thestr, vbLf, "\n")
         thestr = Replace(thestr, vbCr, "\n")
         ' One pass only: "a\r\n\r\nb" becomes "a\n\nb", so a blank line still shows as two
         ' escapes.
         thestr = Replace(thestr, "\n\n", "\n")
-        ' Commas are escaped as "\,"; backslashes already in the text are left as they are.
+        ' Commas are escaped as "\,"; backslashes already in the text became "\\" first.
         thestr = Replace(thestr, ",", "\,")
         RemoveCR = thestr
     End Function
@@ -235,7 +235,6 @@ Public Class CalFun
                 End If
                 retrec = retrec + ";INTERVAL=" & .GetRecurrencePattern.Interval
                 If .GetRecurrencePattern.Instance = 5 Then
-                    retrec = retrec + ";BYWEEK=-1"
                     retrec = retrec + ";BYDAY=" & days_of_week("", .GetRecurrencePattern)
 
                 Else
@@ -424,11 +423,11 @@ Public Class CalFun
         getRecurrBreakEvent = retVal
     End Function
     ''' <summary>
-    ''' Turns each "\n" back into a line break; "\," from RemoveCR is left as it is. Like RemoveCR,
-    ''' it also changes the caller's string.
+    ''' Undoes RemoveCR in one pass: "\n" becomes a line break, "\," a comma and "\\" a backslash.
+    ''' Like RemoveCR, it also changes the caller's string.
     ''' </summary>
     Public Function CreateCR(ByRef thestr As String) As String
-        thestr = Replace(thestr, "\n", vbNewLine)
+        thestr = Text.RegularExpressions.Regex.Replace(thestr, "\\([\\n,])", Function(m) If(m.Groups(1).Value = "n", vbNewLine, m.Groups(1).Value))
         CreateCR = thestr
     End Function
 End Class

@@ -43,6 +43,8 @@ Module Database
             If outdr IsNot Nothing Then
                 outdr.Close()
             End If
+            comm.Dispose()
+            conn.Dispose()
             ofdlg.Dispose()
         End Try
         ofdlg.Dispose()

@@ -197,12 +197,13 @@ Module GroupUtils
                         oAppt.Importance = CShort(ICSParser.getICSValue(tmptxt))
                     ElseIf InStr(tmptxt, "TRANSP") = 1 Then
                         If ICSParser.getICSValue(tmptxt) = "TRANSPARENT" Then
-                            oAppt.BusyStatus = Outlook.OlBusyStatus.olBusy
-                        Else
                             oAppt.BusyStatus = Outlook.OlBusyStatus.olFree
+                        Else
+                            oAppt.BusyStatus = Outlook.OlBusyStatus.olBusy
                         End If
                     ElseIf InStr(tmptxt, "STATUS") = 1 Then
-                        oAppt.Importance = CShort(ICSParser.getICSValue(tmptxt))
+                        ' Only a numeric STATUS is an importance; a word such as CONFIRMED is left alone.
+                        If IsNumeric(ICSParser.getICSValue(tmptxt)) Then oAppt.Importance = CShort(ICSParser.getICSValue(tmptxt))
                     ElseIf InStr(tmptxt, "UID") = 1 Then
                         ' cId is the mapping key for the item, and it links edited occurrences to
                         ' their series.
@@ -466,10 +467,9 @@ Module GroupUtils
             ' Only plain appointments are exported; other message classes in the folder are
             ' excluded.
             Pitem = Pitem.Restrict("[MessageClass] = 'IPM.Appointment'")
-            ' FileMode.OpenOrCreate does not truncate, so any old bytes past the new content would
-            ' remain. The files are emptied after a successful upload below, so the next run
-            ' starts from an empty file. Encoding.UTF8 writes a byte-order mark at the start.
-            Using oFile As New System.IO.FileStream(CalFile, System.IO.FileMode.OpenOrCreate)
+            ' FileMode.Create empties an old file, so nothing of an export whose upload failed is
+            ' left past the new content. Encoding.UTF8 writes a byte-order mark at the start.
+            Using oFile As New System.IO.FileStream(CalFile, System.IO.FileMode.Create)
                 Using oWrite As New StreamWriter(oFile, Encoding.UTF8)
                     Try
 
@@ -493,6 +493,7 @@ Module GroupUtils
                             ' the incremental branch below.
                             If UBound(excludeEveStr) = 0 Then
                                 For Each oAppt In Pitem
+                                    Dim eventStart As String = strTempName
                                     Try
                                         ' Outlook zone names have the form "(UTC+05:30) Chennai,
                                         ' Kolkata", and element 1 ("Chennai, Kolkata") becomes the
@@ -550,7 +551,7 @@ Module GroupUtils
                                             If blnRecurrOccur Then
                                                 recurDeletebrk = cal.getRecurrDeleteEvent(oAppt)
                                                 If recurDeletebrk <> "" Then
-                                                    evdezaDelText = evdezaDelText & vbNewLine & "EXDATE:" & recurDeletebrk
+                                                    strTempName = strTempName & vbNewLine & "EXDATE:" & recurDeletebrk
                                                 End If
                                             End If
                                             TimeZoneStr = oAppt.StartTimeZone
@@ -617,6 +618,8 @@ Module GroupUtils
                                         oAppt = Nothing
 
                                     Catch ex As Exception
+                                        ' The half-built event is dropped, so only whole events go up.
+                                        strTempName = eventStart
                                         evdezaGroupEveExp += vbCrLf & vbCrLf & ex.ToString
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : Inner exception: Grp Eve from outlook " + ex.StackTrace, 0)
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : " + ex.Source, 0)
@@ -626,7 +629,7 @@ Module GroupUtils
                             Else
 
                                 For Each oAppt In Pitem
-
+                                    Dim eventStart As String = evdezaDelText
                                     Try
                                         oIndTimeZone = Regex.Split(oAppt.StartTimeZone.Name, "\) ")
 
@@ -753,6 +756,8 @@ Module GroupUtils
                                         End If
 
                                     Catch ex As Exception
+                                        ' The half-built event is dropped, so only whole events go up.
+                                        evdezaDelText = eventStart
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : Inner Exception grpEve from outlook " + ex.StackTrace, 0)
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : " + ex.Source, 0)
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : " + ex.ToString, 0)

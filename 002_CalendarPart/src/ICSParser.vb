@@ -144,12 +144,13 @@ Module ICSParser
                         ObjMAPIItem.Importance = CShort(getICSValue(StrFromFile))
                     ElseIf InStr(StrFromFile, "TRANSP") = 1 Then
                         If getICSValue(StrFromFile) = "TRANSPARENT" Then
-                            ObjMAPIItem.BusyStatus = Microsoft.Office.Interop.Outlook.OlBusyStatus.olBusy
-                        Else
                             ObjMAPIItem.BusyStatus = Microsoft.Office.Interop.Outlook.OlBusyStatus.olFree
+                        Else
+                            ObjMAPIItem.BusyStatus = Microsoft.Office.Interop.Outlook.OlBusyStatus.olBusy
                         End If
                     ElseIf InStr(StrFromFile, "STATUS") = 1 Then
-                        ObjMAPIItem.Importance = CShort(getICSValue(StrFromFile))
+                        ' Only a numeric STATUS is an importance; a word such as CONFIRMED is left alone.
+                        If IsNumeric(getICSValue(StrFromFile)) Then ObjMAPIItem.Importance = CShort(getICSValue(StrFromFile))
                     ElseIf InStr(StrFromFile, "UID") = 1 Then
                         recUID = getICSValue(StrFromFile)
                     ElseIf InStr(StrFromFile, "RRULE") = 1 Then
@@ -422,8 +423,8 @@ Module ICSParser
         getByDay = CStr(True)
     End Function
     Function getBySetPos(ByVal BySetPos As String, ByVal oolAppt As Microsoft.Office.Interop.Outlook.AppointmentItem) As String
-        ' BYSETPOS becomes the pattern's Instance and must fit in a Short.
-        oolAppt.GetRecurrencePattern.Instance = CShort(BySetPos)
+        ' BYSETPOS becomes the pattern's Instance and must fit in a Short; -1 (the last) is Outlook's 5.
+        oolAppt.GetRecurrencePattern.Instance = If(CShort(BySetPos) = -1, 5, CShort(BySetPos))
         getBySetPos = CStr(True)
     End Function
     Function DeleteRecur(ByVal oolAppt As Microsoft.Office.Interop.Outlook.AppointmentItem, ByVal dat As String) As Boolean

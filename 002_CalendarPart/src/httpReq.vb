@@ -45,7 +45,7 @@ Module HttpReq
     Public Function getAuthentication(ByVal zUserId As String, ByVal zpassword As Object) As String
         Try
             Dim Tkt As String
-            Dim res As String = urlAccess(CAL_SERVER & "/olAuth.do?", "uName=" & zUserId & "&pWord=" & zpassword & "&version=11" & "&olVersion=" & golApp.Version, True)
+            Dim res As String = urlAccess(CAL_SERVER & "/olAuth.do?", "uName=" & HttpUtility.UrlEncode(zUserId) & "&pWord=" & HttpUtility.UrlEncode(zpassword) & "&version=11" & "&olVersion=" & golApp.Version, True)
             res = ReplaceSlashn(res)
             If res = "Session Invalid" Then
                 gEvdezaTicketId = ""
@@ -300,10 +300,9 @@ Module HttpReq
                     Dim oChildJson As JsonArray = RetData(i)
                     outlookId = oChildJson(0)
                     If calId <> "" Then
-                        ' Contains is a substring test on the joined list, so an id that appears
-                        ' inside a longer id already in calId counts as present and is skipped.
-                        If calId.Contains(outlookId) = False Then
-                            If i = 0 Then
+                        ' Only an id that is a whole entry of calId counts as present and is skipped.
+                        If ("," & calId & ",").Contains("," & outlookId & ",") = False Then
+                            If EvdezaSelFldr = "" Then
                                 EvdezaSelFldr = outlookId
                             Else
                                 EvdezaSelFldr = EvdezaSelFldr & "," & outlookId
@@ -354,12 +353,13 @@ Module HttpReq
     Public Function AddGroupEventsToEvdezaNew(ByVal Olxml As String, ByVal TktId As String, ByVal OlFldrId As String)
         Try
             ' Group events are addressed by calkey, while AddToEvdezaNew uses calid. Errors are
-            ' logged and Nothing is returned instead of rethrowing.
+            ' logged and rethrown, as there.
             oXMLPutEventHttp = uploadFileURL(CAL_SERVER & "/outlook/api/private/addCalEvent?", "calkey=" & OlFldrId & "&authtoken=" & TktId, Olxml)
             Return oXMLPutEventHttp
         Catch ex As Exception
             LogTheMessage("EvdezaCalendar.calURLReq : Error in adding group events to evdeza " & ex.StackTrace, 0)
             LogTheMessage("EvdezaCalendar.calURLReq : " & ex.ToString, 0)
+            Throw ex
         End Try
     End Function
     Public Sub delEvdeza(ByVal EvdezaId As String)
@@ -618,6 +618,7 @@ Module HttpReq
                 ElseIf String.Equals(resError, "EXCEEDED_MAXIMUM_ALLOWED_AUTHTOKENS") Then
                     AuthUrl = IAM_SERVER_URL & "/u/h#sessions/userauthtoken"
                     If MessageBox.Show("Exceeded maximum number of session. Please clear your existing session, click ok ", "caption", MessageBoxButtons.OKCancel, MessageBoxIcon.Error) = System.Windows.Forms.DialogResult.OK Then
+                        Process.Start(AuthUrl)
                         killPlugin()
                     Else
                         killPlugin()
@@ -738,8 +739,9 @@ Exit_SendNotification:
                 expObj.Put("URL", url)
                 Throw exp
             End If
-            ' For any other upload error the details are mailed and the function returns Nothing.
+            ' Any other upload error is mailed and rethrown, so no caller takes it for a reply.
             sendErrorMail(errString)
+            Throw exp
         End Try
     End Function
 

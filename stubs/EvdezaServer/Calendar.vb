@@ -159,14 +159,14 @@ Public Module Calendar
         Return If(l Is Nothing, "", l.Substring(l.IndexOf(":"c) + 1))
     End Function
 
-    ' The events as ICS for the client's parsers (§4.6): CALID, EVENTID, the stored lines, the server's LAST-MODIFIED; no STATUS, no folding.
+    ' The events as ICS for the client's parsers (§4.6): CALID, EVENTID, the stored lines, the server's LAST-MODIFIED; no folding.
     Private Function Ics(ByVal evs As IEnumerable(Of JObject)) As String
         Dim sb As New StringBuilder("BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//Evdeza stand-in//EN")
         For Each e As JObject In evs
             sb.Append(vbCrLf & "BEGIN:VEVENT" & vbCrLf & "CALID:" & CStr(e("calId")) & vbCrLf & "EVENTID:" & CStr(e("id")))
             sb.Append(vbCrLf & "LAST-MODIFIED:" & DateTimeOffset.FromUnixTimeMilliseconds(e.Value(Of Long)("modified")).UtcDateTime.ToString("yyyyMMdd'T'HHmmss'Z'"))
             For Each l As String In Lines(CStr(e("ics")))
-                If l <> "" AndAlso Not Regex.IsMatch(l, "^(BEGIN:VEVENT|END:VEVENT|CALID|EVENTID|LAST-MODIFIED|STATUS)([:;]|$)") Then sb.Append(vbCrLf & l)
+                If l <> "" AndAlso Not Regex.IsMatch(l, "^(BEGIN:VEVENT|END:VEVENT|CALID|EVENTID|LAST-MODIFIED)([:;]|$)") Then sb.Append(vbCrLf & l)
             Next
             sb.Append(vbCrLf & "END:VEVENT")
         Next

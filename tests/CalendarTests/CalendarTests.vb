@@ -375,4 +375,111 @@ Public Class CalendarTests
             Assert.Contains(vbCrLf & "END:STANDARD" & vbCrLf, block)
         Next
     End Sub
+
+    ' Open handles of this process on a file (ReadData's connections are closed as each query ends).
+    Shared Function OpenHandles(file As String) As Integer
+        Dim p = Process.Start(New ProcessStartInfo("ls", "-l /proc/" & Process.GetCurrentProcess().Id & "/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim lines = p.StandardOutput.ReadToEnd().Split(ChrW(10))
+        p.WaitForExit()
+        Return lines.Count(Function(l) l.EndsWith("-> " & file))
+    End Function
+
+    ' Server fields as imported: TRANSP gives free or busy, a word STATUS leaves the event whole, DESCRIPTION's
+    ' escapes come back as typed, and BYSETPOS=-1 is the month's last weekday.
+    <Fact>
+    Public Sub ServerEventFieldsImportAsMeant()
+        Dim u = NewUser(False)
+        Dim t = "DTSTART:20270405T090000Z" & vbCrLf & "DTEND:20270405T100000Z" & vbCrLf
+        ServerEvent(u.CalId, "srv-f-" & u.Uid, t & "SUMMARY:Free" & vbCrLf & "TRANSP:TRANSPARENT" & vbCrLf & "STATUS:CONFIRMED" & vbCrLf & "DESCRIPTION:C:\\new\, old\nnext")
+        ServerEvent(u.CalId, "srv-b-" & u.Uid, t & "SUMMARY:Busy" & vbCrLf & "TRANSP:OPAQUE")
+        ServerEvent(u.CalId, "srv-l-" & u.Uid, "DTSTART:20270430T120000Z" & vbCrLf & "DTEND:20270430T130000Z" & vbCrLf & "SUMMARY:Month end" & vbCrLf & "RRULE:FREQ=MONTHLY;COUNT=3;INTERVAL=1;BYDAY=FR;BYSETPOS=-1")
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal(0, OpenHandles(Path.Combine(u.Folder, "data.zip")))
+        Dim f = Appts(Cal()).Single(Function(a) a.Subject = "Free")
+        Assert.Equal(Outlook.OlBusyStatus.olFree, f.BusyStatus)
+        Assert.Equal("C:\new, old" & vbNewLine & "next", f.Body)
+        Assert.Equal(Outlook.OlBusyStatus.olBusy, Appts(Cal()).Single(Function(a) a.Subject = "Busy").BusyStatus)
+        Dim m = Appts(Cal()).Single(Function(a) a.Subject = "Month end")
+        Assert.Equal(5, m.GetRecurrencePattern().Instance)
+        m.GetRecurrencePattern().GetOccurrence(#5/28/2027#)
+    End Sub
+
+    ' Outlook text goes up escaped (backslash, comma, line break), a long body goes up at all, and the
+    ' last-weekday series takes BYSETPOS=-1 alone.
+    <Fact>
+    Public Sub OutlookTextAndLastWeekdaySeriesGoUpAsRules()
+        Dim u = NewUser(False)
+        Dim a = NewAppt(Cal(), "Paths", Date.Today.AddDays(3).AddHours(10))
+        a.Body = "C:\new, old" & vbNewLine & "next" : a.Save()
+        a = NewAppt(Cal(), "Long notes", Date.Today.AddDays(3).AddHours(12))
+        a.Body = New String("n"c, 33000) : a.Save()
+        Dim d As Date = New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(2).AddDays(-1)
+        Do While d.DayOfWeek <> DayOfWeek.Friday
+            d = d.AddDays(-1)
+        Loop
+        Dim w = NewAppt(Cal(), "Month end", d.AddHours(9))
+        Dim p = w.GetRecurrencePattern() : p.RecurrenceType = Outlook.OlRecurrenceType.olRecursMonthNth
+        p.Instance = 5 : p.DayOfWeekMask = Outlook.OlDaysOfWeek.olFriday : p.Occurrences = 3
+        w.Save()
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("Long notes|Month end|Paths", ServerSubjects(u.CalId))
+        Assert.Contains("DESCRIPTION:C:\\new\, old\nnext", ServerIcs(u.CalId, "Paths"))
+        Assert.DoesNotContain("BYWEEK", ServerIcs(u.CalId, "Month end"))
+        Assert.Contains("BYDAY=FR;BYSETPOS=-1", ServerIcs(u.CalId, "Month end"))
+    End Sub
+
+    ' An app calendar of its own, so the shared group and app calendars keep their events.
+    Shared Function NewApp(name As String) As String
+        Dim key = "4190" & (N + 1)
+        SyncLock EvdezaServer.Store.Lock
+            EvdezaServer.Store.List("apps").Add(New JObject(New JProperty("id", "3190" & (N + 1)), New JProperty("key", key), New JProperty("name", name), New JProperty("members", New JArray())))
+            EvdezaServer.Store.Save()
+        End SyncLock
+        Return key
+    End Function
+
+    ' The group/app parser reads TRANSP, STATUS and DESCRIPTION as the default calendar's does; an upload that
+    ' failed earlier leaves its longer file, and the next upload sends none of its tail.
+    <Fact>
+    Public Sub AppCalendarImportAndUploadAfterFailedUpload()
+        Dim key = NewApp("Calb desk")
+        Dim u = NewUser(True)
+        u.Cm.ischeckedInGroupMapping(key, "Calb desk", True) : u.Cm.updateGrpDB(key & "_APP", "1")
+        Dim t = "DTSTART:20270405T090000Z" & vbCrLf & "DTEND:20270405T100000Z" & vbCrLf
+        ServerEvent(key, "app-f-" & u.Uid, t & "SUMMARY:Free" & vbCrLf & "TRANSP:TRANSPARENT" & vbCrLf & "STATUS:CONFIRMED" & vbCrLf & "DESCRIPTION:a\, b")
+        ServerEvent(key, "app-b-" & u.Uid, t & "SUMMARY:Busy" & vbCrLf & "TRANSP:OPAQUE")
+        Assert.Equal(key & "_APP:TrueTrueTrue:SUCCESS", SyncTicked(u))
+        Dim f = Appts(Cal("Calb desk")).Single(Function(a) a.Subject = "Free")
+        Assert.Equal(Outlook.OlBusyStatus.olFree, f.BusyStatus)
+        Assert.Equal("a, b", f.Body)
+        Assert.Equal(Outlook.OlBusyStatus.olBusy, Appts(Cal("Calb desk")).Single(Function(a) a.Subject = "Busy").BusyStatus)
+        WaitPastLastChange(Cal("Calb desk"))
+        Dim m = NewAppt(Cal("Calb desk"), "Mine", Date.Today.AddDays(4).AddHours(15))
+        m.Body = "C:\new" : m.Save()
+        File.WriteAllText(Path.Combine(u.Folder, "OutlookAppCalendar.ics"), "BEGIN:VCALENDAR" & vbCrLf & "BEGIN:VEVENT" & vbCrLf & "EVENTID:0" & vbCrLf & t &
+            "SUMMARY:Old" & vbCrLf & "DESCRIPTION:" & New String("o"c, 1500) & vbCrLf & "UID:old-" & u.Uid & vbCrLf & "END:VEVENT" & vbCrLf & "BEGIN:VEVENT" & vbCrLf &
+            "EVENTID:0" & vbCrLf & t & "SUMMARY:Stale" & vbCrLf & "UID:stale-" & u.Uid & vbCrLf & "END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf)
+        Assert.Equal(key & "_APP:TrueTrueTrue:SUCCESS", SyncTicked(u))
+        Assert.Equal("Busy|Free|Mine", ServerSubjects(key))
+        Assert.Contains("DESCRIPTION:C:\\new", ServerIcs(key, "Mine"))
+    End Sub
+
+    ' A calendar whose delete the user refused stays listed in TABLE1 (CC1 'OUTLOOK') and goes as dcalid; a
+    ' calendar whose id is part of that id still comes down.
+    <Fact>
+    Public Sub CalendarWhoseIdIsPartOfAnotherStillDownloads()
+        Dim u = NewUser(False)
+        Dim a = "66" & N, b = "66" & N & "0"
+        SyncLock EvdezaServer.Store.Lock
+            EvdezaServer.Store.List("calendars").Add(New JObject(New JProperty("id", a), New JProperty("uid", u.Uid), New JProperty("name", "Calb A")))
+            EvdezaServer.Store.List("calendars").Add(New JObject(New JProperty("id", b), New JProperty("uid", u.Uid), New JProperty("name", "Calb B")))
+            EvdezaServer.Store.Save()
+        End SyncLock
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.NotNull(Cal("Calb A"))
+        ServerEvent(a, "srv-s-" & u.Uid, "DTSTART:20270405T090000Z" & vbCrLf & "DTEND:20270405T100000Z" & vbCrLf & "SUMMARY:In A")
+        Sql(Path.Combine(u.Folder, "data.zip"), "insert into TABLE1 values('x','" & b & "','OUTLOOK')")
+        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
+        Assert.Equal("In A", Subjects(Cal("Calb A")))
+    End Sub
 End Class
