@@ -464,6 +464,23 @@ Public Class CalendarTests
         Assert.Contains("DESCRIPTION:C:\\new", ServerIcs(key, "Mine"))
     End Sub
 
+    ' A folder listed in TABLE1 (CC1 'EVDEZA') is exported whole; a series' deleted day goes up inside its event.
+    <Fact>
+    Public Sub WholeFolderExportKeepsDeletedDaysInTheirSeries()
+        Dim key = NewApp("Calb whole")
+        Dim u = NewUser(True)
+        u.Cm.ischeckedInGroupMapping(key, "Calb whole", True) : u.Cm.updateGrpDB(key & "_APP", "1")
+        Assert.Equal(key & "_APP:TrueTrueTrue:SUCCESS", SyncTicked(u))
+        Dim d As Date = Date.Today.AddDays(3).AddHours(9)
+        Dim w = NewAppt(Cal("Calb whole"), "Daily", d)
+        Dim p = w.GetRecurrencePattern() : p.RecurrenceType = Outlook.OlRecurrenceType.olRecursDaily : p.Occurrences = 4
+        w.Save()
+        w.GetRecurrencePattern().GetOccurrence(d.AddDays(1)).Delete()
+        Sql(Path.Combine(u.Folder, "data.zip"), "insert into TABLE1 values('" & Cal("Calb whole").EntryID & "','" & key & "','EVDEZA')")
+        Assert.Equal(key & "_APP:TrueTrueTrue:SUCCESS", SyncTicked(u))
+        Assert.Contains("EXDATE:" & d.AddDays(1).ToString("yyyyMMdd"), ServerIcs(key, "Daily"))
+    End Sub
+
     ' A calendar whose delete the user refused stays listed in TABLE1 (CC1 'OUTLOOK') and goes as dcalid; a
     ' calendar whose id is part of that id still comes down.
     <Fact>
