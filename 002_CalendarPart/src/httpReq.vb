@@ -45,7 +45,7 @@ Module HttpReq
     Public Function getAuthentication(ByVal zUserId As String, ByVal zpassword As Object) As String
         Try
             Dim Tkt As String
-            Dim res As String = urlAccess(CAL_SERVER & "/olAuth.do?", "uName=" & HttpUtility.UrlEncode(zUserId) & "&pWord=" & HttpUtility.UrlEncode(zpassword) & "&version=11" & "&olVersion=" & golApp.Version, True)
+            Dim res As String = urlAccess(CAL_SERVER & "/olAuth.do?", "uName=" & HttpUtility.UrlEncode(zUserId) & "&pWord=" & HttpUtility.UrlEncode(CStr(zpassword)) & "&version=11" & "&olVersion=" & golApp.Version, True)
             res = ReplaceSlashn(res)
             If res = "Session Invalid" Then
                 gEvdezaTicketId = ""
