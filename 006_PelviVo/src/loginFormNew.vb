@@ -131,6 +131,10 @@ Public Class LoginFormNew
         Util.Zpassword = TextUpass.Text
 
         If RegistryEntry.GetRegValue("Modules") = "0" Then
+            Me.Enabled = True
+            TextUName.Enabled = True
+            TextUpass.Enabled = True
+            Me.Cursor = Cursors.Default
             Return
 
         End If
@@ -180,13 +184,13 @@ Public Class LoginFormNew
                                 For itr As Integer = 0 To str.Length - 1
                                     Dim strInstance As Object = str(itr)
                                     If strInstance.Contains(".exe") Then
-                                        filename = strInstance
+                                        filename = IO.Path.GetFileName(strInstance)
                                     End If
                                 Next
                                 Dim answer As MsgBoxResult = MsgBox("Do you want to update Evdeza Mail Suite plugin?", vbYesNo, "Update Evdeza Mail Suite Plguin")
                                 If answer.ToString.Equals("Yes") Then
                                     Dim client As New System.Net.WebClient
-                                    client.DownloadFile(url, filename)
+                                    client.DownloadFile(url, Application.StartupPath & "\" & filename)
                                     trayIcon.Close()
                                     SyncForm.Close()
                                     Me.Close()
@@ -220,10 +224,17 @@ Public Class LoginFormNew
                     Me.Close()
                 ElseIf Res = "Version" Then
                     Util.sMsgDlg("The existing Mail-suite plugin is outdated, kindly upgrade to the latest version.", 0)
+                    Me.Enabled = True
+                    TextUName.Enabled = True
+                    TextUpass.Enabled = True
+                    Me.Cursor = Cursors.Default
 
                 ElseIf Res = "Maximum Tickets Exceeded" Then
                     Util.sMsgDlg("You have too many concurrent active sessions, please clear those session in evdeza accounts and try again later.", 0)
                     Me.Enabled = True
+                    TextUName.Enabled = True
+                    TextUpass.Enabled = True
+                    Me.Cursor = Cursors.Default
 
                 ElseIf Res = "AuthExpired" Then
                     Util.sMsgDlg("You seem to have entered an invalid username or password. Please try again.", 0)
@@ -243,13 +254,18 @@ Public Class LoginFormNew
                 End If
             End If
         Catch ex As System.Runtime.InteropServices.COMException
-            If ex.Message.Contains("Could not load the file or Assemlbly") Then
+            If ex.Message.Contains("Could not load file or assembly") Then
                 Util.sMsgDlg("Microsoft Office Package missing. Please contact your Adminstrator.", 0)
                 trayIcon.NotifyIcon1.Dispose()
                 trayIcon.Close()
             End If
+            Me.Enabled = True
+            TextUName.Enabled = True
+            TextUpass.Enabled = True
+            Me.Cursor = Cursors.Default
+            Util.InitialLog("Pelvivo.login : Error while login " & ex.Message, 0)
         Catch ex As Exception
-            If ex.Message.Contains("Could not load the file or Assemlbly") Then
+            If ex.Message.Contains("Could not load file or assembly") Then
                 Util.sMsgDlg("Microsoft Office Package missing. Please contact your Adminstrator.", 0)
                 trayIcon.NotifyIcon1.Dispose()
                 trayIcon.Close()
@@ -264,6 +280,10 @@ Public Class LoginFormNew
             ElseIf Util.urlError = True Then
                 trayIcon.Close()
             End If
+            Me.Enabled = True
+            TextUName.Enabled = True
+            TextUpass.Enabled = True
+            Me.Cursor = Cursors.Default
 
             Util.InitialLog("Pelvivo.login : Error while login " & ex.Message, 0)
             Util.InitialLog("Pelvivo.login : Error while login " & ex.Source, 0)

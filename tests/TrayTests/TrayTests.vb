@@ -543,4 +543,33 @@ Public Class TrayTests
         Assert.True(returned AndAlso sleptAfter)
         Assert.False(PelviVo.Util.wmsbool)
     End Sub
+
+    ' A sign-in that cannot go on hands the window back: wizard's Modules value missing, Outlook closing midway, server unreachable.
+    <Fact>
+    Public Sub SignInThatCannotGoOnLeavesFormUsable()
+        Start()
+        Dim l = F.LoginFormNew
+        Dim usable As Func(Of Boolean) = Function() l.Enabled AndAlso l.TextUName.Enabled AndAlso l.TextUpass.Enabled AndAlso l.Cursor Is Cursors.Default
+        Registry.CurrentUser.CreateSubKey("Software\PelviVo").DeleteValue("Modules")
+        SignIn(Alice, "alice-pass")
+        Assert.True(usable())
+        Registry.CurrentUser.CreateSubKey("Software\PelviVo").SetValue("Modules", "1,1,0,0,0,0")
+        Dim route As String = "/outlook/api/private/json/allCalendar"
+        Dim allCal = EvdezaServer.Server.Routes(route)
+        EvdezaServer.Server.Routes(route) = Function(r)
+                                                Environment.SetEnvironmentVariable("OUTLOOK_STORE", OlStore & ".missing")  ' Outlook closes after the last request
+                                                Return allCal(r)
+                                            End Function
+        Try
+            SignIn(Alice, "alice-pass")
+        Finally
+            EvdezaServer.Server.Routes(route) = allCal
+        End Try
+        Assert.True(usable())
+        Assert.Contains("Error while login The RPC server is unavailable.", Log())
+        PelviVo.SendReq.getLogout()
+        PelviVo.Util.CAL_URL = "localhost:1"  ' nothing listens there
+        SignIn(Alice, "alice-pass")
+        Assert.True(usable())
+    End Sub
 End Class
