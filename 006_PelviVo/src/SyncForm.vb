@@ -1289,7 +1289,7 @@ Public Class SyncForm
                 For i As Integer = 0 To loopTo Step 1
                     Dim sepstr As Object = str(i)
                     If sepstr.Contains(".exe") Then
-                        exeFileName = CType(sepstr, String)
+                        exeFileName = IO.Path.GetFileName(CType(sepstr, String))
                     End If
                 Next
                 Label13.Text = "Version " + CType(latestVersion, String) + " available"
@@ -1324,10 +1324,18 @@ Public Class SyncForm
         Dim dwnldfilepath As String = Nothing
         Dim Client As New System.Net.WebClient
         dwnldfilepath = downloadUrl
-        Client.DownloadFile(dwnldfilepath, exeFileName)
+        Client.DownloadFile(dwnldfilepath, Application.StartupPath & "\" & exeFileName)
 
     End Sub
     Private Sub updateExe_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles updateExe.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            Util.InitialLog("Pelvivo.sync : Update download failed " & e.Error.Message, 0)
+            updProcessBar.Visible = False
+            setLbl.Enabled = True
+            updateBtn.Enabled = True
+            syncLbl.Enabled = True
+            Return
+        End If
         trayIcon.Close()
         Me.Close()
         LoginFormNew.Close()

@@ -572,4 +572,41 @@ Public Class TrayTests
         SignIn(Alice, "alice-pass")
         Assert.True(usable())
     End Sub
+
+    ' The update is saved in the program folder, from where it is started, whatever the working directory; a failed download
+    ' keeps the window and the button for another try.
+    <Fact>
+    Public Sub UpdateDownloadsIntoProgramFolderAndFailedDownloadKeepsWindow()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        Dim saved As String = Path.Combine(Application.StartupPath, "EvdezaMailSuiteSetup.exe")
+        File.Delete(saved)
+        Dim v = EvdezaServer.Store.Obj("version")
+        SyncLock EvdezaServer.Store.Lock
+            v("version") = "4"
+            v("file") = Path.Combine(Application.StartupPath, "missing-update.exe")
+        End SyncLock
+        Try
+            Click(s.updateLabel)
+            Click(s.updateBtn)
+            Pump(Function() Not s.updateExe.IsBusy AndAlso (s.IsDisposed OrElse s.updateBtn.Enabled))
+            Assert.False(s.IsDisposed)
+            Assert.True(s.updateBtn.Enabled AndAlso s.setLbl.Enabled AndAlso s.syncLbl.Enabled)
+            v("file") = Path.Combine(Application.StartupPath, "EvbeVik_Install_Wizard.exe")
+            Environment.CurrentDirectory = Path.GetTempPath()
+            Click(s.updateBtn)
+            Pump(Function() Started("EvdezaMailSuiteSetup.exe").Any)
+            Dim setup = Started("EvdezaMailSuiteSetup.exe")
+            For Each p In setup
+                p.Kill()
+            Next
+            Assert.NotEmpty(setup)
+            Assert.True(File.Exists(saved))
+        Finally
+            v.RemoveAll()
+            Environment.CurrentDirectory = Application.StartupPath
+            File.Delete(Path.Combine(Path.GetTempPath(), "EvdezaMailSuiteSetup.exe"))
+        End Try
+    End Sub
 End Class
