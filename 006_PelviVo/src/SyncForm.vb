@@ -668,7 +668,7 @@ Public Class SyncForm
 
     Private Sub BackgroundWorker2_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker2.DoWork
         Dim bw2 As BackgroundWorker = CType(sender, BackgroundWorker)
-        Dim getgrp_ret_msg As Object = getAllGroupCalendar()
+        Dim getgrp_ret_msg As Object = Me.Invoke(New Func(Of Boolean)(AddressOf getAllGroupCalendar))
     End Sub
     Private Sub BackgroundWorker2_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker2.RunWorkerCompleted
         ProcessImg.Hide()

@@ -609,4 +609,17 @@ Public Class TrayTests
             File.Delete(Path.Combine(Path.GetTempPath(), "EvdezaMailSuiteSetup.exe"))
         End Try
     End Sub
+
+    ' The sync window's worker lists the group calendars with controls of the window's own thread, which answer clicks.
+    <Fact>
+    Public Sub SyncWindowWorkerListsGroupCalendarsOnWindowThread()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        Click(s.Label7)                                           ' the calendar list is open while the worker runs
+        s.Timer2.Enabled = True
+        Pump(Function() Not s.Timer2.Enabled AndAlso Not s.BackgroundWorker2.IsBusy, 60)
+        Dim item As Control = s.GrpList.Controls("40001")
+        Assert.True(item.IsHandleCreated AndAlso Not item.InvokeRequired)
+    End Sub
 End Class
