@@ -845,6 +845,13 @@ Public Class SyncForm
     Private Sub SyncAllBckWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles SyncAllBckWorker.RunWorkerCompleted
         If e.Cancelled = True Then
             SyncAllBckWorker.CancelAsync()
+            If Not ContactsAutoSyncWorker.IsBusy Then
+                SyncAllbtn.Image = Image.FromFile(Util.img_loc & "btn-sync.png")
+                Signoutbtn.Image = Image.FromFile(Util.img_loc & "btn-signout.png")
+                setLbl.Enabled = True
+                setLin.Enabled = True
+                syncPanel.Enabled = True
+            End If
         Else
             If e.Error Is Nothing Then
                 Dim resultobj As JsonArray = CType(e.Result, JsonArray)
@@ -1200,6 +1207,8 @@ Public Class SyncForm
 
                     callSyncAllWorker(0)
                 End If
+            ElseIf Not SyncAllBckWorker.IsBusy Then
+                callSyncAllWorker(0) ' with no calendar ticked the worker ends at once, and its end gives the window back
             End If
         End If
         If getSelectedModules(1).Equals("1") Then

@@ -622,4 +622,27 @@ Public Class TrayTests
         Dim item As Control = s.GrpList.Controls("40001")
         Assert.True(item.IsHandleCreated AndAlso Not item.InvokeRequired)
     End Sub
+
+    ' Sync All with the calendar alone, first with no group calendar ticked, then with one: when the worker is done
+    ' the window is usable again.
+    <Fact>
+    Public Sub SyncAllWithCalendarOnlyGivesWindowBack()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        PelviVo.Util.updateModules("1,0,0,0,0,0,0,0")
+        s.getAllGroupCalendar()                                   ' as the window's worker does when it opens
+        Click(s.syncLbl)
+        Click(s.SyncAllbtn)
+        Pump(Function() s.syncPanel.Enabled, 10)
+        Assert.True(s.syncPanel.Enabled AndAlso s.setLbl.Enabled)
+        Click(s.GrpList.Controls("40001"))                        ' tick "Project Team"
+        Click(s.syncLbl)
+        Click(s.SyncAllbtn)
+        Dim sts As Control = s.calLt.Controls.Find("40001_GRP_sts", True).Single()
+        Pump(Function() sts.Text = "Completed" AndAlso Not s.SyncAllBckWorker.IsBusy, 120)
+        Application.DoEvents()
+        Assert.Equal("Completed", sts.Text)
+        Assert.True(s.syncPanel.Enabled AndAlso s.setLbl.Enabled AndAlso s.setLin.Enabled)
+    End Sub
 End Class
