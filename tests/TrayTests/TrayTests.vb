@@ -645,4 +645,19 @@ Public Class TrayTests
         Assert.Equal("Completed", sts.Text)
         Assert.True(s.syncPanel.Enabled AndAlso s.setLbl.Enabled AndAlso s.setLin.Enabled)
     End Sub
+
+    ' Contacts sync from the window with Outlook closed: asked to open it, then signed out.
+    <Fact>
+    Public Sub ContactsSyncWithOutlookClosedAsksToOpenItAndSignsOut()
+        Start()
+        SignIn(Alice, "alice-pass")
+        Dim s = F.SyncForm
+        Dim token As String = PelviVo.Util.evdezaAuthToken
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", OlStore & ".missing")
+        Click(s.Label14)
+        Pump(Function() Not s.ContactsAutoSyncWorker.IsBusy AndAlso PelviVo.Util.evdezaAuthToken = "", 30)
+        Assert.Contains(Messages, Function(m) m.Contains("Kindly open Microsoft Outlook"))
+        Assert.Equal("", PelviVo.Util.evdezaAuthToken)
+        Assert.Null(EvdezaServer.Store.Obj("sessions")(token))
+    End Sub
 End Class
