@@ -184,7 +184,7 @@ Public Module DBConfiguration
         Catch ex As Exception
             ' These checks match English message text; both cases close the tray, and every
             ' exception is still logged and rethrown.
-            If ex.Message.Contains("Could not load the file or Assemlbly") Then
+            If ex.Message.Contains("Could not load file or assembly") Then
                 sMsgDlg("Microsoft Office Package missing. Please contact your Adminstrator.", 0)
                 Call trayIcon.NotifyIcon1.Dispose()
                 trayIcon.Close()

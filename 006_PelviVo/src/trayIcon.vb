@@ -52,7 +52,7 @@ Public Class trayIcon
         Catch comEx As COMException
             ' Only these two COM messages close the app. Other COMExceptions and all other
             ' exceptions are ignored, and the form keeps running.
-            If comEx.Message.Contains("Could not load the file or Assemlbly") Then
+            If comEx.Message.Contains("Could not load file or assembly") Then
                 sMsgDlg("Microsoft Office Package missing. Please contact your Adminstrator.", MsgBoxStyle.OkOnly)
                 NotifyIcon1.Dispose()
                 Me.Close()
