@@ -75,6 +75,11 @@ Module Encryption
             Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length) {}
 
             Dim decryptedByteCount As Integer = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+            Dim readCount As Integer = decryptedByteCount
+            While readCount > 0
+                readCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+                decryptedByteCount += readCount
+            End While
 
             memoryStream.Close()
 
