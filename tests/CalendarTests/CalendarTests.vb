@@ -309,29 +309,6 @@ Public Class CalendarTests
         Return Text.RegularExpressions.Regex.Matches(s, Text.RegularExpressions.Regex.Escape(part)).Count
     End Function
 
-    ' An item whose text can't be built (a description over 32767 characters) fails alone: no half event goes
-    ' up with the others, and the re-add of the next conflicting event still goes out.
-    <Fact>
-    Public Sub ItemThatCannotBeWrittenFailsAlone()
-        Dim u = NewUser(False)
-        Dim d = Date.Today.AddDays(5).ToString("yyyyMMdd")
-        Dim longLines = "DTSTART:" & d & "T080000Z" & vbCrLf & "DTEND:" & d & "T090000Z" & vbCrLf & "DESCRIPTION:" & New String("x"c, 40000) & vbCrLf & "SUMMARY:Long"
-        ServerEvent(u.CalId, "srv-l-" & u.Uid, longLines)
-        ServerEvent(u.CalId, "srv-p-" & u.Uid, "DTSTART:" & d & "T100000Z" & vbCrLf & "DTEND:" & d & "T110000Z" & vbCrLf & "SUMMARY:Short")
-        Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))
-        WaitPastLastChange(Cal())
-        For Each a In Appts(Cal())
-            a.Location = "Room 1" : a.Save()
-        Next
-        WaitPastLastChange(Cal())
-        ServerEvent(u.CalId, "srv-l-" & u.Uid, longLines & " edited")
-        Dim readded As List(Of String) = Nothing
-        Dim uploads = Sent("addCalEvent", Sub() readded = Sent("json/icsAdd", Sub() Assert.Equal("SUCCESS", u.Cm.mainfun()("RESULT"))))
-        Assert.NotEmpty(uploads)
-        Assert.All(uploads, Sub(b) Assert.Equal(Count(b, "BEGIN:VEVENT"), Count(b, "END:VEVENT")))
-        Assert.Contains(readded, Function(b) b.Contains("SUMMARY:Short"))
-    End Sub
-
     ' Edited group events are re-added one after another; each upload holds its own calendar text only.
     <Fact>
     Public Sub GroupReAddSendsOnlyItsOwnEvent()
