@@ -153,7 +153,7 @@ Module Tasks
         Else
             qrystr = "SELECT count(*) FROM TABLE17"
             jSONArray = ReadData(dbName, qrystr)
-            rowCnt = jSONArray.Count
+            rowCnt = jSONArray(0)(0)
             If rowCnt > 0 Then
                 outlookId = CStr(rowCnt)
             Else
@@ -284,7 +284,7 @@ EndHere:
         Dim defOlder As Outlook.MAPIFolder, oFolder As Outlook.MAPIFolder
         ' All changed tasks are written as one VTODO block of VTASK entries, and gettasksICS and
         ' the upload read that block back.
-        Using fileStream As FileStream = New FileStream(bGetRegUserPath & "\OutlookTask.ics", FileMode.OpenOrCreate)
+        Using fileStream As FileStream = New FileStream(bGetRegUserPath & "\OutlookTask.ics", FileMode.Create)
             Using writer As StreamWriter = New StreamWriter(fileStream, System.Text.Encoding.UTF8)
                 writer.Write("BEGIN:VTODO")
                 writer.Write(vbNewLine + "X-WR-TIMEZONE:IST")
@@ -600,6 +600,8 @@ ReadingErr:
 
                 outlookTasksParser()
                 ZohotaskSyncTime = getnoteServerTime("true")
+                ' Without a service time (session expired) the one this sync started from is kept.
+                If ZohotaskSyncTime = "" Then ZohotaskSyncTime = TmpZohotaskSyncTime
                 setTaskSyncTime()
             End If
             HTTPAddtaskBool = False
@@ -625,9 +627,7 @@ ReadingErr:
         qrystr = "update TABLE5 set BB5= '" + Replace(CStr(OltaskSyncTime), "'", "''") + "',CC5= '" + Replace(ZohotaskSyncTime, "'", "''") + "' where AA5= 3"
         jSONArray = ReadData(dbName, qrystr)
         Try
-            ' Both .ics files are emptied after the times are saved. listtasksbyfolder opens its
-            ' file with OpenOrCreate, which writes from the start without truncating, so it
-            ' depends on the file being empty here.
+            ' Both .ics files are emptied after the times are saved.
             System.IO.File.WriteAllText(bGetRegUserPath & "\OutlookTask.ics", "")
             System.IO.File.WriteAllText(bGetRegUserPath & "\EvdezaTask.ics", "")
         Catch ex As Exception
@@ -649,9 +649,9 @@ ReadingErr:
         jSONArray = ReadData(dbname, qryStr)
     End Sub
     ''' <summary>
-    ''' This expects a reminder text of the form "M/d/yyyy h:mm:ss AM". With fewer than three
-    ''' space-separated parts, the array reads throw. Example: "3/15/2024 10:30:00 AM" gives
-    ''' "20240315 10:30 AM". Seconds are dropped and only the month is padded.
+    ''' The reminder text (in the current culture's format) is read as a date and split in the form
+    ''' "M/d/yyyy h:mm:ss AM". Example: "3/5/2024 10:30:00 AM" gives "20240305 10:30 AM". Seconds
+    ''' are dropped and the month and day are padded.
     ''' </summary>
     Public Function getAlarmdate(remtime As String) As String
         Dim outdate As String
@@ -660,11 +660,14 @@ ReadingErr:
         Dim remtimeArray() As String
         Dim datearray() As String
         Dim timearray() As String
-        remtimeArray = Split(remtime, " ")
+        remtimeArray = Split(CDate(remtime).ToString("M/d/yyyy h:mm:ss tt", Globalization.CultureInfo.InvariantCulture), " ")
         datearray = Split(remtimeArray(0), "/")
         timearray = Split(remtimeArray(1), ":")
         If Len(datearray(0)) = 1 Then
             datearray(0) = "0" + datearray(0)
+        End If
+        If Len(datearray(1)) = 1 Then
+            datearray(1) = "0" + datearray(1)
         End If
         outdate = datearray(2) + datearray(0) + datearray(1)
         outtime = timearray(0) & ":" & timearray(1) & " " & remtimeArray(2)
@@ -673,8 +676,7 @@ ReadingErr:
     ''' <summary>
     ''' The file is opened as a SQLite database even though its name ends in .zip. The result has
     ''' one JsonArray per row with the column values in order. Statements that return no rows give
-    ''' an empty array. After a SQLiteException the function returns Nothing, and callers that read
-    ''' .Count then throw.
+    ''' an empty array. A SQLiteException is logged and raised again to the caller.
     ''' </summary>
     Public Function ReadData(upath As String, qry As String, Optional rtn As Boolean = True)
         Dim FNameDialog As New OpenFileDialog
@@ -711,6 +713,7 @@ ReadingErr:
             LogTheMessage("Error while updating table source " + Err.Source)
             LogTheMessage("Error while updating table ERL " + CStr(Err.Erl))
             LogTheMessage("Error while updating table ERL " + ex.Message)
+            Throw
         Finally
             If reader IsNot Nothing Then
                 reader.Close()
@@ -760,7 +763,7 @@ ReadingErr:
         LogTheMessage("OutlookdeletedItems called")
         Try
             Dim items As Interop.Outlook.Items = golApp.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDeletedItems).Items
-            For i = 1 To items.Count
+            For i = items.Count To 1 Step -1
                 Dim deleteditem As Interop.Outlook.TaskItem = items.Item(i)
                 deleteditem.Delete()
             Next

@@ -327,7 +327,7 @@ taskParser:
         dfolder = golApp.Application.GetNamespace("MAPI").GetFolderFromID(OlFldId)
         fnum = FreeFile()
 
-        Using fs = New FileStream(bGetRegUserPath & "\OutlookTask.ics", FileMode.OpenOrCreate)
+        Using fs = New FileStream(bGetRegUserPath & "\OutlookTask.ics", FileMode.Create)
             Using writer As StreamWriter = New StreamWriter(fs, System.Text.Encoding.UTF8)
 
                 strTmp = ""
@@ -338,7 +338,7 @@ taskParser:
                 strTmp = strTmp & vbCrLf & "BEGIN:VTASK"
                 strTmp = strTmp & vbCrLf & "TASKID:" & EvdezaId
                 strTmp = strTmp & vbCrLf & "SUMMARY:" & GOLitm.Subject
-                strTmp = strTmp & vbCrLf & "DESCRIPTION:" & GOLitm.Body
+                strTmp = strTmp & vbCrLf & "DESCRIPTION:" & RemoveCR(GOLitm.Body)
                 strTmp = strTmp & vbCrLf & "OUTLOOKID:" & GOLitm.EntryID
                 ' The date is written in the default Date string format, not in the compact ICS
                 ' form.
@@ -408,7 +408,7 @@ taskParser:
 
             End Using
         End Using
-        Dim icsStr As String = System.IO.File.ReadAllText(gsEvdezaUserFolder & "\confcalendar.ics")
+        Dim icsStr As String = System.IO.File.ReadAllText(bGetRegUserPath & "\OutlookTask.ics")
 
         LogTheMessage("Readding to evdeza ")
         ModifytaskinEvdeza = addtaskstozoho(icsStr)
@@ -738,8 +738,9 @@ ErrHndl:
         results = ReadData(bGetRegUserPath & "\data.zip", "select DD3 from TABLE3 where AA3=1", True)
         Dim objJson As Jayrock.Json.JsonArray
         objJson = results(0)
-        ' Throws when TABLE3 has no row with AA3=1.
-        getReminderdate = CDate(objJson(0))
+        ' DD3 is an offset in seconds, added to the given date. Throws when TABLE3 has no row with
+        ' AA3=1.
+        getReminderdate = DateAdd(DateInterval.Second, CDbl(objJson(0)), remval)
     End Function
     Public Function getICSDate(str As String, Optional add As Boolean = False) As Date
         Dim ics_date As Date
@@ -788,7 +789,7 @@ ErrHndl:
 
         sFileName = bGetRegUserPath & "\EvdezaTask.ics"
         ' UTF8 here writes a byte order mark at the start of the file.
-        Using fs = New FileStream(sFileName, FileMode.OpenOrCreate)
+        Using fs = New FileStream(sFileName, FileMode.Create)
 
             Using writer As StreamWriter = New StreamWriter(fs, System.Text.Encoding.UTF8)
                 writer.Write(EvdezaStr)

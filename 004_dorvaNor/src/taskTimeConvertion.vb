@@ -326,6 +326,7 @@ ErrorHandler:
         k = 0 : m = 0
         Zohotask_folders = New FolderDetails(0) {}
         addtooutlooktask_Folders = New FolderDetails(0) {}
+        defaultTaskfolderid = ""   ' the signed-in user's own default category is taken below
         arresult = Split(zohofolder, ",") 'Evdeza folder is holding here (id#name,id#name,id#name)
         For i = 0 To UBound(arresult) - 1
             fldresults = Split(arresult(i), "#")
@@ -422,12 +423,13 @@ ErrorHandler:
     Public Function addFoldersToOutlook()
         LogTheMessage("add task folders to outlook")
         Dim cc, catname, tasksqldbpath As String
-        Dim j As Integer
+        Dim j As Integer, jStart As Integer
         Dim globalFolder As Outlook.MAPIFolder, k As Integer
         tasksqldbpath = bGetRegUserPath & "\data.zip"
         globalFolder = golApp.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
         On Error GoTo ErrorHandler
-        For j = 0 To UBound(addtooutlooktask_Folders) - 1
+AddFolders:
+        For j = jStart To UBound(addtooutlooktask_Folders) - 1
             LogTheMessage(" UBound(addtooutlooktask_Folders)  : " & UBound(addtooutlooktask_Folders))
             If addtooutlooktask_Folders(j).name = "" Then
 
@@ -447,6 +449,9 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         sMsgDlg("A folder with this name " & addtooutlooktask_Folders(j).name & " is already exits. Use another name.", 0)
+        ' The folders after the failing one are still added.
+        jStart = j + 1
+        Resume AddFolders
     End Function
     Public Function getEvdezaTaskName(ByVal zId As String) As Integer
         Dim foundid As Integer = -1, i As Integer
@@ -459,7 +464,7 @@ ErrorHandler:
     End Function
     Public Function addtaskfoldertozoho(ByVal catname As String, ByVal zohocatid As String) As String
         LogTheMessage("add task folder to evdeza ")
-        Dim zCatNewId As String = Trim(Replace(uploadFileURL(BIZ_SERVERURL & "/tasks/SyncOutlookTasks?", "action=addEditTaskCategory&catNewName=" & catname & "&catId=" & zohocatid & "&ticket=" & gEvdezaTicketId & "", True), vbNewLine, ""))
+        Dim zCatNewId As String = Trim(Replace(uploadFileURL(BIZ_SERVERURL & "/tasks/SyncOutlookTasks?", "action=addEditTaskCategory&catNewName=" & Uri.EscapeDataString(catname) & "&catId=" & zohocatid & "&ticket=" & gEvdezaTicketId & "", True), vbNewLine, ""))
         addtaskfoldertozoho = zCatNewId
     End Function
     Public Sub getaddedzohotaskFolder()

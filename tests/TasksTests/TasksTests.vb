@@ -18,16 +18,16 @@ Public Class TasksTests
         Return New Application().GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderTasks)
     End Function
 
-    Shared Function ServerTasks() As List(Of JObject)
-        Return Srv.List("tasks").OfType(Of JObject).Where(Function(t) CStr(t("uid")) = "10001" AndAlso t("deleted") Is Nothing).ToList()
+    Shared Function ServerTasks(Optional uid As String = "10001") As List(Of JObject)
+        Return Srv.List("tasks").OfType(Of JObject).Where(Function(t) CStr(t("uid")) = uid AndAlso t("deleted") Is Nothing).ToList()
     End Function
 
-    Shared Function CatId(name As String) As String
-        Return CStr(Srv.List("taskCategories").OfType(Of JObject).First(Function(c) CStr(c("uid")) = "10001" AndAlso CStr(c("name")) = name)("id"))
+    Shared Function CatId(name As String, Optional uid As String = "10001") As String
+        Return CStr(Srv.List("taskCategories").OfType(Of JObject).First(Function(c) CStr(c("uid")) = uid AndAlso CStr(c("name")) = name)("id"))
     End Function
 
-    Shared Function ServerTask(summary As String, cat As String) As JObject
-        Dim t As New JObject From {{"id", Srv.NewId()}, {"uid", "10001"}, {"catId", cat}, {"modified", DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()},
+    Shared Function ServerTask(summary As String, cat As String, Optional uid As String = "10001") As JObject
+        Dim t As New JObject From {{"id", Srv.NewId()}, {"uid", uid}, {"catId", cat}, {"modified", DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()},
             {"SUMMARY", summary}, {"STATUS", "1"}, {"PRIORITY", "2"}, {"DTSTART", "20250310T000000"}, {"DUE", "20250311T000000"}}
         Srv.List("tasks").Add(t)
         Return t
@@ -37,11 +37,10 @@ Public Class TasksTests
         Return String.Join(",", f.Items.Cast(Of TaskItem).Select(Function(i) i.Subject).OrderBy(Function(s) s))
     End Function
 
-    <Fact>
-    Public Sub TaskSyncCarriesTasksBothWaysAndRepeatsCleanly()
-        TestServer.Ensure()
-        Dim user As String = Directory.CreateDirectory(Path.Combine(Tmp, "user")).FullName
-        ' The user database as PelviVo's database.createTable makes it (the task tables and the TABLE5 seed).
+    ' A user folder whose database is made as PelviVo's database.createTable makes it (the task tables and the TABLE5 seed),
+    ' with any further statements.
+    Shared Function UserDb(name As String, ParamArray more As String()) As String
+        Dim user As String = Directory.CreateDirectory(Path.Combine(Tmp, name)).FullName
         Using c As New SQLiteConnection("Data Source=" & user & "/data.zip")
             c.Open()
             For Each q In {"create table TABLE5(AA5 INTEGER PRIMARY KEY AUTOINCREMENT ,BB5 VARCHAR(30), CC5 VARCHAR(30))",
@@ -50,10 +49,34 @@ Public Class TasksTests
                            "create table TABLE17(AA17 VARCHAR(70),BB17 VARCHAR(70),CC17 VARCHAR(70),DD17 VARCHAR(70),EE17 VARCHAR(70))",
                            "create table TABLE18(AA18 VARCHAR(70) , BB18 VARCHAR(70) ,CC18 VARCHAR(70),PRIMARY KEY (AA18 , BB18))",
                            "create table TABLE19(AA19 VARCHAR(70) , BB19 VARCHAR(70),CC19 VARCHAR(70))",
-                           "insert into TABLE5 values(1,0,0)", "insert into TABLE5 values(2,0,0)", "insert into TABLE5 values(3,0,0)"}
+                           "insert into TABLE5 values(1,0,0)", "insert into TABLE5 values(2,0,0)", "insert into TABLE5 values(3,0,0)"}.Concat(more)
                 Call New SQLiteCommand(q, c).ExecuteNonQuery()
             Next
         End Using
+        Return user
+    End Function
+
+    ' A service user of its own (uid) with a session; returns its ticket.
+    Shared Function NewTicket(uid As String) As String
+        TestServer.Ensure()
+        Dim token As String = Guid.NewGuid().ToString("N")
+        SyncLock Srv.Lock
+            Srv.List("users").Add(New JObject From {{"email", uid & "@example.test"}, {"uid", uid}})
+            Srv.Obj("sessions")(token) = uid
+        End SyncLock
+        Return token
+    End Function
+
+    ' What an earlier sync that did not finish leaves in an exchange file: a longer text whose tail holds a task.
+    Shared Sub Leftover(user As String, file As String, task As String)
+        IO.File.WriteAllText(Path.Combine(user, file), "BEGIN:VTODO" & String.Concat(Enumerable.Repeat(vbCrLf & "X-PAD:" & New String("x"c, 70), 80)) &
+            vbCrLf & "BEGIN:VTASK" & vbCrLf & task & vbCrLf & "END:VTASK" & vbCrLf & "END:VTODO")
+    End Sub
+
+    <Fact>
+    Public Sub TaskSyncCarriesTasksBothWaysAndRepeatsCleanly()
+        TestServer.Ensure()
+        Dim user As String = UserDb("user")
         Dim token As String = Guid.NewGuid().ToString("N"), mom, milk As JObject
         SyncLock Srv.Lock
             Srv.Obj("sessions")(token) = "10001"
@@ -128,5 +151,125 @@ Public Class TasksTests
         Assert.False(recurr)
         Assert.True(getRRuleValue(rrule, read, "3/3/2025", ""))
         Assert.Equal(rrule, New taskClasses().gen_recur_taskOlItem(read, recurr))
+    End Sub
+
+    ' A sync after an unfinished one (longer exchange files left behind), with a folder name holding "&", for a user
+    ' whose default category differs from the one of the user synced before.
+    <Fact>
+    Public Sub TaskSyncWritesItsFilesAfreshAndKeepsFolderNamesAndUsersApart()
+        NewStore("other.json")
+        Call New taskTimeConvertion().tasktriggerfn(New Application(), NewTicket("10101"), UserDb("other"), "https://localhost:8443")
+        Dim token As String = NewTicket("10102"), user As String = UserDb("fresh"), def As String = Srv.NewId()
+        SyncLock Srv.Lock
+            Srv.List("taskCategories").Add(New JObject From {{"id", def}, {"uid", "10102"}, {"name", "default"}})
+            ServerTask("Server task", def, "10102")
+        End SyncLock
+        Dim tasks As MAPIFolder = NewStore("fresh.json")
+        Dim rent As TaskItem = tasks.Items.Add(OlItemType.olTaskItem)
+        rent.Subject = "Pay rent" : rent.Save()
+        Dim taxes As TaskItem = tasks.Folders.Add("Bills & Taxes").Items.Add(OlItemType.olTaskItem)
+        taxes.Subject = "File taxes" : taxes.Save()
+        Leftover(user, "OutlookTask.ics", "TASKID:0" & vbCrLf & "SUMMARY:Stale upload" & vbCrLf & "OUTLOOKID:" & rent.EntryID)
+        Leftover(user, "EvdezaTask.ics", "CATID:" & def & vbCrLf & "TASKID:" & Srv.NewId() & vbCrLf & "SUMMARY:Stale download" & vbCrLf & "STATUS:0" & vbCrLf &
+            "PRIORITY:1" & vbCrLf & "DTSTART:45010101" & vbCrLf & "DUE:45010101" & vbCrLf & "LAST-MODIFIED:20250101T000000Z")
+
+        Call New taskTimeConvertion().tasktriggerfn(New Application(), token, user, "https://localhost:8443")
+        Assert.Equal("File taxes,Pay rent,Server task", String.Join(",", ServerTasks("10102").Select(Function(t) CStr(t("SUMMARY"))).OrderBy(Function(x) x)))
+        Assert.Equal(CatId("Bills & Taxes", "10102"), CStr(ServerTasks("10102").Single(Function(t) CStr(t("SUMMARY")) = "File taxes")("catId")))
+        Assert.Equal("Pay rent,Server task", Subjects(tasks))
+    End Sub
+
+    ' Outlook wins a conflict: the task goes back to the service as ModifytaskinEvdeza writes it, over a longer file left behind.
+    <Fact>
+    Public Sub ModifytaskinEvdezaSendsTheTaskItWrote()
+        gEvdezaTicketId = NewTicket("10103") : bGetRegUserPath = UserDb("modify") : BIZ_SERVERURL = "https://localhost:8443"
+        Dim srvTask As JObject
+        SyncLock Srv.Lock
+            Srv.List("taskCategories").Add(New JObject From {{"id", Srv.NewId()}, {"uid", "10103"}, {"name", "default"}})
+            srvTask = ServerTask("Old text", CatId("default", "10103"), "10103")
+        End SyncLock
+        Dim tasks As MAPIFolder = NewStore("modify.json")
+        golApp = New Application()
+        Dim item As TaskItem = tasks.Items.Add(OlItemType.olTaskItem)
+        item.Subject = "New text" : item.Body = "line one" & vbCrLf & "line two" : item.Save()
+        Leftover(bGetRegUserPath, "OutlookTask.ics", "TASKID:0" & vbCrLf & "SUMMARY:Stale upload" & vbCrLf & "OUTLOOKID:" & item.EntryID)
+
+        Assert.True(ModifytaskinEvdeza(item.EntryID, CatId("default", "10103"), CStr(srvTask("id")), tasks.EntryID))
+        Assert.Equal("New text", String.Join(",", ServerTasks("10103").Select(Function(t) CStr(t("SUMMARY")))))
+        Assert.Equal("line one\nline two", CStr(ServerTasks("10103").Single()("DESCRIPTION")))
+    End Sub
+
+    ' Items left in Deleted Items are all removed for good.
+    <Fact>
+    Public Sub OutlookdeletedItemsEmptiesDeletedItems()
+        bGetRegUserPath = Tmp
+        Dim tasks As MAPIFolder = NewStore("bin.json")
+        golApp = New Application()
+        For Each s In {"a", "b", "c"}
+            Dim t As TaskItem = tasks.Items.Add(OlItemType.olTaskItem)
+            t.Subject = s : t.Save() : t.Delete()
+        Next
+        OutlookdeletedItems()
+        Assert.Equal(0, New Application().GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderDeletedItems).Items.Count)
+    End Sub
+
+    ' The mapping count tells a first sync; an SQL error reaches the caller as itself.
+    <Fact>
+    Public Sub MappingCountAndSqlErrors()
+        bGetRegUserPath = UserDb("count")
+        Assert.Equal("0", chkforfirsttaskSync("0"))
+        ReadData(bGetRegUserPath & "\data.zip", "insert into TABLE17 values('OL1','T1','F1','OL1','OUTLOOK')")
+        Assert.Equal("1", chkforfirsttaskSync("0"))
+        Assert.Throws(Of SQLiteException)(Function() ReadData(bGetRegUserPath & "\data.zip", "select AA16 from TABLE16"))
+    End Sub
+
+    ' A reminder date is the given date moved by the offset in seconds kept in TABLE3 (DD3).
+    <Fact>
+    Public Sub ReminderDateAddsTheOffset()
+        bGetRegUserPath = UserDb("offset", "create table TABLE3(AA3 VARCHAR(70),BB3 VARCHAR(70),CC3 VARCHAR(70),DD3 VARCHAR(70))", "insert into TABLE3 values('1','','','3600')")
+        Assert.Equal(#3/5/2025 10:30:00 AM#, getReminderdate(#3/5/2025 9:30:00 AM#))
+    End Sub
+
+    ' The reminder in the export: an eight-digit date, also from a day-first 24-hour culture.
+    <Fact>
+    Public Sub AlarmDateHasEightDigitsInAnyCulture()
+        Assert.Equal("20250305 9:30 AM", getAlarmdate(CStr(#3/5/2025 9:30:00 AM#)))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Assert.Equal("20250305 2:30 PM", getAlarmdate(CStr(#3/5/2025 2:30:00 PM#)))
+    End Sub
+
+    ' A session that ends when the service time is fetched keeps the service time the sync started from.
+    <Fact>
+    Public Sub ExpiredSessionKeepsTheServiceTime()
+        TestServer.Ensure()
+        bGetRegUserPath = UserDb("expired", "update TABLE5 set CC5='12345' where AA5=3")
+        BIZ_SERVERURL = "https://localhost:8443" : gEvdezaTicketId = "expired" : golApp = New Application()
+        IO.File.WriteAllText(Path.Combine(bGetRegUserPath, "EvdezaTask.ics"), "BEGIN:VTODO" & vbCrLf & "END:VTODO")
+        SetUsertaskvalue()
+        TmpZohotaskSyncTime = ZohotaskSyncTime : TmpOltaskSyncTime = OltaskSyncTime
+        NoTasktoadd = True : oXMLAddnotestozohoHttp = ""
+        Using New DialogCloser()
+            CompleteTasksSync()
+        End Using
+        Assert.Equal("12345", CStr(ReadData(bGetRegUserPath & "\data.zip", "select CC5 from TABLE5 where AA5=3")(0)(0)))
+    End Sub
+End Class
+
+' Closes every message box the code shows while it is in use (the Session Expired notice).
+Class DialogCloser
+    Implements IDisposable
+    ReadOnly Timer As New Threading.Timer(AddressOf CloseAll, Nothing, 300, 300)
+
+    Shared Sub CloseAll(state As Object)
+        Try
+            For Each d As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+                d.BeginInvoke(Sub() d.Close())
+            Next
+        Catch ex As InvalidOperationException  ' the form list changed meanwhile
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Timer.Dispose()
     End Sub
 End Class
