@@ -152,13 +152,13 @@ L0:
                     If outfolnam = "false" Then
                         If Not zohofolnam = "false" Then
                             LogTheMessage("entered")
+                            box = 7
                             If zrow(1) <> "General" Then
                                 box = MsgBox(" '" & zrow(1) & "'  Folder has been deleted in outlook.Do you want to delete it in evdeza too?", MsgBoxStyle.YesNo)
                             End If
 
                             ' 7 is the No result. For the folder named General no question is
-                            ' asked, so box keeps the answer from an earlier row, or 0 on the
-                            ' first row, which counts as yes.
+                            ' asked, and it is kept on the server as on a No.
                             If Not box = 7 Then
 
 
@@ -296,10 +296,7 @@ L0:
         LogTheMessage("before witting")
         Dim fptr As Integer = FreeFile()
 
-        ' OpenOrCreate does not truncate. If this export is shorter than what the file already
-        ' holds, the old tail stays after END:VJOURNAL. setNoteSyncTime empties the file after
-        ' each completed sync.
-        Using fs As FileStream = New FileStream(bGetRegUserPath + "\OutlookNotes.ics", FileMode.OpenOrCreate)
+        Using fs As FileStream = New FileStream(bGetRegUserPath + "\OutlookNotes.ics", FileMode.Create)
             Using st As StreamWriter = New StreamWriter(fs, UTF8)
                 st.Write("BEGIN:VJOURNAL" & vbCrLf)
                 st.Write("X-WR-TIMEZONE:IST" & vbCrLf)
@@ -547,9 +544,10 @@ L1:
         End If
         notesDetjsonObj.Put("AON", cnt)
         NotesICSParser.outlookNotesParser()
-        ' This returns Nothing when the session check fails, and setNoteSyncTime then stores an
-        ' empty string for it.
+        ' This returns Nothing when the session check fails; the time this sync started from is
+        ' then kept.
         ZohonoteSyncTime = getnoteServerTime("true")
+        If ZohonoteSyncTime = "" Then ZohonoteSyncTime = TmpZohonoteSyncTime
         setNoteSyncTime()
         HTTPAddnoteBool = False
         HTTPGetnoteBool = False
@@ -563,7 +561,7 @@ L1:
 
         Dim loc As String = bGetRegUserPath & "\EvdezaNotes.ics"
 
-        Using fs As FileStream = New FileStream(loc, FileMode.OpenOrCreate)
+        Using fs As FileStream = New FileStream(loc, FileMode.Create)
             Using st As StreamWriter = New StreamWriter(fs, UTF8)
                 st.Write(EvdezaStr)
             End Using
@@ -690,8 +688,7 @@ L0:
 
         Try
 
-            ' Both exchange files are emptied so the next export starts from a zero-length file,
-            ' since the writers open them without truncating.
+            ' Both exchange files are emptied after the times are saved.
             System.IO.File.WriteAllText(bGetRegUserPath & "\OutlookNotes.ics", "")
             System.IO.File.WriteAllText(bGetRegUserPath & "\EvdezaNotes.ics", "")
 

@@ -154,6 +154,7 @@ Err:
         ' Readers skip entries with an empty name.
         ReDim Evdeza_folders(1)
         ReDim addtooutlook_folders(1)
+        defaultfolderid = ""   ' the signed-in user's own default category is taken below
         CA = Split(zohofolder, ",")
         For i = 0 To UBound(CA) - 1
             A = Split(CA(i), "#")
@@ -197,7 +198,7 @@ Err:
     Function addnotefoldertozoho(ByVal catname As String, ByVal zohocatid As String) As String
         ' Line breaks are removed and the reply is trimmed, so callers can compare it directly
         ' with "-1".
-        addnotefoldertozoho = Trim(Replace(urlAccess(BIZ_SERVERURL & "/notes/SyncoutlookNotes?", "action=addCate&catname=" & catname & "&catzid=" & zohocatid & "&ticket=" & gEvdezaTicketId, False), vbCrLf, ""))
+        addnotefoldertozoho = Trim(Replace(urlAccess(BIZ_SERVERURL & "/notes/SyncoutlookNotes?", "action=addCate&catname=" & Uri.EscapeDataString(catname) & "&catzid=" & zohocatid & "&ticket=" & gEvdezaTicketId, False), vbCrLf, ""))
     End Function
     Function checkdbdata(ByVal catId As String, ByVal catname As String) As Long
 

@@ -248,7 +248,7 @@ logerrorHandler:
         If Getfldcount > 0 Then
             arr = CType(Getfld(0), JsonArray)
             For p = 0 To Getfldcount - 1
-                a1 = a1 & arr(p) & ","
+                a1 = a1 & Getfld(p)(0) & ","
             Next
         End If
         ' With no rows the deleted-folder fetch is skipped.

@@ -14,6 +14,7 @@ Public Class NotesTests
         TestServer.Ensure()
         Dim t As String = Guid.NewGuid().ToString("N")
         SyncLock EvdezaServer.Store.Lock
+            If EvdezaServer.Store.Find("users", "uid", uid) Is Nothing Then EvdezaServer.Store.List("users").Add(New JObject From {{"email", uid & "@example.test"}, {"uid", uid}})
             EvdezaServer.Store.Obj("sessions")(t) = uid
         End SyncLock
         Return t
@@ -52,10 +53,10 @@ Public Class NotesTests
     End Function
 
     ' Outlook's notes per folder and the service's notes per category, as text.
-    Shared Function Both() As String
+    Shared Function Both(Optional uid As String = "10001") As String
         Dim ol As String = String.Join(" ", {NotesFolder()}.Concat(NotesFolder().Folders.Cast(Of MAPIFolder)).Select(Function(f) f.Name & ":" & String.Join(",", f.Items.Cast(Of NoteItem).Select(Function(n) n.Body).OrderBy(Function(b) b, StringComparer.Ordinal))))
         SyncLock EvdezaServer.Store.Lock
-            Return ol & " | " & String.Join(" ", EvdezaServer.Store.List("notes").OfType(Of JObject).Where(Function(n) CStr(n("uid")) = "10001").
+            Return ol & " | " & String.Join(" ", EvdezaServer.Store.List("notes").OfType(Of JObject).Where(Function(n) CStr(n("uid")) = uid).
                 Select(Function(n) CStr(EvdezaServer.Store.Find("noteCategories", "id", CStr(n("cateId")))("name")) & ":" & CStr(n("description"))).OrderBy(Function(s) s, StringComparer.Ordinal))
         End SyncLock
     End Function
@@ -92,5 +93,84 @@ Public Class NotesTests
         before = Both()
         Sync(t, folder)
         Assert.Equal(before, Both())
+    End Sub
+
+    ' A user (uid) after an earlier sync: its service categories (name, one note each), mapped in TABLE10 to Outlook folders
+    ' that the user has since deleted (they sit in Deleted Items), and the service time of that sync. Returns the ticket.
+    Shared Function DeletedFolders(uid As String, folder As String, ParamArray names As String()) As String
+        Dim t As String = Ticket(uid)
+        Dim store As String = Path.Combine(folder, "outlook.json")
+        File.WriteAllText(store, "{""Profile"":""Outlook"",""Folders"":[{""Name"":""Notes""},{""Name"":""Deleted Items"",""Folders"":[" &
+            String.Join(",", names.Select(Function(n) "{""Name"":""" & n & """,""EntryID"":""OL-" & n & """}")) & "]}]}")
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", store)
+        Using conn As New SQLiteConnection("Data Source=" & Path.Combine(folder, "data.zip") & ";")
+            conn.Open()
+            For Each n In names
+                Dim cat As String = Post("action=addCate&catname=" & n & "&catzid=0&ticket=" & t)
+                Post("action=addnote&ticket=" & t, Vnote("0", cat, n.ToLower() & "-note"))
+                Call New SQLiteCommand("insert into TABLE10 values('" & n & "','OL-" & n & "','" & cat & "','FALSE','')", conn).ExecuteNonQuery()
+            Next
+            Call New SQLiteCommand("update TABLE5 set CC5='" & EvdezaServer.Store.Millis() & "' where AA5=2", conn).ExecuteNonQuery()
+        End Using
+        Return t
+    End Function
+
+    ' The folder General, deleted in Outlook, is not deleted on the service unasked: it comes back to Outlook with its note.
+    <Fact>
+    Public Sub GeneralFolderDeletedInOutlookStaysOnTheService()
+        Dim folder As String = NewUserFolder(), t As String = DeletedFolders("10201", folder, "General")
+        Sync(t, folder)
+        Assert.Equal("Notes: General:general-note | General:general-note", Both("10201"))
+    End Sub
+
+    ' Folders deleted in Outlook whose service deletion the user declines come back to Outlook with their notes.
+    <Fact>
+    Public Sub DeclinedFolderDeletesBringTheirNotesBack()
+        Dim folder As String = NewUserFolder(), t As String = DeletedFolders("10202", folder, "Home", "Work")
+        Using New DialogAnswer(Windows.Forms.DialogResult.No)
+            Sync(t, folder)
+        End Using
+        Assert.Equal("Notes: Home:home-note Work:work-note | Home:home-note Work:work-note", Both("10202"))
+    End Sub
+
+    ' A sync after an unfinished one (longer exchange files left behind), with a folder name holding "&".
+    <Fact>
+    Public Sub NotesSyncWritesItsFilesAfreshAndKeepsFolderNames()
+        Dim t As String = Ticket("10203"), folder As String = NewUserFolder()
+        Dim store As String = Path.Combine(folder, "outlook.json")
+        File.WriteAllText(store, "{""Profile"":""Outlook"",""Folders"":[{""Name"":""Notes"",""Items"":[{""MessageClass"":""IPM.StickyNote"",""Body"":""rent"",""EntryID"":""OL-rent""}]," &
+            """Folders"":[{""Name"":""Bills & Taxes"",""Items"":[{""MessageClass"":""IPM.StickyNote"",""Body"":""taxes""}]}]}]}")
+        Environment.SetEnvironmentVariable("OUTLOOK_STORE", store)
+        Dim defId As String = Post("action=getCategories&ticket=" & t).Split("#"c)(0)
+        Dim pad As String = String.Concat(Enumerable.Repeat("X-PAD:" & New String("x"c, 70) & vbCrLf, 80))
+        File.WriteAllText(Path.Combine(folder, "OutlookNotes.ics"), "BEGIN:VJOURNAL" & vbCrLf & pad & "BEGIN:VNOTE" & vbCrLf & "NOTEID:0" & vbCrLf &
+            "DESCRIPTION:stale upload" & vbCrLf & "CATEGORYID:0" & vbCrLf & "OUTLOOKID:OL-rent" & vbCrLf & "END:VNOTE" & vbCrLf & "END:VJOURNAL")
+        File.WriteAllText(Path.Combine(folder, "EvdezaNotes.ics"), "BEGIN:VJOURNAL" & vbCrLf & pad & Vnote("999999", defId, "stale download").Replace("BEGIN:VJOURNAL" & vbCrLf, ""))
+        Sync(t, folder)
+        Assert.Equal("Notes:rent Bills & Taxes:taxes | Bills & Taxes:taxes default:rent", Both("10203"))
+    End Sub
+End Class
+
+' Answers every message box the code shows while it is in use.
+Class DialogAnswer
+    Implements IDisposable
+    ReadOnly Answer As Windows.Forms.DialogResult, Timer As Threading.Timer
+
+    Sub New(answer As Windows.Forms.DialogResult)
+        Me.Answer = answer
+        Timer = New Threading.Timer(AddressOf AnswerAll, Nothing, 300, 300)
+    End Sub
+
+    Sub AnswerAll(state As Object)
+        Try
+            For Each d As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+                d.BeginInvoke(Sub() d.DialogResult = Answer)
+            Next
+        Catch ex As InvalidOperationException  ' the form list changed meanwhile
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Timer.Dispose()
     End Sub
 End Class
