@@ -2,7 +2,7 @@
 Module Database
     ''' <summary>
     ''' Rows of the query on the user's data.zip (a SQLite file), each row a JsonArray of its column values;
-    ''' statements without rows give an empty list, an SQLite error gives Nothing. values fill @p0, @p1, ...
+    ''' statements without rows give an empty list; an SQLite error is logged and raised again. values fill @p0, @p1, ...
     ''' </summary>
     Public Function ReadData(ByVal qry As String, ByVal rtn As Boolean, ByVal upath As String, ParamArray values() As Object) As DataRows
         Try
@@ -26,6 +26,7 @@ Module Database
             End Using
         Catch ex As SQLiteException
             LogTheMessage("Error in ReadData " & ex.Message & " : " & qry)
+            Throw
         End Try
     End Function
 End Module

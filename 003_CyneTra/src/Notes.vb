@@ -663,7 +663,7 @@ L0:
             End If
         Else
             resStr = ReadData("SELECT count(*) FROM TABLE12", True, strmodule)
-            zcnt = resStr.Count
+            zcnt = resStr(0)(0)
             If zcnt > 0 Then
 
                 chkforfirstSync = zcnt
