@@ -84,7 +84,7 @@ Public Module Tasks
         Return reply
     End Function
 
-    ' A client date ("3/5/2024 10:00:00 AM", or the TRIGGER form "2024035 10:30 AM": month padded, day not) as yyyyMMddTHHmmss;
+    ' A client date ("3/5/2024 10:00:00 AM", or the TRIGGER form "20240305 10:30 AM") as yyyyMMddTHHmmss;
     ' no date ("" or Outlook's 1/1/4501) as 45010101, which the client reads back as "none".
     Private Function IcsDate(ByVal v As String) As String
         Dim d As Date
