@@ -248,28 +248,9 @@ Public Class TasksTests
         SetUsertaskvalue()
         TmpZohotaskSyncTime = ZohotaskSyncTime : TmpOltaskSyncTime = OltaskSyncTime
         NoTasktoadd = True : oXMLAddnotestozohoHttp = ""
-        Using New DialogCloser()
+        Using New DialogAnswer(Windows.Forms.DialogResult.OK)  ' the Session Expired notice
             CompleteTasksSync()
         End Using
         Assert.Equal("12345", CStr(ReadData(bGetRegUserPath & "\data.zip", "select CC5 from TABLE5 where AA5=3")(0)(0)))
-    End Sub
-End Class
-
-' Closes every message box the code shows while it is in use (the Session Expired notice).
-Class DialogCloser
-    Implements IDisposable
-    ReadOnly Timer As New Threading.Timer(AddressOf CloseAll, Nothing, 300, 300)
-
-    Shared Sub CloseAll(state As Object)
-        Try
-            For Each d As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
-                d.BeginInvoke(Sub() d.Close())
-            Next
-        Catch ex As InvalidOperationException  ' the form list changed meanwhile
-        End Try
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Timer.Dispose()
     End Sub
 End Class

@@ -77,6 +77,16 @@ Public Class TrayTests
         Return Process.GetProcesses().Where(Function(p) CmdLine(p.Id).Contains(exe)).ToArray()
     End Function
 
+    ' Waits for the downloaded update to be started, ends it and gives its processes.
+    Shared Function UpdateSetupStarted() As Process()
+        Pump(Function() Started("EvdezaMailSuiteSetup.exe").Any)
+        Dim setup = Started("EvdezaMailSuiteSetup.exe")
+        For Each p In setup
+            p.Kill()
+        Next
+        Return setup
+    End Function
+
     Shared Function CmdLine(id As Integer) As String
         Try
             Return File.ReadAllText("/proc/" & id & "/cmdline")
@@ -204,11 +214,7 @@ Public Class TrayTests
         Assert.Equal("Version 4 available", s.Label13.Text)
         Assert.True(s.updateBtn.Enabled)
         Click(s.updateBtn)
-        Pump(Function() Started("EvdezaMailSuiteSetup.exe").Any)
-        Dim setup = Started("EvdezaMailSuiteSetup.exe")
-        For Each p In setup
-            p.Kill()
-        Next
+        Dim setup = UpdateSetupStarted()
         v.RemoveAll()
         Assert.NotEmpty(setup)
         Assert.True(File.Exists(Path.Combine(Application.StartupPath, "EvdezaMailSuiteSetup.exe")))
@@ -596,11 +602,7 @@ Public Class TrayTests
             v("file") = Path.Combine(Application.StartupPath, "EvbeVik_Install_Wizard.exe")
             Environment.CurrentDirectory = Path.GetTempPath()
             Click(s.updateBtn)
-            Pump(Function() Started("EvdezaMailSuiteSetup.exe").Any)
-            Dim setup = Started("EvdezaMailSuiteSetup.exe")
-            For Each p In setup
-                p.Kill()
-            Next
+            Dim setup = UpdateSetupStarted()
             Assert.NotEmpty(setup)
             Assert.True(File.Exists(saved))
         Finally
