@@ -1,4 +1,4 @@
-' Contacts sync (001_businesscontacts) through MainClass.businesscontactsync as PelviVo calls it, against the service stand-in,
+' Contacts sync (businesscontacts) through MainClass.businesscontactsync as PelviVo calls it, against the service stand-in,
 ' and the rules it rests on: the ADR split, the mapping kept from the add reply, the delete flags.
 Imports System.Data.SQLite
 Imports System.Text.RegularExpressions
