@@ -1,4 +1,4 @@
-' Stand-in for the Evdeza service's tasks endpoint /tasks/SyncOutlookTasks (maps/server.md §7), written from 004_dorvaNor's requests; not the real service.
+' Stand-in for the Evdeza service's tasks endpoint /tasks/SyncOutlookTasks (maps/server.md §7), written from dorvaNor's requests; not the real service.
 ' Data: "taskCategories" [{id, uid, name}] ("default" made on first use); "tasks" [{id, uid, catId, modified, deleted, and the VTASK
 ' fields by name: SUMMARY, DESCRIPTION, STATUS, PRIORITY, PERCENT-COMPLETE, DTSTART, DUE, TRIGGER (yyyyMMddTHHmmss), RRULE, ...}]; times in ms since 1970.
 Public Module Tasks

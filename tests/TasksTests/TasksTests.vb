@@ -1,4 +1,4 @@
-' Task sync (004_dorvaNor) as Util.Task_Sync_Function runs it, against the service stand-in, and the RRULE rules it rests on.
+' Task sync (dorvaNor) as Util.Task_Sync_Function runs it, against the service stand-in, and the RRULE rules it rests on.
 Imports System.Data.SQLite
 Imports Srv = EvdezaServer.Store
 
