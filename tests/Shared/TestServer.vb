@@ -1,5 +1,5 @@
 ' Test helper shared by the test projects: runs the Evdeza service stand-in in the test process, on a fresh
-' copy of its sample data, on the port that 006_PelviVo/src/server.txt names.
+' copy of its sample data, on the port that PelviVo/src/server.txt names.
 Imports System.IO
 
 Public Module TestServer
