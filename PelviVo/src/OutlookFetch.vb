@@ -27,13 +27,13 @@ Public Class OutlookFetch
     ''' <summary>
     ''' Progress is handled but left empty, so only the start and end of a sync are recorded.
     ''' </summary>
-    Private Sub mySync_Progress1(ByVal State As Outlook.OlSyncState, ByVal Description As String, ByVal Value As Integer, ByVal Max As Integer) Handles mySync.Progress
+    Private Sub mySync_Progress(ByVal State As Outlook.OlSyncState, ByVal Description As String, ByVal Value As Integer, ByVal Max As Integer) Handles mySync.Progress
     End Sub
 
     ''' <summary>
     ''' MailProcess is True only between SyncStart and SyncEnd of this sync object.
     ''' </summary>
-    Private Sub mySync_SyncEnd1() Handles mySync.SyncEnd
+    Private Sub mySync_SyncEnd() Handles mySync.SyncEnd
         Try
             Util.MailProcess = False
             Call Util.InitialLog("MAIL MESSAGE - Process Ended", 0)
@@ -44,7 +44,7 @@ Public Class OutlookFetch
         End Try
     End Sub
 
-    Private Sub mySync_SyncStart1() Handles mySync.SyncStart
+    Private Sub mySync_SyncStart() Handles mySync.SyncStart
         Try
             Util.MailProcess = True
             Call Util.InitialLog("MAIL MESSAGE - Process Start", 0)

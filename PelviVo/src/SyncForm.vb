@@ -777,7 +777,7 @@ Public Class SyncForm
         getSelectedModules(0) = setval
         Util.updateModules(getSelectedModules(0) + "," + getSelectedModules(1) + "," + getSelectedModules(2) + "," + getSelectedModules(3) + "," + getSelectedModules(4) + "," + getSelectedModules(5) + "," + getSelectedModules(6) + "," + getSelectedModules(7))
     End Sub
-    Private Sub PictureBox9_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Signoutbtn.Click
+    Private Sub Signoutbtn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Signoutbtn.Click
         SendReq.getLogout()
         Me.Close()
     End Sub
@@ -1021,7 +1021,7 @@ Public Class SyncForm
         getSelectedModules(1) = setval
         Util.updateModules(getSelectedModules(0) + "," + getSelectedModules(1) + "," + getSelectedModules(2) + "," + getSelectedModules(3) + "," + getSelectedModules(4) + "," + getSelectedModules(5) + "," + getSelectedModules(6) + "," + getSelectedModules(7))
     End Sub
-    Private Sub PictureBox11_Click(ByVal sender As Object, ByVal e As EventArgs) Handles conMd.Click
+    Private Sub conMd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles conMd.Click
         Dim getSelectedModules = Split(RegistryEntry.getModules(), ",")
         Dim setval As String
         If sender.Tag = True Then
@@ -1280,7 +1280,7 @@ Public Class SyncForm
     Public Shared Sub DrawStringDisabled(ByVal graphics As System.Drawing.Graphics, ByVal s As String, ByVal font As System.Drawing.Font, ByVal color As System.Drawing.Color, ByVal layoutRectangle As System.Drawing.RectangleF, ByVal format As System.Drawing.StringFormat)
     End Sub
 
-    Private Sub Label5_Click(sender As Object, e As EventArgs) Handles updateLabel.Click
+    Private Sub updateLabel_Click(sender As Object, e As EventArgs) Handles updateLabel.Click
         If Not BackgroundWorker2.IsBusy Then
             Dim updResult As New JsonObject
             Dim updAva As Boolean

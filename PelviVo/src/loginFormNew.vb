@@ -117,7 +117,7 @@ Public Class LoginFormNew
         trayIcon.Close()
     End Sub
 
-    Private Sub SignInBtn_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SignInBtn.Click
+    Private Sub SignInBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SignInBtn.Click
         Me.Enabled = False
         TextUName.Enabled = False
         TextUpass.Enabled = False
@@ -324,11 +324,11 @@ Public Class LoginFormNew
         End Try
 
     End Sub
-    Private Sub SignInBtn_MouseHover1(ByVal sender As Object, ByVal e As System.EventArgs) Handles SignInBtn.MouseHover
+    Private Sub SignInBtn_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles SignInBtn.MouseHover
         SignInBtn.BackgroundImage = Bitmap.FromFile(Util.img_loc & "btn-signin-hover.png")
 
     End Sub
-    Private Sub SignInBtn_MouseLeave1(ByVal sender As Object, ByVal e As System.EventArgs) Handles SignInBtn.MouseLeave
+    Private Sub SignInBtn_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles SignInBtn.MouseLeave
         SignInBtn.BackgroundImage = Bitmap.FromFile(Util.img_loc & "btn-signin.png")
 
     End Sub

@@ -23,7 +23,7 @@ Public Class trayIcon
     ''' gsEvdezaInitialLogFile must be set before the first InitialLog call, because InitialLog
     ''' appends to that path.
     ''' </summary>
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub trayIcon_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Try
 
