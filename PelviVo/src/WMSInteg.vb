@@ -67,7 +67,7 @@ Public Class WMSInteg
                 ' refreshes Wuid, Wnname and Wsid, and no second pair of threads is started.
                 If Util.wmsbool = False Then
                     Util.wmsbool = True
-                    Util.wms.StartTred()
+                    Util.wms.StartThread()
                     Util.wms.ThreadReadWMSValue()
                     Return True
                 End If
@@ -157,7 +157,7 @@ Public Class WMSInteg
         Util.InitialLog("Exiting wmsEvent", 0)
     End Sub
 
-    Public Sub StartTred()
+    Public Sub StartThread()
         Dim myThreadDelegate As New ThreadStart(AddressOf wmsEvent)
         Dim Th As New Thread(myThreadDelegate)
         Th.SetApartmentState(ApartmentState.MTA)

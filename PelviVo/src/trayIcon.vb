@@ -184,7 +184,7 @@ Public Class trayIcon
         If e.Button = Windows.Forms.MouseButtons.Left Then
 
 
-            shoWht()
+            ShowSyncOrLogin()
 
         ElseIf e.Button = Windows.Forms.MouseButtons.Right Then
 
@@ -193,7 +193,7 @@ Public Class trayIcon
 
     End Sub
 
-    Sub shoWht()
+    Sub ShowSyncOrLogin()
         If (zohologin = True) Then
             SyncForm.Show()
         Else
