@@ -799,13 +799,13 @@ Public Class SyncForm
     End Sub
     Private Sub SyncAllBckWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles SyncAllBckWorker.DoWork
         Dim bw As BackgroundWorker = CType(sender, BackgroundWorker)
-        Dim idarrLen As Object = e.Argument
+        Dim idArrIndex As Object = e.Argument
         Dim syncRetMsg As String = ""
-        If idarrLen = Util.idArr.Length Then
+        If idArrIndex = Util.idArr.Length Then
             e.Cancel = True
             SyncAllBckWorker.CancelAsync()
         Else
-            Dim eleName As String = CType(Util.idArr.GetValue(idarrLen), String)
+            Dim eleName As String = CType(Util.idArr.GetValue(idArrIndex), String)
             If bw.CancellationPending = True Then
                 e.Cancel = True
             Else
@@ -833,7 +833,7 @@ Public Class SyncForm
                 End If
 
                 Dim arr As New JsonArray
-                arr.Put(idarrLen)
+                arr.Put(idArrIndex)
                 arr.Put(eleName.ToString)
                 arr.Put(syncRetMsg)
                 e.Result = arr

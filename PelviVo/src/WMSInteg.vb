@@ -129,9 +129,9 @@ Public Class WMSInteg
                         ' consumes the queue oldest first from index 0.
                         SyncLock wlist
                             wlist.Add(wmsEventJsonarray)
-                            Dim string1 = ""
+                            Dim queuedText = ""
                             For Each e As Jayrock.Json.JsonArray In wlist
-                                string1 += e.ToString()
+                                queuedText += e.ToString()
                             Next
                         End SyncLock
                     End If

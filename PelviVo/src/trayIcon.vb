@@ -354,11 +354,11 @@ ErrHndlr:
                     ' previous contents.
                     If (Not otherGrpJSON.Contains("STATUS")) Then
                         If (otherGrpJSON.Count > 0) Then
-                            Dim TID = CType(otherGrpJSON, IDictionary).Keys.GetEnumerator()
+                            Dim groupKeys = CType(otherGrpJSON, IDictionary).Keys.GetEnumerator()
                             idArr = New Jayrock.Json.JsonArray()
-                            While TID.MoveNext()
-                                Dim ind As Object = TID.Current
-                                Dim yo = otherGrpJSON(ind.ToString())
+                            While groupKeys.MoveNext()
+                                Dim ind As Object = groupKeys.Current
+                                Dim groupValue = otherGrpJSON(ind.ToString())
                                 idArr.Put(ind.ToString())
 
                             End While
@@ -529,7 +529,7 @@ ErrHndlr:
             createOutlookApp()
 
             Dim ns As Microsoft.Office.Interop.Outlook.NameSpace = OutlookApp.GetNamespace("MAPI")
-            Dim declaringontactFolder As Microsoft.Office.Interop.Outlook.Folder = ns.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+            Dim inboxFolder As Microsoft.Office.Interop.Outlook.Folder = ns.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
             calSync = 1
             ' Contacts sync only when a stored profile exists and equals the current Outlook
             ' profile name. String.Compare here is case-sensitive. Otherwise the user is told and
@@ -585,8 +585,8 @@ ErrHndlr:
     End Sub
 
     Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
-        Dim test As Boolean
-        test = SyncForm.Visible
+        Dim syncFormVisible As Boolean
+        syncFormVisible = SyncForm.Visible
         If e.Button = Windows.Forms.MouseButtons.Left Then
             If CalendarAutoSyncWorker.IsBusy Or ContactsAutoSyncWorker.IsBusy Then
                 MsgBox("Auto-Sync going on please wait")
