@@ -877,7 +877,7 @@ Public Class SyncForm
             setLbl.Enabled = True
             setLin.Enabled = True
         Else
-            If CType(outlook_status.Contains("MSG"), Boolean) And CType(outlook_status("MSG"), Object).Equals("OUTLOOK_CLOSED") Then
+            If outlook_status.Contains("MSG") And outlook_status("MSG").Equals("OUTLOOK_CLOSED") Then
                 Util.sMsgDlg("Error while accessing Outlook data", 0)
                 trayIcon.Close()
 
@@ -931,7 +931,7 @@ Public Class SyncForm
                 sync_work.ReportProgress(100)
             Catch exp As Exception
                 If exp.Message.Contains("The RPC server is unavailable.") Then
-                    If String.Equals(CType(If(dwsyncRes_obj("MSG"), "OUTLOOK_CLOSED"), Object).ToString, "OUTLOOK_CLOSED") Then
+                    If String.Equals(If(dwsyncRes_obj("MSG"), "OUTLOOK_CLOSED").ToString, "OUTLOOK_CLOSED") Then
                         MsgBox("Kindly open Microsoft Outlook to start sync.")
                     End If
                 Else
@@ -1190,7 +1190,7 @@ Public Class SyncForm
             If CType(outlook_status("RESULT"), String).Equals("SUCCESS") Then
                 defCalObj.Text = "Completed"
             Else
-                If CType(outlook_status.Contains("MSG"), Boolean) And CType(outlook_status("MSG"), Object).Equals("OUTLOOK_CLOSED") Then
+                If outlook_status.Contains("MSG") And outlook_status("MSG").Equals("OUTLOOK_CLOSED") Then
                     Util.sMsgDlg("Error while accessing Outlook data", 0)
                     trayIcon.Close()
                 Else

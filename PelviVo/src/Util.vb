@@ -680,7 +680,7 @@ Finish:
     Public Function regenerateAuthToken() As String
 
         Dim GenAuthSts As String
-        GenAuthSts = CStr(SendReq.generateAuthToken(EvdezaUserName, Zpassword, "true"))
+        GenAuthSts = SendReq.generateAuthToken(EvdezaUserName, Zpassword, "true")
 
         Return GenAuthSts
     End Function
