@@ -32,9 +32,7 @@ Module Encryption
             cryptoStream.Close()
             ' Even empty plaintext gives one 16-byte padded block, which is 24 Base64 characters.
             ' An empty return therefore always signals failure.
-            Dim cipherText As String = Convert.ToBase64String(cipherTextBytes)
-
-            Return cipherText
+            Return Convert.ToBase64String(cipherTextBytes)
         Catch ex As Exception
             sMsgDlg("Error occured while encryption" + ex.Message, 2)
             sMsgDlg("Error-Encrypt:" + ex.StackTrace, 2)
@@ -72,9 +70,7 @@ Module Encryption
             cryptoStream.Close()
             ' Only the bytes actually read are decoded, so the spare bytes at the end of the
             ' buffer are ignored.
-            Dim plainText As String = Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
-
-            Return plainText
+            Return Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
         Catch ex As Exception
             InitialLog("Pelvivo.encrypt : Error occured while decryption-----" + ex.Message, 2)
             InitialLog("Pelvivo.encrypt : Error-Decrypt:" + ex.StackTrace, 2)

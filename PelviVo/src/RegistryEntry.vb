@@ -90,8 +90,7 @@ Module RegistryEntry
         Else
             AddRegEntry("UserPath", "")
         End If
-        Dim rslt As Object = ""
-        Return rslt
+        Return ""
     End Function
 
     Public Function GetCalRegValue(ByVal regKey As String) As String
@@ -100,8 +99,7 @@ Module RegistryEntry
             ' "-1" means the key is missing, and "0" means only the value is missing.
             Return "-1"
         Else
-            Dim regValue As String = regHome.GetValue(regKey, "0")
-            Return regValue
+            Return regHome.GetValue(regKey, "0")
         End If
 
     End Function

@@ -93,9 +93,7 @@ Public Module Util
     Public Function initiateCalendar()
         ' The module-level arr is passed by reference, so the calendar part works on the same
         ' JsonObject instance.
-        Dim calMain = New CalendarPart.CalendarMain(arr)
-
-        Return calMain
+        Return New CalendarPart.CalendarMain(arr)
     End Function
     '************************************Initiate Calendar End**************************************
 
@@ -149,12 +147,10 @@ Public Module Util
 
     Public Function getparntFldr(ByVal str As String) As String
         Dim sPath As String = str
-        Dim parentFolder As String
         Dim pos As Integer = InStrRev(sPath, "\")
         ' InStrRev is 1-based, so this keeps everything before the last backslash; for example
         ' "C:\a\b.txt" gives "C:\a". With no backslash, pos is 0, Mid gets length -1 and throws.
-        parentFolder = Mid(sPath, 1, pos - 1)
-        Return parentFolder
+        Return Mid(sPath, 1, pos - 1)
     End Function
 
     ''' <summary>
@@ -213,16 +209,14 @@ Public Module Util
         ' Returns the text after the first colon, so values may contain further colons. For
         ' example "KEY:host:8080" gives "host:8080". With no colon, InStr gives 0 and the whole
         ' line is returned.
-        Dim sValue As String = Mid(str, InStr(str, ":") + 1, Len(str))
-        Return sValue
+        Return Mid(str, InStr(str, ":") + 1, Len(str))
     End Function
 
     Public Function getICSDate(ByVal str As String) As String
         ' The first eight characters must be yyyyMMdd; anything after them is ignored.
         ' CStr(CDate(...)) returns the date in the current culture's format, and unparsable input
         ' makes CDate throw.
-        Dim sDate As String = CStr(CDate(Mid(str, 1, 4) & "-" & Mid(str, 5, 2) & "-" & Mid(str, 7, 2)))
-        Return sDate
+        Return CStr(CDate(Mid(str, 1, 4) & "-" & Mid(str, 5, 2) & "-" & Mid(str, 7, 2)))
     End Function
 
     Public Function ReadRegEntry(ByVal val As String) As String
@@ -679,10 +673,7 @@ Finish:
     End Function
     Public Function regenerateAuthToken() As String
 
-        Dim GenAuthSts As String
-        GenAuthSts = SendReq.generateAuthToken(EvdezaUserName, Zpassword, "true")
-
-        Return GenAuthSts
+        Return SendReq.generateAuthToken(EvdezaUserName, Zpassword, "true")
     End Function
 
     Public Function getSysTime() As String

@@ -24,8 +24,7 @@ Public Class WMSInteg
     Public mtype As String
 
     Public Function a()
-        Dim c As Object = ""
-        Return c
+        Return ""
     End Function
 
     Public Function registerWMS() As String

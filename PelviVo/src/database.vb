@@ -168,8 +168,7 @@ ErrCatch:
     Public Function isTableExist(ByVal tableName As String) As JsonArray
         ' The name is escaped by doubling single quotes. The result holds one row per table of
         ' that name, so its Count is 0 or 1.
-        Dim val As Object = readdata(StPath + "\data\" + EvdezaUserId + "\data.zip", "SELECT * FROM sqlite_master WHERE type='table' AND name='" + Replace(tableName, "'", "''") + "';")
-        Return val
+        Return readdata(StPath + "\data\" + EvdezaUserId + "\data.zip", "SELECT * FROM sqlite_master WHERE type='table' AND name='" + Replace(tableName, "'", "''") + "';")
     End Function
 
     Public Function tableCount(ByVal dbpath As String) As Integer
@@ -535,8 +534,7 @@ Cont:
 
     Public Function isTableExistInPRFDB(ByVal tname As String)
         ' Same check as isTableExist, run against the profile database PrfDetails.zip.
-        Dim val As Object = readdata(StPath + "\data\PrfDetails.zip", "SELECT * FROM sqlite_master WHERE type='table' AND name='" + Replace(tname, "'", "''") + "';")
-        Return val
+        Return readdata(StPath + "\data\PrfDetails.zip", "SELECT * FROM sqlite_master WHERE type='table' AND name='" + Replace(tname, "'", "''") + "';")
     End Function
 
     Public Function AlterTableinUDB(Optional ByVal dbId As String = "")
