@@ -1,4 +1,4 @@
-' The tray program's jobs through its own forms and handlers (issues 10 and 12), and the rules they rest on.
+' The tray program's jobs through its own forms and handlers, and the rules they rest on.
 Public Class TrayTests
     Implements IDisposable
     Shared ReadOnly OlStore As String = Path.Combine(Path.GetTempPath(), "traytests-outlook.json")
@@ -384,7 +384,7 @@ Public Class TrayTests
         Assert.Contains(Messages, Function(m) m.Contains("not registered"))
     End Sub
 
-    ' The database helpers (issues 24 and 29): an older database is brought up to date, once or again; each call runs its
+    ' The database helpers: an older database is brought up to date, once or again; each call runs its
     ' statement once and lets go of the file; a profile is kept to one user.
     Shared Function UserDb(uid As String, ParamArray sql As String()) As String
         Dim db As String = Path.Combine(Application.StartupPath, "data", uid, "data.zip")
@@ -482,7 +482,7 @@ Public Class TrayTests
         End Try
     End Sub
 
-    ' Quick adds (issues 24, 29): the event's title reaches the service whole; a refused task or note is no success.
+    ' Quick adds: the event's title reaches the service whole; a refused task or note is no success.
     <Fact>
     Public Sub QuickAddsSendTitleWholeAndReportRefusals()
         Start()
@@ -498,7 +498,7 @@ Public Class TrayTests
         Answering("/api/note/addNotes", Function(r) "{""error"":""not added""}", Sub() Assert.False(PelviVo.SendReq.addNotesApi("Buy milk")))
     End Sub
 
-    ' Issue 24: a dead session or an empty reply is no folder lookup; issue 29: an empty logout reply still signs out.
+    ' A dead session or an empty reply is no folder lookup; an empty logout reply still signs out.
     <Fact>
     Public Sub FolderLookupRefusesDeadSessionAndEmptyReplyAndLogoutTakesEmptyReply()
         Start()
@@ -510,7 +510,7 @@ Public Class TrayTests
         Assert.Equal("", PelviVo.Util.evdezaAuthToken)
     End Sub
 
-    ' Issue 29: an error reply reads as "" like a failed connection, and the mail check says no to it instead of throwing.
+    ' An error reply reads as "" like a failed connection, and the mail check says no to it instead of throwing.
     <Fact>
     Public Sub ErrorRepliesReadEmptyAndMailCheckSaysNo()
         Start()
@@ -518,7 +518,7 @@ Public Class TrayTests
         Assert.False(PelviVo.Util.properMailcheck())  ' the mail host (z + MAL_URL) is out of reach here
     End Sub
 
-    ' Issues 24, 29: notifications stop after one dialog when the service keeps refusing the token, and shutdown returns and stops them.
+    ' Notifications stop after one dialog when the service keeps refusing the token, and shutdown returns and stops them.
     <Fact>
     Public Sub WmsStopsOnRefusedTokenAndAtShutdown()
         Start()
