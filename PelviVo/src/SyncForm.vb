@@ -373,8 +373,8 @@ Public Class SyncForm
     End Sub
     Private Sub SyncAllbtn_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles SyncAllbtn.MouseLeave
         If SyncAllbtn.Enabled = True Then
-            Dim syncAllbtnHover = Image.FromFile(Util.img_loc & "btn-sync.png")
-            SyncAllbtn.Image = syncAllbtnHover
+            Dim syncAllbtnImage = Image.FromFile(Util.img_loc & "btn-sync.png")
+            SyncAllbtn.Image = syncAllbtnImage
         End If
     End Sub
 
