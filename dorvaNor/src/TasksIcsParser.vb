@@ -480,7 +480,7 @@ ErrHndl:
                 ooltask.Save()
             ElseIf InStr(tmp, "BYDAY") >= 1 Then
                 'ByDay =  (MO,TU,WE,TH,FR,SA,SU)
-                If objrecurr.RecurrenceType <> 0 Then
+                If objrecurr.RecurrenceType <> OlRecurrenceType.olRecursDaily Then
                     gettaskByDay(Mid(tmp, InStr(tmp, "=") + 1, Len(tmp)), ooltask)
                     ooltask.Save()
 
@@ -557,19 +557,19 @@ ErrHndl:
                     ' FR=32, SA=64. For example "MO,WE,FR" gives 2+8+32=42. WD is Monday to Friday
                     ' (62), WEND is Saturday and Sunday (65), and D is all seven days (127).
                     If separate1(0) = "SU" Then
-                        byDayToken = byDayToken + 1
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olSunday
                     ElseIf separate1(0) = "MO" Then
-                        byDayToken = byDayToken + 2
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olMonday
                     ElseIf separate1(0) = "TU" Then
-                        byDayToken = byDayToken + 4
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olTuesday
                     ElseIf separate1(0) = "WE" Then
-                        byDayToken = byDayToken + 8
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olWednesday
                     ElseIf separate1(0) = "TH" Then
-                        byDayToken = byDayToken + 16
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olThursday
                     ElseIf separate1(0) = "FR" Then
-                        byDayToken = byDayToken + 32
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olFriday
                     ElseIf separate1(0) = "SA" Then
-                        byDayToken = byDayToken + 64
+                        byDayToken = byDayToken + Outlook.OlDaysOfWeek.olSaturday
                     ElseIf separate1(0) = "WD" Then
                         byDayToken = byDayToken + 62
                     ElseIf separate1(0) = "WEND" Then

@@ -662,19 +662,19 @@ ErrHandler:
             For j = 0 To UBound(byDayArray)
                 LogTheMessage("Format " + CStr(byDayArray(j)))
                 If CStr(byDayArray(j)) = "SU" Then
-                    daysTemp = daysTemp + 1
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olSunday
                 ElseIf CStr(byDayArray(j)) = "MO" Then
-                    daysTemp = daysTemp + 2
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olMonday
                 ElseIf CStr(byDayArray(j)) = "TU" Then
-                    daysTemp = daysTemp + 4
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olTuesday
                 ElseIf CStr(byDayArray(j)) = "WE" Then
-                    daysTemp = daysTemp + 8
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olWednesday
                 ElseIf CStr(byDayArray(j)) = "TH" Then
-                    daysTemp = daysTemp + 16
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olThursday
                 ElseIf CStr(byDayArray(j)) = "FR" Then
-                    daysTemp = daysTemp + 32
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olFriday
                 ElseIf CStr(byDayArray(j)) = "SA" Then
-                    daysTemp = daysTemp + 64
+                    daysTemp = daysTemp + Outlook.OlDaysOfWeek.olSaturday
                 End If
                 LogTheMessage("vvv" + CStr(daysTemp))
                 ' The mask is rewritten on every pass; after the last token it holds the full sum.

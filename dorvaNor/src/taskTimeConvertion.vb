@@ -243,7 +243,7 @@ ErrorHandler:
                 If IsOutlookFolderExist = "false" Then
                     If IsZhFolderExist <> "false" Then
                         a = MsgBox(" '" & checkresults(1) & "'  Folder has been deleted in outlook.Do you want to delete it in evdeza too?", MsgBoxStyle.YesNo)
-                        If a <> 7 Then
+                        If a <> MsgBoxResult.No Then
                             Dim fold As Microsoft.Office.Interop.Outlook.MAPIFolder = golApp.Application.GetNamespace("MAPI").GetFolderFromID(checkresults(0))
                             Call gettasksfromdeletedFlr(checkresults(0))
                             arresult = Split(FindCal(fold.Folders), ",")
