@@ -380,12 +380,12 @@ taskParser:
                 End If
                 ' Outlook uses 1/1/4501 for "no date", and such a date is written as an empty
                 ' value.
-                If (CDate(GOLitm.StartDate) <> "1/1/4501") Then
+                If (GOLitm.StartDate <> "1/1/4501") Then
                     strTmp = strTmp & vbCrLf & "DTSTART:" & GOLitm.StartDate
                 Else
                     strTmp = strTmp & vbCrLf & "DTSTART:" & ""
                 End If
-                If (CDate(GOLitm.DueDate)) <> "1/1/4501" Then
+                If GOLitm.DueDate <> "1/1/4501" Then
 
                     strTmp = strTmp & vbCrLf & "DUE:" & GOLitm.DueDate
 
@@ -476,7 +476,7 @@ ErrHndl:
             ElseIf InStr(tmp, "UNTIL") >= 1 Then
                 ooltask.GetRecurrencePattern.NoEndDate = False
                 ' Setting PatternEndDate gives the pattern a fixed end date.
-                ooltask.GetRecurrencePattern.PatternEndDate = Convert.ToDateTime(getICSDate(Mid(tmp, InStr(tmp, "=") + 1, Len(tmp)), False))
+                ooltask.GetRecurrencePattern.PatternEndDate = getICSDate(Mid(tmp, InStr(tmp, "=") + 1, Len(tmp)), False)
                 ooltask.Save()
             ElseIf InStr(tmp, "BYDAY") >= 1 Then
                 'ByDay =  (MO,TU,WE,TH,FR,SA,SU)
@@ -704,10 +704,10 @@ ErrHndl:
 
 
                     ElseIf InStr(ztaskstr, "DTSTART") = 1 Then
-                        currOlTaskitm.StartDate = Convert.ToDateTime(getICSDate(getICSValue(ztaskstr)))
+                        currOlTaskitm.StartDate = getICSDate(getICSValue(ztaskstr))
 
                     ElseIf InStr(ztaskstr, "DUE") = 1 Then
-                        currOlTaskitm.DueDate = Convert.ToDateTime(getICSDate(getICSValue(ztaskstr)))
+                        currOlTaskitm.DueDate = getICSDate(getICSValue(ztaskstr))
                     ElseIf InStr(ztaskstr, "RRULE") = 1 Then
 
                         ziv = gettaskRRuleValue(ztaskstr, currOlTaskitm)

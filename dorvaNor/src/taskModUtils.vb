@@ -583,7 +583,7 @@ ErrHandler:
                     oolAppt.GetRecurrencePattern.Occurrences = CInt(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
                     oolAppt.Save()
                 ElseIf InStr(recurVals, "UNTIL") >= 1 Then
-                    LogTheMessage("UNTIL " & Convert.ToDateTime(TasksIcsParser.getICSDate(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)), False)))
+                    LogTheMessage("UNTIL " & TasksIcsParser.getICSDate(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)), False))
                     oolAppt.GetRecurrencePattern().NoEndDate = False
                     oolAppt.GetRecurrencePattern().PatternStartDate = CDate(dtstart)
                     oolAppt.GetRecurrencePattern().PatternEndDate = TasksIcsParser.getICSDate(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)), False)
@@ -607,7 +607,7 @@ ErrHandler:
                     oolAppt.Save()
                 ElseIf InStr(recurVals, "BYSETPOS") >= 1 Then
                     LogTheMessage("BYSETPOS " + Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
-                    recurValItem = CStr(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
+                    recurValItem = Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals))
                     recurType.Instance = CShort(recurValItem)
                     oolAppt.Save()
                 ElseIf InStr(recurVals, "BYMONTHDAY") >= 1 Then
@@ -660,20 +660,20 @@ ErrHandler:
             LogTheMessage("byday " + CStr(byDayArray.Length))
             Dim j As Integer
             For j = 0 To UBound(byDayArray)
-                LogTheMessage("Format " + CStr(byDayArray(j)))
-                If CStr(byDayArray(j)) = "SU" Then
+                LogTheMessage("Format " + byDayArray(j))
+                If byDayArray(j) = "SU" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olSunday
-                ElseIf CStr(byDayArray(j)) = "MO" Then
+                ElseIf byDayArray(j) = "MO" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olMonday
-                ElseIf CStr(byDayArray(j)) = "TU" Then
+                ElseIf byDayArray(j) = "TU" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olTuesday
-                ElseIf CStr(byDayArray(j)) = "WE" Then
+                ElseIf byDayArray(j) = "WE" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olWednesday
-                ElseIf CStr(byDayArray(j)) = "TH" Then
+                ElseIf byDayArray(j) = "TH" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olThursday
-                ElseIf CStr(byDayArray(j)) = "FR" Then
+                ElseIf byDayArray(j) = "FR" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olFriday
-                ElseIf CStr(byDayArray(j)) = "SA" Then
+                ElseIf byDayArray(j) = "SA" Then
                     daysTemp = daysTemp + Outlook.OlDaysOfWeek.olSaturday
                 End If
                 LogTheMessage("vvv" + CStr(daysTemp))

@@ -148,7 +148,7 @@ Public Class taskTimeConvertion
         Dim a As Integer
         Dim checkresults As JsonArray
         Dim results As JsonArray = CType(ReadData(tasksqldbpath, "select CC14,AA14,BB14 from TABLE14", True), JsonArray)
-        Dim tcows As Long = ((CType(results, System.Collections.ICollection).Count))
+        Dim tcows As Long = results.Count
         If tcows > 0 Then
             For a = 0 To tcows - 1
                 checkresults = results.Item(a)
@@ -231,7 +231,7 @@ ErrorHandler:
         Dim a, b, c As Integer
         Dim delcount As Integer
         Dim results As JsonArray = CType(ReadData(tasksqldbpath, "select BB14,AA14,CC14 from TABLE14", True), JsonArray)
-        Dim tcows As Long = ((CType(results, System.Collections.ICollection).Count))
+        Dim tcows As Long = results.Count
         Dim checkresults As JsonArray
         Dim arresult() As String, arrchlength As Integer, folds() As String
         If tcows > 0 Then
@@ -358,12 +358,12 @@ ErrorHandler:
         Dim OlFolderPath As String = bGetRegUserPath & "\data.zip"
 
         Dim searchOutlookrec As JsonArray = CType(ReadData(OlFolderPath, "select * from TABLE14 where BB14 =='" & Replace(Trim(catId), vbNewLine, "") & "'", True), JsonArray)
-        checkOLtaskexistindb = CType(searchOutlookrec, System.Collections.ICollection).Count()
+        checkOLtaskexistindb = searchOutlookrec.Count()
     End Function
     Public Function checkZHtaskexistindb(ByVal zohocatid As String, ByVal catname As String) As Long
         Dim OlFolderPath As String = bGetRegUserPath & "\data.zip"
         Dim searchZohorec As JsonArray = CType(ReadData(OlFolderPath, "select * from TABLE14 where CC14 =='" & escape(Trim(zohocatid)) & "'", True), JsonArray)
-        checkZHtaskexistindb = CType(searchZohorec, System.Collections.ICollection).Count()
+        checkZHtaskexistindb = searchZohorec.Count()
     End Function
     Public Sub addtaskfolder()
         On Error GoTo ErrorHandler
@@ -376,7 +376,7 @@ ErrorHandler:
         Dim lastcatid As Integer, corscatid As String, i As Integer, outlookrecids As String, fldresultzid As String
         For i = 0 To UBound(Outlooktask_folders) - 1
             zresult = CType(ReadData(tasksqldbpath, "select CC14 from TABLE14 where BB14=='" & Outlooktask_folders(i).id & "'", True), JsonArray)
-            If (CType(zresult, System.Collections.ICollection).Count > 0) Then
+            If (zresult.Count > 0) Then
                 checkresults = zresult.Item(0)
 
                 lastcatid = getEvdezaTaskName(CType(checkresults(0), String)) 'Get the evdeza catid from array
@@ -388,7 +388,7 @@ ErrorHandler:
                     If outlookrecids <> "" Then
                         If Outlooktask_folders(i).name <> outlookrecids Then
                             Dim FoundUpdateZohocat As JsonArray = CType(ReadData(tasksqldbpath, "select * from TABLE15 where AA15 =='" & escape(outlookrecids) & "'", True), JsonArray)
-                            If CType(FoundUpdateZohocat, System.Collections.ICollection).Count = 0 Then
+                            If FoundUpdateZohocat.Count = 0 Then
                                 golApp.Application.GetNamespace("MAPI").GetFolderFromID(Outlooktask_folders(i).id).Name = Zohotask_folders(lastcatid).name
                                 Dim uptabZohocatname As JsonArray = CType(ReadData(tasksqldbpath, "update TABLE14 set AA14='" & escape(outlookrecids) & "' where BB14=='" & Outlooktask_folders(i).id & "'", True), JsonArray)
                             Else
@@ -476,7 +476,7 @@ ErrorHandler:
             For j = 0 To UBound(fldresults) - 1
                 If fldresults(1) <> "default" Then '"#default#default#false"
                     Dim searchZohorec As JsonArray = CType(ReadData(tasksqldbpath, "select * from TABLE15 where BB15 =='" & escape(fldresults(0)) & "'", True), JsonArray)
-                    If CType(searchZohorec, System.Collections.ICollection).Count = 0 Then
+                    If searchZohorec.Count = 0 Then
                         Dim insertzohoFold As JsonArray = CType(ReadData(tasksqldbpath, "insert into TABLE15 values('" & escape(fldresults(1)) & "','" & escape(fldresults(0)) & "')", True), JsonArray)
                     Else
                         Dim InserzohoFold As JsonArray = CType(ReadData(tasksqldbpath, "update TABLE15 set AA15 = '" & escape(fldresults(1)) & "' where BB15 ='" & escape(fldresults(0)) & "'", True), JsonArray)
