@@ -351,9 +351,7 @@ EndHere:
                             Else
                                 newTmpOlArray = newTmpOlArray & vbNewLine + "DUE:"
                             End If
-                            Dim recurring_tasksv As Boolean = False
-                            recurring_tasksv = oOlefaultAppt.IsRecurring
-                            If recurring_tasksv = True Then
+                            If oOlefaultAppt.IsRecurring = True Then
                                 newTmpOlArray = newTmpOlArray & vbNewLine & task.gen_recur_taskOlItem(oOlefaultAppt, recuming)
                                 If (recuming = True) Then
                                     newTmpOlArray = newTmpOlArray & vbNewLine + "EXDATE:" & task.getRecurrDeleteTask(oOlefaultAppt)
@@ -423,9 +421,7 @@ EndHere:
                                     End If
 
 
-                                    Dim recurring_tasks As Boolean
-                                    recurring_tasks = olApt.IsRecurring
-                                    If recurring_tasks = True Then
+                                    If olApt.IsRecurring = True Then
                                         newTmpOlArray = newTmpOlArray & vbNewLine & task.gen_recur_taskOlItem(olApt, recuming)
                                         If (recuming = True) Then
                                             newTmpOlArray = newTmpOlArray & vbNewLine + "EXDATE:" & task.getRecurrDeleteTask(olApt)

@@ -170,9 +170,7 @@ ErrHandler:
     ''' O''Neil.
     ''' </summary>
     Public Function escape(ByVal str As String) As String
-        Dim strvar As String
-        strvar = Replace(str, "'", "''")
-        Return strvar
+        Return Replace(str, "'", "''")
     End Function
 
     ''' <summary>
@@ -180,9 +178,7 @@ ErrHandler:
     ''' comes back.
     ''' </summary>
     Public Function getICSValue(ByVal str As String) As String
-        Dim sValue As String
-        sValue = Mid(str, InStr(str, ":") + 1, Len(str))
-        Return sValue
+        Return Mid(str, InStr(str, ":") + 1, Len(str))
     End Function
 
     ''' <summary>
@@ -281,8 +277,7 @@ ErrHandler:
             requestHTTP.Method = "POST"
             requestHTTP.Headers = whHeader
             requestHTTP.KeepAlive = False
-            Dim xml As String = olxml
-            Dim byteData As Byte() = System.Text.UTF8Encoding.UTF8.GetBytes(xml)
+            Dim byteData As Byte() = System.Text.UTF8Encoding.UTF8.GetBytes(olxml)
             Dim stream As Stream = requestHTTP.GetRequestStream()
             stream.Write(byteData, 0, byteData.Length)
             stream.Close()

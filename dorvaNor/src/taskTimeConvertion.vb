@@ -173,9 +173,7 @@ Public Class taskTimeConvertion
     Public Function isZhtaskfolderExist(ByVal catId As String) As String
         On Error GoTo ErrorHandler
         LogTheMessage("Is zohotaskfolderexist is called")
-        Dim catResult As String
-        catResult = Replace(urlAccess(BIZ_SERVERURL & "/tasks/SyncOutlookTasks?", "action=isCategoryIdExist&catId=" & catId & "&ticket=" & gEvdezaTicketId & "", True), vbNewLine, "")
-        isZhtaskfolderExist = catResult
+        isZhtaskfolderExist = Replace(urlAccess(BIZ_SERVERURL & "/tasks/SyncOutlookTasks?", "action=isCategoryIdExist&catId=" & catId & "&ticket=" & gEvdezaTicketId & "", True), vbNewLine, "")
         Exit Function
 ErrorHandler:
         LogTheMessage("Error in Isfolderexist :" & Err.Description)
@@ -464,8 +462,7 @@ ErrorHandler:
     End Function
     Public Function addtaskfoldertozoho(ByVal catname As String, ByVal zohocatid As String) As String
         LogTheMessage("add task folder to evdeza ")
-        Dim zCatNewId As String = Trim(Replace(uploadFileURL(BIZ_SERVERURL & "/tasks/SyncOutlookTasks?", "action=addEditTaskCategory&catNewName=" & Uri.EscapeDataString(catname) & "&catId=" & zohocatid & "&ticket=" & gEvdezaTicketId & "", True), vbNewLine, ""))
-        addtaskfoldertozoho = zCatNewId
+        addtaskfoldertozoho = Trim(Replace(uploadFileURL(BIZ_SERVERURL & "/tasks/SyncOutlookTasks?", "action=addEditTaskCategory&catNewName=" & Uri.EscapeDataString(catname) & "&catId=" & zohocatid & "&ticket=" & gEvdezaTicketId & "", True), vbNewLine, ""))
     End Function
     Public Sub getaddedzohotaskFolder()
         Dim j, i As Integer, arresult() As String, fldresults() As String
