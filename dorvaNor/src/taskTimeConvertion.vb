@@ -144,18 +144,18 @@ Public Class taskTimeConvertion
         'Select the folder
         LogTheMessage("Getting Deleted Task folders from evdeza")
         Dim tasksqldbpath As String = bGetRegUserPath & "\data.zip"
-        Dim IsZhFolderExist, nooutlookTaskFolder As String
+        Dim IsZhFolderExist, IsOutlookFolderExist As String
         Dim a As Integer
         Dim checkresults As JsonArray
         Dim results As JsonArray = CType(ReadData(tasksqldbpath, "select CC14,AA14,BB14 from TABLE14", True), JsonArray)
-        Dim tcows As Long = results.Count
-        If tcows > 0 Then
-            For a = 0 To tcows - 1
+        Dim rowCount As Long = results.Count
+        If rowCount > 0 Then
+            For a = 0 To rowCount - 1
                 checkresults = results.Item(a)
                 IsZhFolderExist = isZhtaskfolderExist(checkresults(0))
-                nooutlookTaskFolder = Me.IsoutlooktaskFolderexist(checkresults(2))
+                IsOutlookFolderExist = Me.IsoutlooktaskFolderexist(checkresults(2))
                 If Trim(IsZhFolderExist) = "false" Then
-                    If Trim(nooutlookTaskFolder) <> "false" Then
+                    If Trim(IsOutlookFolderExist) <> "false" Then
                         If MsgBox(" '" & checkresults(1) & "'  Folder has been deleted in evdeza.Do you want to delete it in Outlook too?", MsgBoxStyle.YesNo) <> MsgBoxResult.No Then
                             golApp.Application.GetNamespace("MAPI").GetFolderFromID(checkresults(2)).Delete()
                         End If
@@ -229,11 +229,11 @@ ErrorHandler:
         Dim a, b, c As Integer
         Dim delcount As Integer
         Dim results As JsonArray = CType(ReadData(tasksqldbpath, "select BB14,AA14,CC14 from TABLE14", True), JsonArray)
-        Dim tcows As Long = results.Count
+        Dim rowCount As Long = results.Count
         Dim checkresults As JsonArray
         Dim arresult() As String, arrchlength As Integer, folds() As String
-        If tcows > 0 Then
-            For b = 0 To tcows - 1
+        If rowCount > 0 Then
+            For b = 0 To rowCount - 1
                 checkresults = results.Item(b)
                 IsOutlookFolderExist = IsoutlooktaskFolderexist(checkresults(0))
                 IsZhFolderExist = isZhtaskfolderExist(checkresults(2))
@@ -371,24 +371,24 @@ ErrorHandler:
         Dim tasksqldbpath As String = bGetRegUserPath & "\data.zip"
         Dim zresult, checkresults As JsonArray
         'code for outlook to Evdeza Tasks folder Sync 
-        Dim lastcatid As Integer, corscatid As String, i As Integer, outlookrecids As String, fldresultzid As String
+        Dim evdezaFolderIndex As Integer, corscatid As String, i As Integer, evdezaFolderName As String, fldresultzid As String
         For i = 0 To UBound(Outlooktask_folders) - 1
             zresult = CType(ReadData(tasksqldbpath, "select CC14 from TABLE14 where BB14=='" & Outlooktask_folders(i).id & "'", True), JsonArray)
             If (zresult.Count > 0) Then
                 checkresults = zresult.Item(0)
 
-                lastcatid = getEvdezaTaskName(CType(checkresults(0), String)) 'Get the evdeza catid from array
-                If lastcatid < 0 Then
+                evdezaFolderIndex = getEvdezaTaskName(CType(checkresults(0), String)) 'Get the evdeza catid from array
+                If evdezaFolderIndex < 0 Then
 
                 Else
-                    outlookrecids = Zohotask_folders(lastcatid).name
-                    corscatid = Zohotask_folders(Replace(lastcatid, vbNewLine, "")).id
-                    If outlookrecids <> "" Then
-                        If Outlooktask_folders(i).name <> outlookrecids Then
-                            Dim FoundUpdateZohocat As JsonArray = CType(ReadData(tasksqldbpath, "select * from TABLE15 where AA15 =='" & escape(outlookrecids) & "'", True), JsonArray)
+                    evdezaFolderName = Zohotask_folders(evdezaFolderIndex).name
+                    corscatid = Zohotask_folders(Replace(evdezaFolderIndex, vbNewLine, "")).id
+                    If evdezaFolderName <> "" Then
+                        If Outlooktask_folders(i).name <> evdezaFolderName Then
+                            Dim FoundUpdateZohocat As JsonArray = CType(ReadData(tasksqldbpath, "select * from TABLE15 where AA15 =='" & escape(evdezaFolderName) & "'", True), JsonArray)
                             If FoundUpdateZohocat.Count = 0 Then
-                                golApp.Application.GetNamespace("MAPI").GetFolderFromID(Outlooktask_folders(i).id).Name = Zohotask_folders(lastcatid).name
-                                Dim uptabZohocatname As JsonArray = CType(ReadData(tasksqldbpath, "update TABLE14 set AA14='" & escape(outlookrecids) & "' where BB14=='" & Outlooktask_folders(i).id & "'", True), JsonArray)
+                                golApp.Application.GetNamespace("MAPI").GetFolderFromID(Outlooktask_folders(i).id).Name = Zohotask_folders(evdezaFolderIndex).name
+                                Dim uptabZohocatname As JsonArray = CType(ReadData(tasksqldbpath, "update TABLE14 set AA14='" & escape(evdezaFolderName) & "' where BB14=='" & Outlooktask_folders(i).id & "'", True), JsonArray)
                             Else
                                 fldresultzid = addtaskfoldertozoho(Outlooktask_folders(i).name, corscatid) 'Add the folder to evdeza
                                 'Update the name in evdeza to outlook folder name in Table14 where zohocatname
@@ -420,7 +420,7 @@ ErrorHandler:
     End Sub
     Public Function addFoldersToOutlook()
         LogTheMessage("add task folders to outlook")
-        Dim cc, catname, tasksqldbpath As String
+        Dim newFolderId, catId, tasksqldbpath As String
         Dim j As Integer, jStart As Integer
         Dim globalFolder As Outlook.MAPIFolder, k As Integer
         tasksqldbpath = bGetRegUserPath & "\data.zip"
@@ -433,15 +433,15 @@ AddFolders:
 
             Else
                 LogTheMessage("addtooutlooktask_Folders(j).name ---" & addtooutlooktask_Folders(j).name)
-                cc = globalFolder.Folders.Add(addtooutlooktask_Folders(j).name).EntryID
-                catname = addtooutlooktask_Folders(j).id
-                LogTheMessage(cc & "----------" & catname & "---count is -----" & UBound(getdeletedOltask_folders) - 1)
+                newFolderId = globalFolder.Folders.Add(addtooutlooktask_Folders(j).name).EntryID
+                catId = addtooutlooktask_Folders(j).id
+                LogTheMessage(newFolderId & "----------" & catId & "---count is -----" & UBound(getdeletedOltask_folders) - 1)
                 For k = 0 To UBound(getdeletedOltask_folders) - 1
-                    If getdeletedOltask_folders(k).id = catname Then
-                        Dim insertdeletedinsqldb As JsonArray = CType(ReadData(tasksqldbpath, "insert into TABLE19 values('" & escape(getdeletedOltask_folders(k).id) & "','" & cc & "','" & escape(addtooutlooktask_Folders(j).name) & "')", True), JsonArray)
+                    If getdeletedOltask_folders(k).id = catId Then
+                        Dim insertdeletedinsqldb As JsonArray = CType(ReadData(tasksqldbpath, "insert into TABLE19 values('" & escape(getdeletedOltask_folders(k).id) & "','" & newFolderId & "','" & escape(addtooutlooktask_Folders(j).name) & "')", True), JsonArray)
                     End If
                 Next k
-                Dim insertinsqldb As JsonArray = CType(ReadData(tasksqldbpath, "insert into TABLE14 values('" & escape(addtooutlooktask_Folders(j).name) & "','" & cc & "','" & escape(addtooutlooktask_Folders(j).id) & "','FALSE','')", True), JsonArray)
+                Dim insertinsqldb As JsonArray = CType(ReadData(tasksqldbpath, "insert into TABLE14 values('" & escape(addtooutlooktask_Folders(j).name) & "','" & newFolderId & "','" & escape(addtooutlooktask_Folders(j).id) & "','FALSE','')", True), JsonArray)
             End If
         Next j
         Exit Function
@@ -483,16 +483,16 @@ ErrorHandler:
         Next i
     End Sub
     Public Sub gettasksfromdeletedFlr(ByVal olFldId As String)
-        Dim unRegevent As Microsoft.Office.Interop.Outlook.TaskItem
+        Dim olTask As Microsoft.Office.Interop.Outlook.TaskItem
         Dim grItems As Microsoft.Office.Interop.Outlook.Items
         Dim zohotaskId As String
         Dim tasksqldbpath As String = bGetRegUserPath & "\data.zip"
         grItems = golApp.Application.GetNamespace("MAPI").GetFolderFromID(olFldId).Items
-        For Each unRegevent In grItems
-            zohotaskId = getZohotaskIdfromdb(unRegevent.EntryID)
+        For Each olTask In grItems
+            zohotaskId = getZohotaskIdfromdb(olTask.EntryID)
             Call Callzohotaskdelete(zohotaskId, gEvdezaTicketId)
             LogTheMessage("zId--------" & zohotaskId)
-            Dim delfoldersinsqldb As JsonArray = CType(ReadData(tasksqldbpath, " delete from TABLE17  where AA17== '" & unRegevent.EntryID & "' ", True), JsonArray)
+            Dim delfoldersinsqldb As JsonArray = CType(ReadData(tasksqldbpath, " delete from TABLE17  where AA17== '" & olTask.EntryID & "' ", True), JsonArray)
         Next
     End Sub
 
