@@ -56,39 +56,39 @@ Module Tasks
         Dim bOk As Boolean = True
         Dim qrystr As String
         Dim jSONArray As JsonArray
-        Dim otaskArray As String
+        Dim olEntryId As String
         LogTheMessage("getting deleted task from outlook")
         Dim dbName As String = bGetRegUserPath & "\data.zip"
         qrystr = "select AA17 from TABLE17"
         jSONArray = ReadData(dbName, qrystr, bOk)
         Dim nRowCnt As Integer = jSONArray.Count
-        Dim OnoteItem As Microsoft.Office.Interop.Outlook.TaskItem
+        Dim olTask As Microsoft.Office.Interop.Outlook.TaskItem
         Try
             If nRowCnt > 0 Then
                 Dim oFolder As Outlook.Folder
                 For i = 0 To nRowCnt - 1
                     Dim jsonOneRow As JsonArray = jSONArray(i)
-                    otaskArray = jsonOneRow(0)
+                    olEntryId = jsonOneRow(0)
                     ' An ID that Outlook no longer resolves can raise here, which ends the loop
                     ' through the Catch.
-                    OnoteItem = golApp.Application.GetNamespace("MAPI").GetItemFromID(otaskArray)
-                    If OnoteItem IsNot Nothing Then
-                        oFolder = OnoteItem.Parent
+                    olTask = golApp.Application.GetNamespace("MAPI").GetItemFromID(olEntryId)
+                    If olTask IsNot Nothing Then
+                        oFolder = olTask.Parent
                         If oFolder.Name = "Deleted Items" Or oFolder.Name = "Trash" Then
-                            Dim outlookId As String
-                            outlookId = chkforfirsttaskSync(otaskArray)
-                            If outlookId <> "0" Then
-                                Callzohotaskdelete(outlookId, gEvdezaTicketId)
+                            Dim evdezaId As String
+                            evdezaId = chkforfirsttaskSync(olEntryId)
+                            If evdezaId <> "0" Then
+                                Callzohotaskdelete(evdezaId, gEvdezaTicketId)
                             End If
                         End If
                     Else
-                        Dim outlookId As String
-                        outlookId = chkforfirsttaskSync(otaskArray)
-                        If outlookId <> "0" Then
-                            Callzohotaskdelete(outlookId, gEvdezaTicketId)
+                        Dim evdezaId As String
+                        evdezaId = chkforfirsttaskSync(olEntryId)
+                        If evdezaId <> "0" Then
+                            Callzohotaskdelete(evdezaId, gEvdezaTicketId)
                         End If
                     End If
-                    OnoteItem = Nothing
+                    olTask = Nothing
                 Next
             End If
 
@@ -134,7 +134,7 @@ Module Tasks
     Public Function chkforfirsttaskSync(OlId As String) As String
         Dim bOk As Boolean = True
         Dim qrystr As String
-        Dim outlookId As String
+        Dim evdezaId As String
         Dim dbName As String = bGetRegUserPath & "\data.zip"
         Dim jSONArray As JsonArray
         Dim rowCnt As Long
@@ -145,9 +145,9 @@ Module Tasks
             If rowCnt > 0 Then
 
                 Dim jsonOneRow As JsonArray = jSONArray(0)
-                outlookId = "" & jsonOneRow(0)
+                evdezaId = "" & jsonOneRow(0)
             Else
-                outlookId = "0"
+                evdezaId = "0"
             End If
 
         Else
@@ -155,12 +155,12 @@ Module Tasks
             jSONArray = ReadData(dbName, qrystr)
             rowCnt = jSONArray(0)(0)
             If rowCnt > 0 Then
-                outlookId = CStr(rowCnt)
+                evdezaId = CStr(rowCnt)
             Else
-                outlookId = "0"
+                evdezaId = "0"
             End If
         End If
-        chkforfirsttaskSync = outlookId
+        chkforfirsttaskSync = evdezaId
     End Function
     ''' <summary>
     ''' Asks the service for task IDs deleted since the stored service time (CC5) and removes the
@@ -265,23 +265,23 @@ EndHere:
     Public Function listtasksbyfolder() As String
         LogTheMessage("Write all outlook task in file")
         Dim fileWriter As TextWriter
-        Dim tmpolTasksArray As String
-        Dim newTmpOlArray As String
+        Dim evdezaTaskId As String
+        Dim vtaskText As String
         Dim otherFolderFileArray As String()
         Dim notstartedFolderFileArray As String()
         Dim outFile As Integer = FreeFile()
         Dim allObj As String()
         Dim olApt As Microsoft.Office.Interop.Outlook.TaskItem
-        Dim everyMonthEntriesList As Outlook.Items
+        Dim folderItems As Outlook.Items
         Dim outlookId As String
-        Dim notesId As String
-        Dim recuming As Boolean
+        Dim categoryId As String
+        Dim hasExceptions As Boolean
         Dim totNumTasks As Integer
         Dim qStr As String
         Dim whereStr As String
         Dim olFoldersall As Microsoft.Office.Interop.Outlook.Folders
         Dim recurrCount As Integer
-        Dim defOlder As Outlook.MAPIFolder, oFolder As Outlook.MAPIFolder
+        Dim defFolder As Outlook.MAPIFolder, oFolder As Outlook.MAPIFolder
         ' All changed tasks are written as one VTODO block of VTASK entries, and gettasksICS and
         ' the upload read that block back.
         Using fileStream As FileStream = New FileStream(bGetRegUserPath & "\OutlookTask.ics", FileMode.Create)
@@ -293,8 +293,8 @@ EndHere:
                 Dim oOlefaultAppt As Outlook.TaskItem
                 Dim oChildFolder As Outlook.MAPIFolder
                 Dim oItems As Outlook.Items
-                defOlder = golApp.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
-                oItems = defOlder.Items
+                defFolder = golApp.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+                oItems = defFolder.Items
                 For Each oOlefaultAppt In oItems
                     LogTheMessage("oOldefaultAppt.LastModificationTime : " & CStr(oOlefaultAppt.LastModificationTime) & " TmpOltaskSyncTime " & TmpOltaskSyncTime)
                     ' Each task has its own Try, so one failing task is logged and skipped while
@@ -308,66 +308,66 @@ EndHere:
                                 OltaskSyncTime = oOlefaultAppt.LastModificationTime
                             End If
                             totNumTasks = totNumTasks + 1
-                            tmpolTasksArray = getZohotaskIdfromdb(oOlefaultAppt.EntryID)
+                            evdezaTaskId = getZohotaskIdfromdb(oOlefaultAppt.EntryID)
                             ' A task that already has a service mapping and has changed again is
                             ' logged in TABLE18 with its Outlook modification time. cleanUp clears
                             ' that table.
-                            If tmpolTasksArray <> "0" Then
-                                taskConflictEntry(oOlefaultAppt.EntryID, tmpolTasksArray, CStr(oOlefaultAppt.LastModificationTime))
+                            If evdezaTaskId <> "0" Then
+                                taskConflictEntry(oOlefaultAppt.EntryID, evdezaTaskId, CStr(oOlefaultAppt.LastModificationTime))
                             End If
-                            notesId = getzohotaskfIdfromdb(defOlder.EntryID)
-                            newTmpOlArray = "BEGIN:VTASK"
+                            categoryId = getzohotaskfIdfromdb(defFolder.EntryID)
+                            vtaskText = "BEGIN:VTASK"
                             ' TASKID is "0" for a task with no mapping in TABLE17, which marks it
                             ' as new to the service.
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "TASKID:" & tmpolTasksArray
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "SUMMARY:" & oOlefaultAppt.Subject
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "DESCRIPTION:" & RemoveCR(oOlefaultAppt.Body)
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "PERCENT-COMPLETE:" & oOlefaultAppt.PercentComplete
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "PRIORITY:" & oOlefaultAppt.Importance
+                            vtaskText = vtaskText & vbNewLine + "TASKID:" & evdezaTaskId
+                            vtaskText = vtaskText & vbNewLine + "SUMMARY:" & oOlefaultAppt.Subject
+                            vtaskText = vtaskText & vbNewLine + "DESCRIPTION:" & RemoveCR(oOlefaultAppt.Body)
+                            vtaskText = vtaskText & vbNewLine + "PERCENT-COMPLETE:" & oOlefaultAppt.PercentComplete
+                            vtaskText = vtaskText & vbNewLine + "PRIORITY:" & oOlefaultAppt.Importance
                             LogTheMessage(oOlefaultAppt.ReminderSet)
                             If oOlefaultAppt.ReminderSet = True Then
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "BEGIN:VALARM"
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "ACTION:POP"
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "TRIGGER;VALUE=DATE-TIME:" & getAlarmdate(oOlefaultAppt.ReminderTime)
+                                vtaskText = vtaskText & vbNewLine + "BEGIN:VALARM"
+                                vtaskText = vtaskText & vbNewLine + "ACTION:POP"
+                                vtaskText = vtaskText & vbNewLine + "TRIGGER;VALUE=DATE-TIME:" & getAlarmdate(oOlefaultAppt.ReminderTime)
                                 LogTheMessage("ALARAM:")
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "END:VALARM"
+                                vtaskText = vtaskText & vbNewLine + "END:VALARM"
                             End If
                             If oOlefaultAppt.Status = Microsoft.Office.Interop.Outlook.OlTaskStatus.olTaskNotStarted And 3 Then
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "STATUS:" & 0
+                                vtaskText = vtaskText & vbNewLine + "STATUS:" & 0
                             Else
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "STATUS:" & oOlefaultAppt.Status
+                                vtaskText = vtaskText & vbNewLine + "STATUS:" & oOlefaultAppt.Status
                             End If
 
                             ' A date equal to 1/1/4501 is written as an empty DTSTART or DUE
                             ' field.
                             If oOlefaultAppt.StartDate <> "1/1/4501" Then
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "DTSTART:" & oOlefaultAppt.StartDate
+                                vtaskText = vtaskText & vbNewLine + "DTSTART:" & oOlefaultAppt.StartDate
                             Else
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "DTSTART:"
+                                vtaskText = vtaskText & vbNewLine + "DTSTART:"
                             End If
                             If oOlefaultAppt.DueDate <> "1/1/4501" Then
                                 LogTheMessage("hellooooo-----" & oOlefaultAppt.DueDate)
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "DUE:" & oOlefaultAppt.DueDate
+                                vtaskText = vtaskText & vbNewLine + "DUE:" & oOlefaultAppt.DueDate
                             Else
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "DUE:"
+                                vtaskText = vtaskText & vbNewLine + "DUE:"
                             End If
                             If oOlefaultAppt.IsRecurring = True Then
-                                newTmpOlArray = newTmpOlArray & vbNewLine & task.gen_recur_taskOlItem(oOlefaultAppt, recuming)
-                                If (recuming = True) Then
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "EXDATE:" & task.getRecurrDeleteTask(oOlefaultAppt)
+                                vtaskText = vtaskText & vbNewLine & task.gen_recur_taskOlItem(oOlefaultAppt, hasExceptions)
+                                If (hasExceptions = True) Then
+                                    vtaskText = vtaskText & vbNewLine + "EXDATE:" & task.getRecurrDeleteTask(oOlefaultAppt)
                                 End If
                             End If
                             If oOlefaultAppt.Owner <> "Unknown" Then
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "ORGANIZER:" & oOlefaultAppt.Owner
+                                vtaskText = vtaskText & vbNewLine + "ORGANIZER:" & oOlefaultAppt.Owner
                             Else
-                                newTmpOlArray = newTmpOlArray & vbNewLine + "ORGANIZER:"
+                                vtaskText = vtaskText & vbNewLine + "ORGANIZER:"
                             End If
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "ATTENDEE:" & oOlefaultAppt.ContactNames
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "OUTLOOKID:" & oOlefaultAppt.EntryID
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "CATEGORIES" & ":" & defOlder.Name
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "LAST-MODIFIED:" & oOlefaultAppt.LastModificationTime
-                            newTmpOlArray = newTmpOlArray & vbNewLine + "END:VTASK"
-                            writer.Write(vbNewLine + newTmpOlArray)
+                            vtaskText = vtaskText & vbNewLine + "ATTENDEE:" & oOlefaultAppt.ContactNames
+                            vtaskText = vtaskText & vbNewLine + "OUTLOOKID:" & oOlefaultAppt.EntryID
+                            vtaskText = vtaskText & vbNewLine + "CATEGORIES" & ":" & defFolder.Name
+                            vtaskText = vtaskText & vbNewLine + "LAST-MODIFIED:" & oOlefaultAppt.LastModificationTime
+                            vtaskText = vtaskText & vbNewLine + "END:VTASK"
+                            writer.Write(vbNewLine + vtaskText)
 
                         End If
                     Catch ex As Exception
@@ -388,75 +388,75 @@ EndHere:
                     ' z only takes 0.
                     For z = 0 To UBound(otherFolderArray) - 1
                         oFolder = golApp.Application.GetNamespace("MAPI").GetFolderFromID(otherFolderArray(z))
-                        everyMonthEntriesList = oFolder.Items
-                        For Each olApt In everyMonthEntriesList
+                        folderItems = oFolder.Items
+                        For Each olApt In folderItems
                             Try
                                 If olApt.LastModificationTime > TmpOltaskSyncTime Then
                                     If olApt.LastModificationTime > OltaskSyncTime Then
                                         OltaskSyncTime = olApt.LastModificationTime
                                     End If
                                     totNumTasks = totNumTasks + 1
-                                    tmpolTasksArray = getZohotaskIdfromdb(olApt.EntryID)
-                                    notesId = getzohotaskfIdfromdb(oFolder.EntryID)
-                                    If tmpolTasksArray <> "0" Then
+                                    evdezaTaskId = getZohotaskIdfromdb(olApt.EntryID)
+                                    categoryId = getzohotaskfIdfromdb(oFolder.EntryID)
+                                    If evdezaTaskId <> "0" Then
                                         LogTheMessage("last modification time in outlook " & CStr(olApt.LastModificationTime) & " subject " & olApt.Subject)
-                                        taskConflictEntry(olApt.EntryID, tmpolTasksArray, CStr(olApt.LastModificationTime))
+                                        taskConflictEntry(olApt.EntryID, evdezaTaskId, CStr(olApt.LastModificationTime))
                                     End If
-                                    newTmpOlArray = "BEGIN:VTASK"
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "TASKID:" & tmpolTasksArray
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "SUMMARY:" & olApt.Subject
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "DESCRIPTION:" & RemoveCR(olApt.Body)
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "OUTLOOKID:" & olApt.EntryID
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "LAST-MODIFIED:" & olApt.LastModificationTime
+                                    vtaskText = "BEGIN:VTASK"
+                                    vtaskText = vtaskText & vbNewLine + "TASKID:" & evdezaTaskId
+                                    vtaskText = vtaskText & vbNewLine + "SUMMARY:" & olApt.Subject
+                                    vtaskText = vtaskText & vbNewLine + "DESCRIPTION:" & RemoveCR(olApt.Body)
+                                    vtaskText = vtaskText & vbNewLine + "OUTLOOKID:" & olApt.EntryID
+                                    vtaskText = vtaskText & vbNewLine + "LAST-MODIFIED:" & olApt.LastModificationTime
                                     If olApt.ReminderSet = True Then
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "BEGIN:VALARM"
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "ACTION:DISPLAY"
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "TRIGGER;VALUE=DATE-TIME:" & getAlarmdate(olApt.ReminderTime)
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "END:VALARM"
+                                        vtaskText = vtaskText & vbNewLine + "BEGIN:VALARM"
+                                        vtaskText = vtaskText & vbNewLine + "ACTION:DISPLAY"
+                                        vtaskText = vtaskText & vbNewLine + "TRIGGER;VALUE=DATE-TIME:" & getAlarmdate(olApt.ReminderTime)
+                                        vtaskText = vtaskText & vbNewLine + "END:VALARM"
                                     End If
                                     If olApt.Status = Microsoft.Office.Interop.Outlook.OlTaskStatus.olTaskNotStarted And 3 Then
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "STATUS:" & 0
+                                        vtaskText = vtaskText & vbNewLine + "STATUS:" & 0
                                     Else
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "STATUS:" & olApt.Status
+                                        vtaskText = vtaskText & vbNewLine + "STATUS:" & olApt.Status
                                     End If
 
 
                                     If olApt.IsRecurring = True Then
-                                        newTmpOlArray = newTmpOlArray & vbNewLine & task.gen_recur_taskOlItem(olApt, recuming)
-                                        If (recuming = True) Then
-                                            newTmpOlArray = newTmpOlArray & vbNewLine + "EXDATE:" & task.getRecurrDeleteTask(olApt)
+                                        vtaskText = vtaskText & vbNewLine & task.gen_recur_taskOlItem(olApt, hasExceptions)
+                                        If (hasExceptions = True) Then
+                                            vtaskText = vtaskText & vbNewLine + "EXDATE:" & task.getRecurrDeleteTask(olApt)
                                         End If
                                     End If
 
                                     If olApt.Owner <> "Unknown" Then
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "ORGANIZER:" & olApt.Owner
+                                        vtaskText = vtaskText & vbNewLine + "ORGANIZER:" & olApt.Owner
                                     Else
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "ORGANIZER:"
+                                        vtaskText = vtaskText & vbNewLine + "ORGANIZER:"
                                     End If
 
                                     If olApt.StartDate <> "1/1/4501" Then
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "DTSTART:" & olApt.StartDate
+                                        vtaskText = vtaskText & vbNewLine + "DTSTART:" & olApt.StartDate
                                     Else
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "DTSTART:"
+                                        vtaskText = vtaskText & vbNewLine + "DTSTART:"
                                     End If
                                     If olApt.DueDate <> "1/1/4501" Then
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "DUE:" & olApt.DueDate
+                                        vtaskText = vtaskText & vbNewLine + "DUE:" & olApt.DueDate
                                     Else
-                                        newTmpOlArray = newTmpOlArray & vbNewLine + "DUE:"
+                                        vtaskText = vtaskText & vbNewLine + "DUE:"
                                     End If
 
 
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "PRIORITY:" & olApt.Importance
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "ATTENDEE:" & olApt.ContactNames
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "PERCENT-COMPLETE:" & olApt.PercentComplete
+                                    vtaskText = vtaskText & vbNewLine + "PRIORITY:" & olApt.Importance
+                                    vtaskText = vtaskText & vbNewLine + "ATTENDEE:" & olApt.ContactNames
+                                    vtaskText = vtaskText & vbNewLine + "PERCENT-COMPLETE:" & olApt.PercentComplete
                                     ' Tasks in other folders carry the folder's mapped ID from
                                     ' TABLE14, or "0" when the folder is not mapped.
                                     ' Default-folder tasks carry only CATEGORIES.
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "CATEGORYID:" & notesId
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "CATEGORIES:" & oFolder.Name
-                                    newTmpOlArray = newTmpOlArray & vbNewLine + "END:VTASK"
-                                    LogTheMessage("outfile otherr folder-----" & newTmpOlArray)
-                                    writer.Write(vbNewLine + newTmpOlArray)
+                                    vtaskText = vtaskText & vbNewLine + "CATEGORYID:" & categoryId
+                                    vtaskText = vtaskText & vbNewLine + "CATEGORIES:" & oFolder.Name
+                                    vtaskText = vtaskText & vbNewLine + "END:VTASK"
+                                    LogTheMessage("outfile otherr folder-----" & vtaskText)
+                                    writer.Write(vbNewLine + vtaskText)
 
                                 End If
                             Catch ex As Exception
@@ -492,28 +492,28 @@ EndHere:
     Public Function getZohotaskIdfromdb(outlookid As String) As String
         Dim bok As Boolean = True
         Dim jSONArray As JsonArray
-        Dim notesId As String
+        Dim evdezaTaskId As String
         jSONArray = ReadData(bGetRegUserPath & "\data.zip", "select BB17 from TABLE17 where AA17== '" & Replace(outlookid, "'", "''") & "' ", bok)
         If jSONArray.Count = 0 Then
-            notesId = "0"
+            evdezaTaskId = "0"
         Else
             Dim jsonOneRow As JsonArray = jSONArray(0)
-            notesId = jsonOneRow(0)
+            evdezaTaskId = jsonOneRow(0)
         End If
-        getZohotaskIdfromdb = notesId
+        getZohotaskIdfromdb = evdezaTaskId
     End Function
     Public Function getzohotaskfIdfromdb(oolid As String) As String
         Dim bok As Boolean = True
         Dim jSONArray As JsonArray
-        Dim notesId As String
+        Dim categoryId As String
         jSONArray = ReadData(bGetRegUserPath & "\data.zip", "select CC14 from TABLE14 where BB14== '" & Replace(oolid, "'", "''") & "' ", bok)
         If jSONArray.Count = 0 Then
-            notesId = "0"
+            categoryId = "0"
         Else
             Dim jsonOneRow As JsonArray = jSONArray(0)
-            notesId = jsonOneRow(0)
+            categoryId = jsonOneRow(0)
         End If
-        getzohotaskfIdfromdb = notesId
+        getzohotaskfIdfromdb = categoryId
     End Function
 
     Public Function taskConflictEntry(OutlookStr As String, EvdezaStr As String, OlModTime As String) As Boolean
@@ -556,7 +556,7 @@ ReadingErr:
     ''' tasks, fetches the server time in milliseconds and then saves both sync points.
     ''' </summary>
     Public Function CompleteTasksSync()
-        Dim foldeAppId As String
+        Dim olEntryId As String
         Dim eventSets As String
         Dim eventArray As String()
         Dim oneeventSet As String()
@@ -578,13 +578,13 @@ ReadingErr:
                     ' stops at UBound - 1.
                     For eventIdx = 0 To UBound(eventArray) - 1
                         oneeventSet = Split(eventArray(eventIdx), "=")
-                        foldeAppId = oneeventSet(1)
+                        olEntryId = oneeventSet(1)
                         evdezaId = oneeventSet(0)
-                        Dim tmpOneNoteItem As Microsoft.Office.Interop.Outlook.TaskItem
-                        tmpOneNoteItem = golApp.Application.GetNamespace("MAPI").GetItemFromID(foldeAppId)
+                        Dim mappedTask As Microsoft.Office.Interop.Outlook.TaskItem
+                        mappedTask = golApp.Application.GetNamespace("MAPI").GetItemFromID(olEntryId)
                         ' The item's parent folder EntryID is stored with the mapping, so
                         ' updateOLTaskIdindb can later drop every mapping for a folder at once.
-                        If addzohotasksinoutlook(Trim(foldeAppId), Trim(evdezaId), tmpOneNoteItem.Parent.EntryID) Then
+                        If addzohotasksinoutlook(Trim(olEntryId), Trim(evdezaId), mappedTask.Parent.EntryID) Then
 
                             recCount = recCount + 1
                         End If
@@ -722,9 +722,9 @@ ReadingErr:
     ''' With "true" the reply is taken as the service time in milliseconds. After a session error
     ''' nothing is assigned and the result is Nothing.
     ''' </summary>
-    Public Function getnoteServerTime(Optional TIME As String = "") As String
+    Public Function getnoteServerTime(Optional isMillis As String = "") As String
         Dim eventXML As String
-        eventXML = urlAccess(BIZ_SERVERURL + "/notes/SyncoutlookNotes?", "action=ctime&isMillis=" + TIME + "&ticket=" + gEvdezaTicketId, True)
+        eventXML = urlAccess(BIZ_SERVERURL + "/notes/SyncoutlookNotes?", "action=ctime&isMillis=" + isMillis + "&ticket=" + gEvdezaTicketId, True)
         eventXML = Replace(eventXML, vbNewLine, "")
         If eventXML = "Session Invalid" Then
             gEvdezaTicketId = ""
@@ -781,10 +781,10 @@ ReadingErr:
         Dim dbname As String = bGetRegUserPath & "\data.zip"
         For ct = 1 To Fldr.Count
             calLst = calLst + Fldr(ct).EntryID + "#" & Fldr(ct).Name & ","
-            Dim rowCnt = ReadData(dbname, "select * from TABLE14 where BB14='" & Replace(Fldr(ct).EntryID, "'", "''") & "'")
-            Dim row As Integer = rowCnt.Count
-            If row > 0 Then
-                rowCnt = ReadData(dbname, "update TABLE14 set EE14=1 WHERE BB14='" & Replace(Fldr(ct).EntryID, "'", "''") & "'")
+            Dim dbRows = ReadData(dbname, "select * from TABLE14 where BB14='" & Replace(Fldr(ct).EntryID, "'", "''") & "'")
+            Dim dbRowCount As Integer = dbRows.Count
+            If dbRowCount > 0 Then
+                dbRows = ReadData(dbname, "update TABLE14 set EE14=1 WHERE BB14='" & Replace(Fldr(ct).EntryID, "'", "''") & "'")
             End If
 
             If Fldr(ct).Folders.Count > 0 Then
@@ -800,11 +800,11 @@ ReadingErr:
     Public Function GetRedempdesc(olApt As Microsoft.Office.Interop.Outlook.TaskItem) As String
         LogTheMessage("redemption called")
         Try
-            Dim objReminder As Object
-            objReminder = CreateObject("Redemption.SafeTaskItem")
-            objReminder.Item = olApt
+            Dim safeTask As Object
+            safeTask = CreateObject("Redemption.SafeTaskItem")
+            safeTask.Item = olApt
             MsgBox("Check Remdption")
-            GetRedempdesc = objReminder.Body
+            GetRedempdesc = safeTask.Body
         Catch ex As Exception
             MsgBox("redemption error " + ex.Source)
             MsgBox("redemption error " + ex.Message)
