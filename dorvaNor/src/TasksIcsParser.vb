@@ -147,46 +147,46 @@ taskParser:
         LogTheMessage(Err.Number)
 
     End Function
-    Public Function getALRMValue(str_Renamed As String) As Short
+    Public Function getALRMValue(trigger As String) As Short
 
         Dim AValue As String
-        Dim tempVal As Object
+        Dim unit As Object
 
-        ' tempVal is the last character, which is the unit letter (M, H or D).
-        tempVal = Right(str_Renamed, Len(str_Renamed) - (Len(str_Renamed) - 1))
+        ' unit is the last character, which is the unit letter (M, H or D).
+        unit = Right(trigger, Len(trigger) - (Len(trigger) - 1))
 
         ' The number must sit between the "-PT" or "-P" marker and the unit letter, and the marker
         ' must come after position 1. For example "TRIGGER:-PT15M" gives 15 minutes,
         ' "TRIGGER:-PT2H" gives 120 and "TRIGGER:-P1D" gives 1440.
-        If InStr(str_Renamed, "-PT") > 1 Then
-            AValue = CStr(CShort(Mid(str_Renamed, InStr(str_Renamed, "-PT") + 3, Len(str_Renamed) - (InStr(str_Renamed, "-PT") + 3))))
+        If InStr(trigger, "-PT") > 1 Then
+            AValue = CStr(CShort(Mid(trigger, InStr(trigger, "-PT") + 3, Len(trigger) - (InStr(trigger, "-PT") + 3))))
         Else
-            AValue = CStr(CShort(Mid(str_Renamed, InStr(str_Renamed, "-P") + 2, Len(str_Renamed) - (InStr(str_Renamed, "-P") + 2))))
+            AValue = CStr(CShort(Mid(trigger, InStr(trigger, "-P") + 2, Len(trigger) - (InStr(trigger, "-P") + 2))))
         End If
         ' Any other unit letter leaves the result at 0.
-        If tempVal = "M" Then
+        If unit = "M" Then
 
             getALRMValue = CShort(AValue)
 
-        ElseIf tempVal = "H" Then
+        ElseIf unit = "H" Then
             getALRMValue = CShort(AValue * 60)
 
-        ElseIf tempVal = "D" Then
+        ElseIf unit = "D" Then
 
             getALRMValue = CShort(AValue * 24 * 60)
         End If
         AValue = ""
 
     End Function
-    Public Function getICSDateStr(str_Renamed As String) As Date
+    Public Function getICSDateStr(icsValue As String) As Date
         Dim ics_date As String
         ' Character positions are fixed: 1-4 year, 5-6 month, 7-8 day, 9 the "T", 10-11 hour,
         ' 12-13 minute, 14-15 second. A value without "T" becomes midnight of that day.
-        If CShort(InStr(str_Renamed, "T")) > 0 Then
+        If CShort(InStr(icsValue, "T")) > 0 Then
 
-            ics_date = Mid(str_Renamed, 1, 4) & "-" & Mid(str_Renamed, 5, 2) & "-" & Mid(str_Renamed, 7, 2) & " " & Mid(str_Renamed, 10, 2) & ":" & Mid(str_Renamed, 12, 2) & ":" & Mid(str_Renamed, 14, 2) & "GMT"
+            ics_date = Mid(icsValue, 1, 4) & "-" & Mid(icsValue, 5, 2) & "-" & Mid(icsValue, 7, 2) & " " & Mid(icsValue, 10, 2) & ":" & Mid(icsValue, 12, 2) & ":" & Mid(icsValue, 14, 2) & "GMT"
         Else
-            ics_date = Mid(str_Renamed, 1, 4) & "-" & Mid(str_Renamed, 5, 2) & "-" & Mid(str_Renamed, 7, 2)
+            ics_date = Mid(icsValue, 1, 4) & "-" & Mid(icsValue, 5, 2) & "-" & Mid(icsValue, 7, 2)
         End If
         getICSDateStr = CDate(ics_date)
     End Function
@@ -315,7 +315,7 @@ taskParser:
         Dim location As String
         Dim attendees As String
         Dim items As TaskItem, testItem As TaskItem
-        Dim restore As Boolean = False
+        Dim hasExceptions As Boolean = False
         Dim PerComp As String
         Dim RrStr As String, RrExDate As String
         bRes = True
@@ -359,10 +359,10 @@ taskParser:
                 End If
                 If GOLitm.IsRecurring Then
 
-                    ' An EXDATE line is added only when restore is True after the recurrence text
+                    ' An EXDATE line is added only when hasExceptions is True after the recurrence text
                     ' is built.
-                    strTmp = strTmp & vbCrLf & task.gen_recur_taskOlItem(GOLitm, restore)
-                    If (restore) Then
+                    strTmp = strTmp & vbCrLf & task.gen_recur_taskOlItem(GOLitm, hasExceptions)
+                    If (hasExceptions) Then
 
                         strTmp = strTmp & vbCrLf & "EXDATE:" & task.getRecurrDeleteTask(GOLitm)
 
@@ -629,7 +629,7 @@ ErrHndl:
 
         gettaskBySetPos = True
     End Function
-    Public Function gettasksbyFolder(zId As String, notestooutlook As Integer)
+    Public Function gettasksbyFolder(zId As String, tasksToOutlook As Integer)
 
         Dim ziv As String
         Dim zrec As String
@@ -639,7 +639,7 @@ ErrHndl:
 
         writeZohonoteinFile(Trim(zrec))
         Dim objBufReader As StreamReader
-        Dim ztaskstr, ztaskid As String, currOlTaskitm As TaskItem, zolfoldId, zfldname As String, ozfldi As MAPIFolder
+        Dim ztaskstr, ztaskid As String, currOlTaskitm As TaskItem, catId, olFldId As String, olFolder As MAPIFolder
 
         objBufReader = File.OpenText(bGetRegUserPath & "\EvdezaTask.ics")
 
@@ -655,20 +655,20 @@ ErrHndl:
                     ' folder chosen here.
                     If InStr(ztaskstr, "CATID") = 1 Then
 
-                        zolfoldId = getICSValue(ztaskstr)
-                        zfldname = GetOLtaskfldIdByzohofldId(zolfoldId)
+                        catId = getICSValue(ztaskstr)
+                        olFldId = GetOLtaskfldIdByzohofldId(catId)
 
                         ' The id that matches defaultTaskfolderid goes to the Outlook default
                         ' Tasks folder. Every other id is looked up in TABLE14.
-                        If Not zolfoldId = defaultTaskfolderid Then
+                        If Not catId = defaultTaskfolderid Then
 
-                            zfldname = GetOLtaskfldIdByzohofldId(zolfoldId)
-                            ozfldi = golApp.Application.GetNamespace("MAPI").GetFolderFromID(zfldname)
+                            olFldId = GetOLtaskfldIdByzohofldId(catId)
+                            olFolder = golApp.Application.GetNamespace("MAPI").GetFolderFromID(olFldId)
 
                         Else
-                            zfldname = "Default"
+                            olFldId = "Default"
                             LogTheMessage("defaultfolder")
-                            ozfldi = golApp.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+                            olFolder = golApp.Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
 
                         End If
                     ElseIf InStr(ztaskstr, "TASKID") = 1 Then
@@ -676,7 +676,7 @@ ErrHndl:
                         ztaskid = getICSValue(ztaskstr)
                         ' All following field lines are written to this most recently created
                         ' item.
-                        currOlTaskitm = ozfldi.Items.Add(Outlook.OlItemType.olTaskItem)
+                        currOlTaskitm = olFolder.Items.Add(Outlook.OlItemType.olTaskItem)
 
                     ElseIf InStr(ztaskstr, "SUMMARY") = 1 Then
 
@@ -713,12 +713,12 @@ ErrHndl:
                         ziv = gettaskRRuleValue(ztaskstr, currOlTaskitm)
 
                     ElseIf InStr(ztaskstr, "END:VTASK") = 1 Then
-                        notestooutlook = notestooutlook + 1
+                        tasksToOutlook = tasksToOutlook + 1
                         ' The item must be saved before its EntryID can be recorded in the
                         ' mapping.
                         currOlTaskitm.Save()
 
-                        addzohotasksinoutlook(currOlTaskitm.EntryID, ztaskid, ozfldi.EntryID)
+                        addzohotasksinoutlook(currOlTaskitm.EntryID, ztaskid, olFolder.EntryID)
 
                     End If
 

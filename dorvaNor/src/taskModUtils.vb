@@ -335,22 +335,22 @@ ErrHandler:
 
             End If
             Dim oolAppt As TaskItem
-            Dim oolntId As String
+            Dim olTaskId As String
             Dim confstate As String
 
             ' When Chktask is set, no stored mapping is looked up and every task is added as a new
             ' Outlook item.
             If Not (Chktask) Then
-                oolntId = Tasks.getOltaskIdByZohotaskId(Trim(zoId))
+                olTaskId = Tasks.getOltaskIdByZohotaskId(Trim(zoId))
             Else
-                oolntId = "0"
+                olTaskId = "0"
             End If
 
 
             ' An existing task that now belongs to a different folder is deleted and created again
             ' in the mapped folder. Tasks mapped to the default folder are never moved.
-            If (oolntId <> "0") Then
-                oolAppt = golApp.Application.GetNamespace("MAPI").GetItemFromID(oolntId)
+            If (olTaskId <> "0") Then
+                oolAppt = golApp.Application.GetNamespace("MAPI").GetItemFromID(olTaskId)
                 If (olFolderId <> "Default" And olFolderId <> oolAppt.Parent.EntryID) Then
                     Tasks.updateOLTaskIdindb(oolAppt.Parent.EntryID)
                     oolAppt.Delete()
@@ -361,12 +361,12 @@ ErrHandler:
             End If
 
 
-            LogTheMessage("zoappt" + oolntId)
+            LogTheMessage("zoappt" + olTaskId)
 
             ' New items have nothing to conflict with. For existing ones chkConf decides:
             ' "Nothing" and "Check" write the server values into Outlook, "False" keeps the
             ' Outlook version and sends it to the server, and any other result changes nothing.
-            If (oolntId <> "0") Then
+            If (olTaskId <> "0") Then
                 confstate = TasksIcsParser.chkConf(oolAppt.EntryID, zoId, zoModi)
             Else
                 confstate = "Nothing"
@@ -545,18 +545,18 @@ ErrHandler:
     ''' Applies an RRULE string to a task's recurrence pattern. dtstart is used as the pattern start
     ''' when UNTIL is present; due is not read. Returns False if any part fails to apply.
     ''' </summary>
-    Public Function getRRuleValue(ByVal str_Renamed As String, ByVal oolAppt As TaskItem, ByVal dtstart As String, ByVal due As String) As Boolean
+    Public Function getRRuleValue(ByVal rrule As String, ByVal oolAppt As TaskItem, ByVal dtstart As String, ByVal due As String) As Boolean
 
         Dim retval As Boolean
         Try
             Dim recurArr As String()
             Dim recurVals As Object
             Dim recurValItem As String
-            Dim recurType As Outlook.RecurrencePattern
+            Dim recurPattern As Outlook.RecurrencePattern
             ' getICSValue drops everything up to the first colon, then the rule is split into
             ' KEY=VALUE parts, e.g. "RRULE:FREQ=WEEKLY;INTERVAL=2" gives "FREQ=WEEKLY" and
             ' "INTERVAL=2".
-            recurArr = Split(getICSValue(str_Renamed), ";")
+            recurArr = Split(getICSValue(rrule), ";")
             Dim j As Short
             For j = 0 To UBound(recurArr)
                 recurVals = recurArr(j)
@@ -564,12 +564,12 @@ ErrHandler:
                 If InStr(recurVals, "FREQ") >= 1 Then
                     LogTheMessage("FREQ " & Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
                     getRecurrenceType(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)), oolAppt)
-                    recurType = oolAppt.GetRecurrencePattern()
+                    recurPattern = oolAppt.GetRecurrencePattern()
                     oolAppt.Save()
                 ElseIf InStr(recurVals, "INTERVAL") >= 1 Then
                     LogTheMessage("Interval ")
                     ' For a yearly pattern the interval is left as Outlook has it.
-                    If (recurType.RecurrenceType <> olRecurrenceType.olRecursYearly) Then
+                    If (recurPattern.RecurrenceType <> olRecurrenceType.olRecursYearly) Then
                         oolAppt.GetRecurrencePattern.Interval = CInt(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
                         oolAppt.Save()
                     End If
@@ -589,13 +589,13 @@ ErrHandler:
                     ' BYDAY on a daily rule turns the pattern weekly before the day mask is
                     ' applied, so "FREQ=DAILY;BYDAY=MO,FR" becomes a weekly task on Monday and
                     ' Friday.
-                    If (recurType.RecurrenceType <> Outlook.OlRecurrenceType.olRecursDaily) Then
+                    If (recurPattern.RecurrenceType <> Outlook.OlRecurrenceType.olRecursDaily) Then
                         LogTheMessage("not daily")
                         getByDay(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)), oolAppt)
                         oolAppt.Save()
                     Else
                         LogTheMessage("byday values")
-                        recurType.RecurrenceType = Outlook.OlRecurrenceType.olRecursWeekly
+                        recurPattern.RecurrenceType = Outlook.OlRecurrenceType.olRecursWeekly
                         oolAppt.Save()
                         getByDay(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)), oolAppt)
                     End If
@@ -603,15 +603,15 @@ ErrHandler:
                 ElseIf InStr(recurVals, "BYSETPOS") >= 1 Then
                     LogTheMessage("BYSETPOS " + Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
                     recurValItem = Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals))
-                    recurType.Instance = CShort(recurValItem)
+                    recurPattern.Instance = CShort(recurValItem)
                     oolAppt.Save()
                 ElseIf InStr(recurVals, "BYMONTHDAY") >= 1 Then
                     LogTheMessage("bymonth day " & CShort(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals))))
-                    recurType.DayOfMonth = CShort(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
+                    recurPattern.DayOfMonth = CShort(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
                     oolAppt.Save()
                 ElseIf InStr(recurVals, "BYMONTH") >= 1 Then
                     LogTheMessage("bymonth " & CShort(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals))))
-                    recurType.MonthOfYear = CInt(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
+                    recurPattern.MonthOfYear = CInt(Mid(recurVals, InStr(recurVals, "=") + 1, Len(recurVals)))
                     oolAppt.Save()
                 End If
                 oolAppt.Save()
