@@ -1,4 +1,4 @@
-' Notes sync (issue 9): the job through notestriggerfn as PelviVo's Util.Notes_Sync_Function calls it, against the
+' Notes sync: the job through notestriggerfn as PelviVo's Util.Notes_Sync_Function calls it, against the
 ' service stand-in.
 Public Class NotesTests
     Const Url As String = "https://localhost:8443/notes/SyncoutlookNotes?"
