@@ -152,14 +152,14 @@ L0:
                     If outfolnam = "false" Then
                         If Not zohofolnam = "false" Then
                             LogTheMessage("entered")
-                            box = 7
+                            box = MsgBoxResult.No
                             If zrow(1) <> "General" Then
                                 box = MsgBox(" '" & zrow(1) & "'  Folder has been deleted in outlook.Do you want to delete it in evdeza too?", MsgBoxStyle.YesNo)
                             End If
 
-                            ' 7 is the No result. For the folder named General no question is
-                            ' asked, and it is kept on the server as on a No.
-                            If Not box = 7 Then
+                            ' For the folder named General no question is asked, and it is
+                            ' kept on the server as on a No.
+                            If Not box = MsgBoxResult.No Then
 
 
                                 Dim todelfolder As Outlook.MAPIFolder
