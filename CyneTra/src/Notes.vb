@@ -66,10 +66,10 @@ Module Notes
     ''' </summary>
     Public Function GetDeletedzohoFolders()
         LogTheMessage("Getting Deleted Folders from evdeza ....")
-        Dim strmodule, fres As String
+        Dim dbPath, fres As String
         Dim olitms As Object
-        strmodule = bGetRegUserPath & "\data.zip"
-        Dim zfnames As JsonArray = ReadData("select CC10,AA10,BB10 from TABLE10", True, strmodule)
+        dbPath = bGetRegUserPath & "\data.zip"
+        Dim zfnames As JsonArray = ReadData("select CC10,AA10,BB10 from TABLE10", True, dbPath)
 
         Dim zcnt As Long = zfnames.Count
         If zcnt > 0 Then
@@ -97,8 +97,8 @@ Module Notes
 
                         ' The mapping rows are removed whether or not the user agreed, so a
                         ' declined folder is not asked about again and is no longer tracked.
-                        olitms = ReadData("delete FROM TABLE10 where CC10='" & SqlText(zrow(0)) & "'", True, strmodule)
-                        olitms = ReadData("delete FROM TABLE11 where BB11='" & SqlText(zrow(0)) & "'", True, strmodule)
+                        olitms = ReadData("delete FROM TABLE10 where CC10='" & SqlText(zrow(0)) & "'", True, dbPath)
+                        olitms = ReadData("delete FROM TABLE11 where BB11='" & SqlText(zrow(0)) & "'", True, dbPath)
                     End If
                 ElseIf Trim(fres) = "-1" Then
 
@@ -124,10 +124,10 @@ L0:
     ''' </summary>
     Public Function GetDeletedOutlFolders()
         LogTheMessage("Getting Deleted Folders from Outlook...  ")
-        Dim strmodule As String
+        Dim dbPath As String
 
-        strmodule = bGetRegUserPath & "\data.zip"
-        Dim ofnames As JsonArray = ReadData("select BB10,AA10,CC10 from TABLE10", True, strmodule)
+        dbPath = bGetRegUserPath & "\data.zip"
+        Dim ofnames As JsonArray = ReadData("select BB10,AA10,CC10 from TABLE10", True, dbPath)
         Dim zcnt As Long = ofnames.Count
 
         getdeletedOl_folders = New FolderDetails(1) {}
@@ -190,7 +190,7 @@ L0:
 
                                 deletefolderinzoho(zrow(2))
                                 ' SQLite accepts == as equality.
-                                mreq = ReadData("delete from TABLE11 where BB11 == '" & SqlText(zrow(2)) & "'", True, strmodule)
+                                mreq = ReadData("delete from TABLE11 where BB11 == '" & SqlText(zrow(2)) & "'", True, dbPath)
                             Else
                                 ' On a declined delete, the folder is recorded in
                                 ' getdeletedOl_folders, chkfoldernotes is set, and note mappings
@@ -203,10 +203,10 @@ L0:
                                 getdeletedOl_folders(rflcnt).id = zrow(2)
                                 getdeletedOl_folders(rflcnt).name = zrow(1)
                                 rflcnt = rflcnt + 1
-                                mreq = ReadData("delete from TABLE12  where CC12== '" & SqlText(zrow(2)) & "' ", True, strmodule)
+                                mreq = ReadData("delete from TABLE12  where CC12== '" & SqlText(zrow(2)) & "' ", True, dbPath)
                             End If
                             ' Runs for both answers, so the folder mapping is removed either way.
-                            mreq = ReadData("delete from TABLE10  where BB10== '" & SqlText(zrow(0)) & "' ", True, strmodule)
+                            mreq = ReadData("delete from TABLE10  where BB10== '" & SqlText(zrow(0)) & "' ", True, dbPath)
                             LogTheMessage("Finished evdeza fld delete")
 
                         End If
@@ -276,13 +276,13 @@ L0:
         ' Every item is cast to NoteItem, so any other kind of item in the folder throws and stops
         ' the loop.
         For Each itm As Outlook.NoteItem In ito
-            Dim strmodule As String
+            Dim dbPath As String
             Dim zId As String
             zId = getZohonoteIdfromdb(itm.EntryID)
             Callzohodelete(zId, gEvdezaTicketId)
             LogTheMessage("zId--------" & zId)
-            strmodule = bGetRegUserPath & "\data.zip"
-            Dim mres As Object() = ReadData(" delete from TABLE12  where AA12== '" & SqlText(itm.EntryID) & "' ", True, strmodule)
+            dbPath = bGetRegUserPath & "\data.zip"
+            Dim mres As Object() = ReadData(" delete from TABLE12  where AA12== '" & SqlText(itm.EntryID) & "' ", True, dbPath)
         Next
 
 
@@ -457,11 +457,11 @@ L1:
 
             Dim zId As String
             Dim resStr As JsonArray
-            Dim strmodule As String
+            Dim dbPath As String
             Dim zcnt As Long
             Dim zrow As JsonArray
-            strmodule = bGetRegUserPath & "\data.zip"
-            resStr = ReadData("select BB12 from TABLE12 where AA12=='" + SqlText(outlookid) + "' ", True, strmodule)
+            dbPath = bGetRegUserPath & "\data.zip"
+            resStr = ReadData("select BB12 from TABLE12 where AA12=='" + SqlText(outlookid) + "' ", True, dbPath)
             zcnt = resStr.Count
 
             ' "0" means no mapping, and callers test for it. On an exception the result is
@@ -491,12 +491,12 @@ L1:
     Function getzohofIdfromdb(oolid As String) As String
 
         Dim resStr As JsonArray
-        Dim strmodule As String
+        Dim dbPath As String
         Dim zfId As String
         Dim zcnt As Long
         Dim zrow As JsonArray
-        strmodule = bGetRegUserPath & "\data.zip"
-        resStr = ReadData("select CC10 from TABLE10 where BB10== '" & SqlText(oolid) & "' ", True, strmodule)
+        dbPath = bGetRegUserPath & "\data.zip"
+        resStr = ReadData("select CC10 from TABLE10 where BB10== '" & SqlText(oolid) & "' ", True, dbPath)
         zcnt = resStr.Count
         If zcnt = 0 Then
             ' The integer 0 becomes "0".
@@ -582,19 +582,19 @@ L1:
     Function addzohonotesinoutlook(outlookid As String, EvdezaId As String, OlFldStr As String) As String
         LogTheMessage("inside add-----------" + EvdezaId)
         On Error GoTo L0
-        Dim strmodule As String
+        Dim dbPath As String
         Dim zcnt As Long
         Dim resStr As JsonArray
 
-        strmodule = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
         ' Inserts only when the Outlook id is not yet mapped, with the Outlook id filling both the
         ' first and fourth columns. Returns "True" or "False" as text.
-        resStr = ReadData("select * from TABLE12 where AA12='" + SqlText(Trim(outlookid)) + "'", True, strmodule)
+        resStr = ReadData("select * from TABLE12 where AA12='" + SqlText(Trim(outlookid)) + "'", True, dbPath)
 
         zcnt = resStr.Count
 
         If zcnt = 0 Then
-            resStr = ReadData("insert into TABLE12 values('" & SqlText(Trim(outlookid)) & "','" & SqlText(Trim(EvdezaId)) & "','" & SqlText(Trim(OlFldStr)) & "','" & SqlText(Trim(outlookid)) & "','OUTLOOK')", True, strmodule)
+            resStr = ReadData("insert into TABLE12 values('" & SqlText(Trim(outlookid)) & "','" & SqlText(Trim(EvdezaId)) & "','" & SqlText(Trim(OlFldStr)) & "','" & SqlText(Trim(outlookid)) & "','OUTLOOK')", True, dbPath)
             Return True
         Else
 
@@ -610,16 +610,16 @@ L0:
     Sub SetUsernotevalue()
 
         LogTheMessage("SetUsernotevalue function called")
-        Dim strmodule As String
+        Dim dbPath As String
         Dim oval As JsonArray
         Dim resStr As JsonArray
         resStr = New JsonArray()
         oval = New JsonArray()
         Dim fdate As Date = Now
         fdate = fdate.AddYears(-5)
-        strmodule = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
 
-        resStr = ReadData("select BB5,CC5 from TABLE5 where AA5=2", True, strmodule)
+        resStr = ReadData("select BB5,CC5 from TABLE5 where AA5=2", True, dbPath)
         If resStr.Count > 0 Then
             oval = resStr.Item(0)
 
@@ -644,14 +644,14 @@ L0:
 
         Dim resStr As JsonArray
         Dim zrow As JsonArray
-        Dim strmodule As String
+        Dim dbPath As String
         Dim zcnt As Long
-        strmodule = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
 
 
         ' With an id, returns its remote id, or "0" if it has none.
         If Not OlId = "0" Then
-            resStr = ReadData("select BB12 from TABLE12 where AA12='" + SqlText(OlId) + "'", True, strmodule)
+            resStr = ReadData("select BB12 from TABLE12 where AA12='" + SqlText(OlId) + "'", True, dbPath)
             zcnt = resStr.Count
             If zcnt > 0 Then
                 zrow = resStr.Item(0)
@@ -662,7 +662,7 @@ L0:
                 chkforfirstSync = "0"
             End If
         Else
-            resStr = ReadData("SELECT count(*) FROM TABLE12", True, strmodule)
+            resStr = ReadData("SELECT count(*) FROM TABLE12", True, dbPath)
             zcnt = resStr(0)(0)
             If zcnt > 0 Then
 
@@ -675,8 +675,8 @@ L0:
     End Function
     Sub setNoteSyncTime()
 
-        Dim strmodule As String
-        strmodule = bGetRegUserPath & "\data.zip"
+        Dim dbPath As String
+        dbPath = bGetRegUserPath & "\data.zip"
         Dim resStr As JsonArray
 
         ' Dates are stored as text, and that text keeps whole seconds only. Example: a newest note
@@ -684,7 +684,7 @@ L0:
         ' not exported again. A saved 10:00:05 would let it through once more.
         OlnoteSyncTime = OlnoteSyncTime.AddSeconds(2)
 
-        resStr = ReadData("update TABLE5 set BB5= '" & SqlText(OlnoteSyncTime) & "',CC5= '" & SqlText(ZohonoteSyncTime) & "' where AA5= 2", True, strmodule)
+        resStr = ReadData("update TABLE5 set BB5= '" & SqlText(OlnoteSyncTime) & "',CC5= '" & SqlText(ZohonoteSyncTime) & "' where AA5= 2", True, dbPath)
 
         Try
 
@@ -703,11 +703,11 @@ L0:
         ' always runs to the end and the function always returns True.
         On Error Resume Next
         LogTheMessage("Entering getDeletedOlNotes Method ... ")
-        Dim strmodule As String
-        strmodule = bGetRegUserPath & "\data.zip"
+        Dim dbPath As String
+        dbPath = bGetRegUserPath & "\data.zip"
         Dim sqlSt As String = "select AA12 from TABLE12"
         Dim resStr As JsonArray
-        resStr = ReadData(sqlSt, True, strmodule)
+        resStr = ReadData(sqlSt, True, dbPath)
         Dim zcnt As Long = resStr.Count
         If zcnt > 0 Then
             Dim zrow As JsonArray
@@ -749,7 +749,7 @@ L0:
     Sub Callzohodelete(EvdezaId As String, IAM As String)
         LogTheMessage("Delete notes event  from evdeza ")
         Dim respDel As String
-        Dim strmodule As String
+        Dim dbPath As String
         respDel = urlAccess(BIZ_SERVERURL & "/notes/SyncoutlookNotes?", "action=delnote&noteId=" & EvdezaId & "&ticket=" & gEvdezaTicketId, False)
         respDel = Replace(respDel, vbCrLf, "")
 
@@ -770,9 +770,9 @@ L0:
 
             Exit Sub
         End If
-        strmodule = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
         ' Any other reply counts as done and drops every mapping with this remote id.
-        Dim mres As Object() = ReadData("delete from TABLE12 where BB12='" & SqlText(EvdezaId) & "'", True, strmodule)
+        Dim mres As Object() = ReadData("delete from TABLE12 where BB12='" & SqlText(EvdezaId) & "'", True, dbPath)
 
     End Sub
 
@@ -828,13 +828,13 @@ L1:
 
     Sub DelOLNotes(OlId As String)
         LogTheMessage("Delete from outlook called")
-        Dim strmodule As String
+        Dim dbPath As String
         Dim nitm As Outlook.NoteItem = CType(golapp.GetNamespace("MAPI").GetItemFromID(OlId), Outlook.NoteItem)
         ' The mapping is removed only after the Outlook delete.
         If Not nitm Is Nothing Then
             nitm.Delete()
-            strmodule = bGetRegUserPath & "\data.zip"
-            Dim mres As JsonArray = ReadData("delete from TABLE12 where AA12='" & SqlText(OlId) & "'", True, strmodule)
+            dbPath = bGetRegUserPath & "\data.zip"
+            Dim mres As JsonArray = ReadData("delete from TABLE12 where AA12='" & SqlText(OlId) & "'", True, dbPath)
         End If
     End Sub
     Function getnoteServerTime(Optional TIME As String = "") As String
@@ -862,12 +862,12 @@ L1:
 
     Function notesConflictEntry(ByVal OutlookStr As String, ByVal EvdezaStr As String, ByVal OlModTime As String) As Boolean
         Try
-            Dim strmodule As String
-            strmodule = bGetRegUserPath & "\data.zip"
+            Dim dbPath As String
+            dbPath = bGetRegUserPath & "\data.zip"
             Dim resStr As JsonArray
             ' OlModTime arrives as text in the current culture's date format. Returns False if the
             ' insert fails.
-            resStr = ReadData("insert into TABLE13 values('" & SqlText(OutlookStr) & "','" & SqlText(EvdezaStr) & "','" & SqlText(OlModTime) & "')", True, strmodule)
+            resStr = ReadData("insert into TABLE13 values('" & SqlText(OutlookStr) & "','" & SqlText(EvdezaStr) & "','" & SqlText(OlModTime) & "')", True, dbPath)
             notesConflictEntry = True
         Catch ex As Exception
             LogTheMessage("Conflict error " & ex.Message)

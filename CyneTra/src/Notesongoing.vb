@@ -89,10 +89,10 @@ endpart:
 
     Function mapOutlooknotefolders(ByVal outlookfolder As String) As String
         LogTheMessage("Mapping Outlook Folders ")
-        Dim zId, strLogfilename As String
+        Dim zId, dbPath As String
         On Error GoTo Err
 
-        strLogfilename = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
         Dim CA(), A() As String
         Dim i, t, c, oc As Integer
         ' The input is "id#name" entries joined by commas with a trailing comma.
@@ -143,7 +143,7 @@ Err:
         Dim defaultfolder As Outlook.MAPIFolder
         On Error GoTo Err
         defaultfolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
-        Dim strLogfilename As String = bGetRegUserPath & "\data.zip"
+        Dim dbPath As String = bGetRegUserPath & "\data.zip"
 
         Dim CA(), A() As String
         Dim i, t, c, cid As Integer
@@ -203,33 +203,33 @@ Err:
     Function checkdbdata(ByVal catId As String, ByVal catname As String) As Long
 
         LogTheMessage("check id in db " & catId)
-        Dim strLogfilename As String
+        Dim dbPath As String
 
-        strLogfilename = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
 
         Dim cid As Long
-        cid = CType(ReadData("select * from TABLE10 where BB10 =='" & SqlText(catId) & "'", True, strLogfilename), JsonArray).Count
+        cid = CType(ReadData("select * from TABLE10 where BB10 =='" & SqlText(catId) & "'", True, dbPath), JsonArray).Count
         Return cid
     End Function
     Function checkzohodata(ByVal zohocatid As String, ByVal catname As String) As Long
         LogTheMessage("checkzohodata   called  evdeza id : " & zohocatid)
 
-        Dim strLogfilename As String
+        Dim dbPath As String
         Dim cid As Long
-        strLogfilename = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
 
-        cid = CType(ReadData("select * from TABLE10 where CC10 =='" & SqlText(Trim(zohocatid)) & "'", True, strLogfilename), JsonArray).Count
+        cid = CType(ReadData("select * from TABLE10 where CC10 =='" & SqlText(Trim(zohocatid)) & "'", True, dbPath), JsonArray).Count
         Return cid
     End Function
 
     Function addeditfolder(ByVal zohocatid As String, ByVal catname As String) As String
 
-        Dim strLogfilename As String
-        strLogfilename = bGetRegUserPath & "\data.zip"
+        Dim dbPath As String
+        dbPath = bGetRegUserPath & "\data.zip"
         Dim result As JsonArray
         ' When the given id has a TABLE10 mapping, its CC10 value is the parent. Otherwise 0
         ' is passed.
-        result = ReadData("select CC10 from TABLE10 where BB10 =='" & SqlText(zohocatid) & "'", True, strLogfilename)
+        result = ReadData("select CC10 from TABLE10 where BB10 =='" & SqlText(zohocatid) & "'", True, dbPath)
 
         If result.Count > 0 Then
             Dim parentfolder As JsonArray
@@ -242,8 +242,8 @@ Err:
     End Function
     Sub getaddedzohoFolder()
 
-        Dim strLogfilename As String
-        strLogfilename = bGetRegUserPath & "\data.zip"
+        Dim dbPath As String
+        dbPath = bGetRegUserPath & "\data.zip"
 
         Dim CA(), A() As String
         Dim i, t As Integer
@@ -256,14 +256,14 @@ Err:
 
             For t = 0 To UBound(A) - 1
                 If A(1) <> "default" Then
-                    If CType(ReadData("select * from TABLE11 where BB11 =='" & SqlText(A(0)) & "'", True, strLogfilename), JsonArray).Count = 0 Then
+                    If CType(ReadData("select * from TABLE11 where BB11 =='" & SqlText(A(0)) & "'", True, dbPath), JsonArray).Count = 0 Then
 
                         Dim rs9 As JsonArray
-                        rs9 = ReadData("insert into TABLE11 values('" & escape(A(1)) & "','" & SqlText(A(0)) & "')", True, strLogfilename)
+                        rs9 = ReadData("insert into TABLE11 values('" & escape(A(1)) & "','" & SqlText(A(0)) & "')", True, dbPath)
 
                     Else
                         Dim rs9 As JsonArray
-                        rs9 = ReadData("update TABLE11 set AA11 = '" & escape(A(1)) & "' where BB11 ='" & SqlText(A(0)) & "'", True, strLogfilename)
+                        rs9 = ReadData("update TABLE11 set AA11 = '" & escape(A(1)) & "' where BB11 ='" & SqlText(A(0)) & "'", True, dbPath)
                     End If
                 End If
             Next t
@@ -276,7 +276,7 @@ Err:
     Sub addnotesfolder()
         LogTheMessage("addnotesfolder called")
         Dim catid_c, zid As String
-        Dim strLogfilename As String
+        Dim dbPath As String
         On Error GoTo Err
         Dim defaultfolder As Outlook.MAPIFolder
 
@@ -285,12 +285,12 @@ Err:
 
         defaultfolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
 
-        strLogfilename = bGetRegUserPath & "\data.zip"
+        dbPath = bGetRegUserPath & "\data.zip"
         Dim i, j, k As Integer
         LogTheMessage("Total Outlook folder count " & UBound(Outlook_folders))
         For i = 0 To UBound(Outlook_folders) - 1
             LogTheMessage(Outlook_folders(i).id & "   " & Outlook_folders(0).id)
-            rs1 = ReadData("select CC10 from TABLE10 where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, strLogfilename)
+            rs1 = ReadData("select CC10 from TABLE10 where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, dbPath)
 
             If rs1.Count > 0 Then
                 Dim duodic, evdeza_nl As JsonArray
@@ -315,15 +315,15 @@ Err:
                         ' If no TABLE11 row holds the service name, the Outlook folder is
                         ' renamed to it. Otherwise a service folder with the Outlook name is
                         ' created under pid.
-                        rs2 = ReadData("select * from TABLE11 where AA11 =='" & SqlText(pname) & "'", True, strLogfilename)
+                        rs2 = ReadData("select * from TABLE11 where AA11 =='" & SqlText(pname) & "'", True, dbPath)
 
                         If rs2.Count = 0 Then
 
                             golapp.GetNamespace("MAPI").GetFolderFromID(Outlook_folders(i).id).Name = Evdeza_folders(index).name
-                            rs1 = ReadData("update TABLE10 set AA10='" & SqlText(pname) & "' where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, strLogfilename)
+                            rs1 = ReadData("update TABLE10 set AA10='" & SqlText(pname) & "' where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, dbPath)
                         Else
                             newfolder = addnotefoldertozoho(Outlook_folders(i).name, pid)
-                            rs1 = ReadData("update TABLE10 set AA10='" & SqlText(Outlook_folders(i).name) & "' where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, strLogfilename)
+                            rs1 = ReadData("update TABLE10 set AA10='" & SqlText(Outlook_folders(i).name) & "' where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, dbPath)
                         End If
                     End If
                 End If
@@ -343,12 +343,12 @@ Err:
                 ' getdeletedOl_folders.
                 For k = 0 To UBound(getdeletedOl_folders) - 1
                     If getdeletedOl_folders(k).id = fresult Then
-                        rs1 = ReadData("insert into TABLE16 values('" & SqlText(getdeletedOl_folders(k).id) & "','" & SqlText(catid_c) & "','" & escape(addtooutlook_folders(j).name) & "')", True, strLogfilename)
+                        rs1 = ReadData("insert into TABLE16 values('" & SqlText(getdeletedOl_folders(k).id) & "','" & SqlText(catid_c) & "','" & escape(addtooutlook_folders(j).name) & "')", True, dbPath)
                     End If
 
                 Next
 
-                rs2 = ReadData("insert into TABLE10 values('" & escape(addtooutlook_folders(j).name) & "','" & SqlText(catid_c) & "','" & SqlText(addtooutlook_folders(j).id) & "','FALSE','')", True, strLogfilename)
+                rs2 = ReadData("insert into TABLE10 values('" & escape(addtooutlook_folders(j).name) & "','" & SqlText(catid_c) & "','" & SqlText(addtooutlook_folders(j).id) & "','FALSE','')", True, dbPath)
 
             End If
         Next j
@@ -360,7 +360,7 @@ Err:
                 ' On "-1" no TABLE10 row is written, so the folder is seen as unmapped again
                 ' on the next run.
                 If zid <> "-1" Then
-                    rs1 = ReadData("insert into TABLE10 values('" & escape(addtozoho_folders(j).name) & "','" & SqlText(addtozoho_folders(j).id) & "','" & SqlText(zid) & "','FALSE','')", True, strLogfilename)
+                    rs1 = ReadData("insert into TABLE10 values('" & escape(addtozoho_folders(j).name) & "','" & SqlText(addtozoho_folders(j).id) & "','" & SqlText(zid) & "','FALSE','')", True, dbPath)
                 End If
 
             End If
