@@ -37,23 +37,23 @@ Module Notes
     End Function
     Sub addzohoNotesfolder(allval As String)
         LogTheMessage("add evdeza note folder to outlook ")
-        Dim allmodule As Outlook.MAPIFolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
+        Dim notesFolder As Outlook.MAPIFolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
         Dim oStr As String() = Split(allval, ",")
-        Dim moduleinfo() As String
+        Dim entryParts() As String
         Dim i, j As Integer
         ' Entries are separated by commas and the last piece is skipped, so the list must end with
         ' a comma. An entry without "#" throws.
         For i = 0 To UBound(oStr) - 1
 
-            moduleinfo = Split(oStr(i), "#")
+            entryParts = Split(oStr(i), "#")
 
             ' Entries whose second part is "default" are not created in Outlook.
-            If Not moduleinfo(1) = "default" Then
+            If Not entryParts(1) = "default" Then
 
-                For j = 0 To UBound(moduleinfo) - 1
-                    LogTheMessage("Name  " & moduleinfo(0) & " ID   " & moduleinfo(1))
+                For j = 0 To UBound(entryParts) - 1
+                    LogTheMessage("Name  " & entryParts(0) & " ID   " & entryParts(1))
 
-                    allmodule.Folders.Add(moduleinfo(1))
+                    notesFolder.Folders.Add(entryParts(1))
                 Next
             End If
 
@@ -140,17 +140,17 @@ L0:
                 Dim rflcnt As Integer = 0
                 Dim mreq As JsonArray
                 Dim box As Integer
-                Dim outfolnam, zohofolnam As String
+                Dim inOutlook, onServer As String
                 For i = 0 To zcnt - 1
                     zrow = ofnames.Item(i)
 
-                    outfolnam = Isoutlookfolderexist(zrow(0))
-                    zohofolnam = Isfolderexist(zrow(2))
-                    LogTheMessage("folder name " & zrow(1) & " is in outlook --> " & outfolnam & "is in evdeza ---> " & zohofolnam)
+                    inOutlook = Isoutlookfolderexist(zrow(0))
+                    onServer = Isfolderexist(zrow(2))
+                    LogTheMessage("folder name " & zrow(1) & " is in outlook --> " & inOutlook & "is in evdeza ---> " & onServer)
                     ' Isoutlookfolderexist also returns "false" when its lookup fails, and this
                     ' loop reads that as a deletion.
-                    If outfolnam = "false" Then
-                        If Not zohofolnam = "false" Then
+                    If inOutlook = "false" Then
+                        If Not onServer = "false" Then
                             LogTheMessage("entered")
                             box = MsgBoxResult.No
                             If zrow(1) <> "General" Then
@@ -171,19 +171,19 @@ L0:
                                 ' Remote notes of the folder and of each subfolder are deleted
                                 ' before the category itself.
                                 getnotesfromdeletedFlr(zrow(0))
-                                Dim b As String
-                                b = NotesICSParser.FindCal(todelfolder.Folders)
-                                LogTheMessage("Folders to be deleted are " & b)
-                                Dim n As String() = Split(b, ",")
-                                Dim y() As String
+                                Dim subfolderList As String
+                                subfolderList = NotesICSParser.FindCal(todelfolder.Folders)
+                                LogTheMessage("Folders to be deleted are " & subfolderList)
+                                Dim entries As String() = Split(subfolderList, ",")
+                                Dim entryParts() As String
                                 Dim j, h As Integer
-                                For h = 0 To UBound(n) - 1
-                                    y = Split(n(h), "#")
+                                For h = 0 To UBound(entries) - 1
+                                    entryParts = Split(entries(h), "#")
 
-                                    For j = 0 To UBound(y) - 1
+                                    For j = 0 To UBound(entryParts) - 1
 
-                                        getnotesfromdeletedFlr(y(0))
-                                        LogTheMessage("outlook id is---------" & y(0) & "name is---------" & y(1))
+                                        getnotesfromdeletedFlr(entryParts(0))
+                                        LogTheMessage("outlook id is---------" & entryParts(0) & "name is---------" & entryParts(1))
                                     Next
                                 Next
 
@@ -272,10 +272,10 @@ L0:
     Sub getnotesfromdeletedFlr(olFldId As String)
         LogTheMessage(" getnotesfromdeletedFlr outlook folder id " & olFldId)
 
-        Dim ito As Outlook.Items = golapp.GetNamespace("MAPI").GetFolderFromID(olFldId).Items
+        Dim folderItems As Outlook.Items = golapp.GetNamespace("MAPI").GetFolderFromID(olFldId).Items
         ' Every item is cast to NoteItem, so any other kind of item in the folder throws and stops
         ' the loop.
-        For Each itm As Outlook.NoteItem In ito
+        For Each itm As Outlook.NoteItem In folderItems
             Dim dbPath As String
             Dim zId As String
             zId = getZohonoteIdfromdb(itm.EntryID)
@@ -306,7 +306,7 @@ L0:
                 Dim folder As Outlook.MAPIFolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
                 Dim Itms As Outlook.Items = folder.Items
                 Dim str, str1, zid, zfid As String
-                Dim est As Integer
+                Dim exportedCount As Integer
                 For Each itm As Outlook.NoteItem In Itms
                     LogTheMessage("Lastmodification of the notes " & itm.LastModificationTime & "----Time from DB----" & TmpOlnoteSyncTime)
                     Try
@@ -315,7 +315,7 @@ L0:
                         ' exported. The test is strictly later, so a note modified exactly at the
                         ' cutoff is skipped.
                         If itm.LastModificationTime > TmpOlnoteSyncTime Then
-                            est = est + 1
+                            exportedCount = exportedCount + 1
                             If itm.LastModificationTime > OlnoteSyncTime Then
                                 OlnoteSyncTime = itm.LastModificationTime
                             End If
@@ -365,7 +365,7 @@ L0:
                             LogTheMessage(" -------" & noteitm.LastModificationTime & "-----" & TmpOlnoteSyncTime)
                             Try
                                 If noteitm.LastModificationTime > TmpOlnoteSyncTime Then
-                                    est = est + 1
+                                    exportedCount = exportedCount + 1
                                     If noteitm.LastModificationTime > OlnoteSyncTime Then
                                         OlnoteSyncTime = noteitm.LastModificationTime
                                     End If
@@ -397,7 +397,7 @@ L0:
                     Next
                 Next
                 ' TON is the count of notes written in both passes.
-                notesDetjsonObj.Put("TON", est)
+                notesDetjsonObj.Put("TON", exportedCount)
                 st.Write("END:VJOURNAL")
             End Using
         End Using
@@ -488,7 +488,7 @@ L1:
     End Function
 
 
-    Function getzohofIdfromdb(oolid As String) As String
+    Function getzohofIdfromdb(outlookFolderId As String) As String
 
         Dim resStr As JsonArray
         Dim dbPath As String
@@ -496,7 +496,7 @@ L1:
         Dim zcnt As Long
         Dim zrow As JsonArray
         dbPath = bGetRegUserPath & "\data.zip"
-        resStr = ReadData("select CC10 from TABLE10 where BB10== '" & SqlText(oolid) & "' ", True, dbPath)
+        resStr = ReadData("select CC10 from TABLE10 where BB10== '" & SqlText(outlookFolderId) & "' ", True, dbPath)
         zcnt = resStr.Count
         If zcnt = 0 Then
             ' The integer 0 becomes "0".
@@ -797,16 +797,16 @@ L0:
             resDel = Replace(resDel, vbCrLf, "") + ";"
             If Not String.IsNullOrEmpty(resDel) Then
                 Dim delnidstr() As String = Split(resDel, ";")
-                Dim Ndnidstr As String
+                Dim olNoteId As String
                 Dim i As Integer
                 For i = 0 To UBound(delnidstr)
                     LogTheMessage(delnidstr(i))
 
-                    Ndnidstr = NotesICSParser.getOlnoteIdByZohonoteId(delnidstr(i))
-                    If Not Ndnidstr = "0" Then
+                    olNoteId = NotesICSParser.getOlnoteIdByZohonoteId(delnidstr(i))
+                    If Not olNoteId = "0" Then
                         ' DelOLNotes has no handler. An id Outlook cannot find raises into L0
                         ' here, and the remaining ids are not processed.
-                        DelOLNotes(Ndnidstr)
+                        DelOLNotes(olNoteId)
                     End If
                 Next
 
@@ -837,11 +837,11 @@ L1:
             Dim mres As JsonArray = ReadData("delete from TABLE12 where AA12='" & SqlText(OlId) & "'", True, dbPath)
         End If
     End Sub
-    Function getnoteServerTime(Optional TIME As String = "") As String
+    Function getnoteServerTime(Optional isMillis As String = "") As String
 
         Dim reqTime As String
 
-        reqTime = urlAccess(BIZ_SERVERURL & "/notes/SyncoutlookNotes?", "action=ctime&isMillis=" & TIME & "&ticket=" & gEvdezaTicketId, False)
+        reqTime = urlAccess(BIZ_SERVERURL & "/notes/SyncoutlookNotes?", "action=ctime&isMillis=" & isMillis & "&ticket=" & gEvdezaTicketId, False)
         reqTime = Replace(reqTime, vbCrLf, "")
         If reqTime = "Session Invalid" Then
             gEvdezaTicketId = ""
