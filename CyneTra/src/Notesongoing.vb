@@ -93,11 +93,11 @@ endpart:
         On Error GoTo Err
 
         dbPath = bGetRegUserPath & "\data.zip"
-        Dim CA(), A() As String
+        Dim entries(), entryParts() As String
         Dim i, t, c, oc As Integer
         ' The input is "id#name" entries joined by commas with a trailing comma.
         ' "a1#Work,b2#Home," splits into three parts and the loop visits only the first two.
-        CA = Split(outlookfolder, ",")
+        entries = Split(outlookfolder, ",")
         c = 0
 
         ' Each array grows one slot ahead of its counter, so UBound equals the number of
@@ -105,23 +105,23 @@ endpart:
         ReDim addtozoho_folders(0)
         ReDim Outlook_folders(0)
 
-        For i = 0 To UBound(CA) - 1
-            A = Split(CA(i), "#")
-            ' For an "id#name" entry, A has two elements, so this body runs once.
-            For t = 0 To UBound(A) - 1
-                zId = checkdbdata(A(0), A(1))
+        For i = 0 To UBound(entries) - 1
+            entryParts = Split(entries(i), "#")
+            ' For an "id#name" entry, entryParts has two elements, so this body runs once.
+            For t = 0 To UBound(entryParts) - 1
+                zId = checkdbdata(entryParts(0), entryParts(1))
                 ' Zero means no TABLE10 row has this id in BB10, so the folder still has to be
                 ' created on the service.
                 If zId = 0 Then
                     ReDim Preserve addtozoho_folders(UBound(addtozoho_folders) + 1)
-                    addtozoho_folders(c).id = A(0)
-                    addtozoho_folders(c).name = A(1)
+                    addtozoho_folders(c).id = entryParts(0)
+                    addtozoho_folders(c).name = entryParts(1)
 
                     c = c + 1
                 Else
                     ReDim Preserve Outlook_folders(UBound(Outlook_folders) + 1)
-                    Outlook_folders(oc).id = A(0)
-                    Outlook_folders(oc).name = A(1)
+                    Outlook_folders(oc).id = entryParts(0)
+                    Outlook_folders(oc).name = entryParts(1)
                     oc = oc + 1
                 End If
             Next t
@@ -145,7 +145,7 @@ Err:
         defaultfolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
         Dim dbPath As String = bGetRegUserPath & "\data.zip"
 
-        Dim CA(), A() As String
+        Dim entries(), entryParts() As String
         Dim i, t, c, cid As Integer
         Dim zcatId As String
         cid = 0
@@ -155,34 +155,34 @@ Err:
         ReDim Evdeza_folders(1)
         ReDim addtooutlook_folders(1)
         defaultfolderid = ""   ' the signed-in user's own default category is taken below
-        CA = Split(zohofolder, ",")
-        For i = 0 To UBound(CA) - 1
-            A = Split(CA(i), "#")
+        entries = Split(zohofolder, ",")
+        For i = 0 To UBound(entries) - 1
+            entryParts = Split(entries(i), "#")
 
-            For t = 0 To UBound(A) - 1
+            For t = 0 To UBound(entryParts) - 1
 
                 ' The service folder named "default" is never mapped. Only the first one seen
                 ' sets defaultfolderid.
-                If A(1) <> "default" Then
+                If entryParts(1) <> "default" Then
                     On Error GoTo Err
                     ' CC10 holds the service folder id. Zero matches means the folder is
                     ' missing in Outlook.
-                    zcatId = checkzohodata(A(0), A(1))
+                    zcatId = checkzohodata(entryParts(0), entryParts(1))
                     If zcatId = 0 Then
                         ReDim Preserve addtooutlook_folders(UBound(addtooutlook_folders) + 1)
-                        addtooutlook_folders(cid).id = A(0)
-                        addtooutlook_folders(cid).name = A(1)
+                        addtooutlook_folders(cid).id = entryParts(0)
+                        addtooutlook_folders(cid).name = entryParts(1)
                         cid = cid + 1
                     Else
                         ReDim Preserve Evdeza_folders(UBound(Evdeza_folders) + 1)
-                        Evdeza_folders(c).id = A(0)
-                        Evdeza_folders(c).name = A(1)
+                        Evdeza_folders(c).id = entryParts(0)
+                        Evdeza_folders(c).name = entryParts(1)
                         c = c + 1
                     End If
 
                 Else
                     If defaultfolderid = "" Then
-                        defaultfolderid = A(0)
+                        defaultfolderid = entryParts(0)
                     End If
                 End If
             Next t
@@ -245,25 +245,25 @@ Err:
         Dim dbPath As String
         dbPath = bGetRegUserPath & "\data.zip"
 
-        Dim CA(), A() As String
+        Dim entries(), entryParts() As String
         Dim i, t As Integer
 
         ' Fetches the folder list from the service again and upserts each non-default name
         ' into TABLE11, keyed by its service id in BB11.
-        CA = Split(GetNotefolderfromzoho(), ",")
-        For i = 0 To UBound(CA) - 1
-            A = Split(CA(i), "#")
+        entries = Split(GetNotefolderfromzoho(), ",")
+        For i = 0 To UBound(entries) - 1
+            entryParts = Split(entries(i), "#")
 
-            For t = 0 To UBound(A) - 1
-                If A(1) <> "default" Then
-                    If CType(ReadData("select * from TABLE11 where BB11 =='" & SqlText(A(0)) & "'", True, dbPath), JsonArray).Count = 0 Then
+            For t = 0 To UBound(entryParts) - 1
+                If entryParts(1) <> "default" Then
+                    If CType(ReadData("select * from TABLE11 where BB11 =='" & SqlText(entryParts(0)) & "'", True, dbPath), JsonArray).Count = 0 Then
 
                         Dim rs9 As JsonArray
-                        rs9 = ReadData("insert into TABLE11 values('" & escape(A(1)) & "','" & SqlText(A(0)) & "')", True, dbPath)
+                        rs9 = ReadData("insert into TABLE11 values('" & escape(entryParts(1)) & "','" & SqlText(entryParts(0)) & "')", True, dbPath)
 
                     Else
                         Dim rs9 As JsonArray
-                        rs9 = ReadData("update TABLE11 set AA11 = '" & escape(A(1)) & "' where BB11 ='" & SqlText(A(0)) & "'", True, dbPath)
+                        rs9 = ReadData("update TABLE11 set AA11 = '" & escape(entryParts(1)) & "' where BB11 ='" & SqlText(entryParts(0)) & "'", True, dbPath)
                     End If
                 End If
             Next t
@@ -293,12 +293,12 @@ Err:
             rs1 = ReadData("select CC10 from TABLE10 where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, dbPath)
 
             If rs1.Count > 0 Then
-                Dim duodic, evdeza_nl As JsonArray
+                Dim row, evdeza_nl As JsonArray
                 Dim newfolder, pid, pname As String
                 Dim index As Integer
                 evdeza_nl = rs1
-                duodic = evdeza_nl.Item(0)
-                index = getEvdezaName(duodic.Item(0))
+                row = evdeza_nl.Item(0)
+                index = getEvdezaName(row.Item(0))
                 ' A mapped service id missing from Evdeza_folders ends the whole sub, so no
                 ' folders are created on either side in this run.
                 If index < 0 Then
@@ -376,18 +376,18 @@ Err:
     ''' Returns the index of the last matching entry, or -1 when none matches.
     ''' </summary>
     Function getEvdezaName(ByVal zId As String) As Integer
-        Dim i, zcname As Integer
+        Dim i, matchIndex As Integer
 
-        zcname = -1
+        matchIndex = -1
 
         For i = 0 To UBound(Evdeza_folders) - 1
             If Evdeza_folders(i).id = zId Then
-                zcname = i
+                matchIndex = i
 
             End If
         Next i
 
-        getEvdezaName = zcname
+        getEvdezaName = matchIndex
 
     End Function
     Private Function SqlText(ByVal value As String) As String
