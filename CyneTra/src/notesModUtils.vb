@@ -138,7 +138,7 @@ logerrorHandler:
         ' Any error from here on, such as a last-modified value CDate cannot parse, jumps to
         ' errorHandle. The remaining notes are skipped and AZN is not stored.
         On Error GoTo errorHandle
-        Dim olAppEvent As Outlook.NoteItem
+        Dim olNote As Outlook.NoteItem
         Dim olFolder As Outlook.MAPIFolder
         Dim json_count As Integer
         Dim oldate As Date
@@ -155,11 +155,11 @@ logerrorHandler:
         json_count = notesArray.Count
         If (notesArray.Count > 0) Then
             For count = 0 To json_count - 1
-                Dim eventAppointment As JsonObject = notesArray.Item(count)
-                oldate = CDate(eventAppointment("last-modified"))
-                zohofolderId = eventAppointment("cateId")
-                evdezaId = eventAppointment("noteId")
-                des = eventAppointment("description")
+                Dim noteJson As JsonObject = notesArray.Item(count)
+                oldate = CDate(noteJson("last-modified"))
+                zohofolderId = noteJson("cateId")
+                evdezaId = noteJson("noteId")
+                des = noteJson("description")
                 ' The service's default folder id maps to the Outlook default Notes folder. Other
                 ' ids are looked up in the database.
                 If zohofolderId <> defaultfolderid Then
@@ -177,57 +177,57 @@ logerrorHandler:
                     olid = "0"
                 End If
                 If olid <> "0" Then
-                    olAppEvent = golapp.GetNamespace("MAPI").GetItemFromID((olid))
+                    olNote = golapp.GetNamespace("MAPI").GetItemFromID((olid))
                     ' A note whose mapped folder differs from its current Outlook folder is moved
                     ' by deleting it and adding a fresh item in the target folder. The database is
                     ' updated with the old parent EntryID before Delete, while the item can still
                     ' be read.
-                    If newId <> "Default" And newId <> olAppEvent.Parent.EntryID Then
-                        NotesICSParser.updateOLNoteIdindb(olAppEvent.Parent.EntryID)
-                        olAppEvent.Delete()
+                    If newId <> "Default" And newId <> olNote.Parent.EntryID Then
+                        NotesICSParser.updateOLNoteIdindb(olNote.Parent.EntryID)
+                        olNote.Delete()
 
-                        olAppEvent = olFolder.Items.Add(Outlook.OlItemType.olNoteItem)
+                        olNote = olFolder.Items.Add(Outlook.OlItemType.olNoteItem)
                     End If
                 Else
-                    olAppEvent = olFolder.Items.Add(Outlook.OlItemType.olNoteItem)
+                    olNote = olFolder.Items.Add(Outlook.OlItemType.olNoteItem)
                 End If
                 ' Only notes already linked to an Outlook item go through the conflict check. New
                 ' items always take the "Nothing" branch.
                 If olid <> "0" Then
-                    checkcon = NotesICSParser.chkConf(olAppEvent.EntryID, evdezaId, CStr(oldate))
+                    checkcon = NotesICSParser.chkConf(olNote.EntryID, evdezaId, CStr(oldate))
                 Else
                     checkcon = "Nothing"
                 End If
                 ' OlnoteSyncTime only moves forward, to the latest modification time seen. A time
                 ' equal to 1/1/4501 is not used, and the current time is taken instead.
                 If checkcon = "Nothing" Then
-                    If olAppEvent.LastModificationTime > OlnoteSyncTime Then
-                        If olAppEvent.LastModificationTime = "1/1/4501" Then
+                    If olNote.LastModificationTime > OlnoteSyncTime Then
+                        If olNote.LastModificationTime = "1/1/4501" Then
                             OlnoteSyncTime = Now()
                         Else
-                            OlnoteSyncTime = olAppEvent.LastModificationTime
+                            OlnoteSyncTime = olNote.LastModificationTime
                         End If
                     End If
-                    olAppEvent.Body = des
+                    olNote.Body = des
                     AddtoOlCount += 1
-                    olAppEvent.Save()
-                    Notes.addzohonotesinoutlook(olAppEvent.EntryID, evdezaId, olFolder.EntryID)
+                    olNote.Save()
+                    Notes.addzohonotesinoutlook(olNote.EntryID, evdezaId, olFolder.EntryID)
                 ElseIf checkcon = "Check" Then
-                    olAppEvent.Body = des
+                    olNote.Body = des
                     AddtoOlCount += 1
-                    olAppEvent.Save()
-                    If olAppEvent.LastModificationTime > OlnoteSyncTime Then
-                        If olAppEvent.LastModificationTime = "1/1/4501" Then
+                    olNote.Save()
+                    If olNote.LastModificationTime > OlnoteSyncTime Then
+                        If olNote.LastModificationTime = "1/1/4501" Then
                             OlnoteSyncTime = Date.Now
                         Else
-                            OlnoteSyncTime = olAppEvent.LastModificationTime
+                            OlnoteSyncTime = olNote.LastModificationTime
                         End If
                     End If
-                    Notes.addzohonotesinoutlook(olAppEvent.EntryID, evdezaId, olFolder.EntryID)
-                    olAppEvent.Save()
+                    Notes.addzohonotesinoutlook(olNote.EntryID, evdezaId, olFolder.EntryID)
+                    olNote.Save()
                 ElseIf checkcon = "False" Then
-                    NotesICSParser.ModifynoteinEvdeza(evdezaId, olAppEvent.Body, zohofolderId)
-                    olAppEvent = Nothing
+                    NotesICSParser.ModifynoteinEvdeza(evdezaId, olNote.Body, zohofolderId)
+                    olNote = Nothing
                 End If
             Next
             LogTheMessage("Parsing ended")
@@ -239,21 +239,21 @@ logerrorHandler:
         Dim Getfld As JsonArray
         Dim Getfldcount As Integer
         Dim arr As JsonArray
-        Dim a1 As String
+        Dim commaIds As String
         ConfDatadbName = bGetRegUserPath & EVDEZA_USER_DATA
         Getfld = Database.ReadData("select AA16 from TABLE16", True, ConfDatadbName)
         Getfldcount = Getfld.Count
-        a1 = ""
+        commaIds = ""
         ' Values are joined with a trailing comma, e.g. 11 and 12 give "11,12,".
         If Getfldcount > 0 Then
             arr = CType(Getfld(0), JsonArray)
             For p = 0 To Getfldcount - 1
-                a1 = a1 & Getfld(p)(0) & ","
+                commaIds = commaIds & Getfld(p)(0) & ","
             Next
         End If
         ' With no rows the deleted-folder fetch is skipped.
-        If a1 <> "" Then
-            NotesICSParser.getNotesbyFolder(a1)
+        If commaIds <> "" Then
+            NotesICSParser.getNotesbyFolder(commaIds)
         End If
         Exit Function
 errorHandle:
