@@ -208,7 +208,7 @@ Err:
         dbPath = bGetRegUserPath & "\data.zip"
 
         Dim cid As Long
-        cid = CType(ReadData("select * from TABLE10 where BB10 =='" & SqlText(catId) & "'", True, dbPath), JsonArray).Count
+        cid = ReadData("select * from TABLE10 where BB10 =='" & SqlText(catId) & "'", True, dbPath).Count
         Return cid
     End Function
     Function checkzohodata(ByVal zohocatid As String, ByVal catname As String) As Long
@@ -218,7 +218,7 @@ Err:
         Dim cid As Long
         dbPath = bGetRegUserPath & "\data.zip"
 
-        cid = CType(ReadData("select * from TABLE10 where CC10 =='" & SqlText(Trim(zohocatid)) & "'", True, dbPath), JsonArray).Count
+        cid = ReadData("select * from TABLE10 where CC10 =='" & SqlText(Trim(zohocatid)) & "'", True, dbPath).Count
         Return cid
     End Function
 
@@ -256,7 +256,7 @@ Err:
 
             For t = 0 To UBound(entryParts) - 1
                 If entryParts(1) <> "default" Then
-                    If CType(ReadData("select * from TABLE11 where BB11 =='" & SqlText(entryParts(0)) & "'", True, dbPath), JsonArray).Count = 0 Then
+                    If ReadData("select * from TABLE11 where BB11 =='" & SqlText(entryParts(0)) & "'", True, dbPath).Count = 0 Then
 
                         Dim rs9 As JsonArray
                         rs9 = ReadData("insert into TABLE11 values('" & escape(entryParts(1)) & "','" & SqlText(entryParts(0)) & "')", True, dbPath)
