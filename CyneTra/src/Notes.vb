@@ -300,8 +300,7 @@ L0:
             Using st As StreamWriter = New StreamWriter(fs, UTF8)
                 st.Write("BEGIN:VJOURNAL" & vbCrLf)
                 st.Write("X-WR-TIMEZONE:IST" & vbCrLf)
-                Dim allfolder As String = all_folders
-                Dim oStr As String() = Split(allfolder, ",")
+                Dim oStr As String() = Split(all_folders, ",")
                 Dim idObj() As String
                 Dim folder As Outlook.MAPIFolder = golapp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
                 Dim Itms As Outlook.Items = folder.Items
@@ -435,10 +434,8 @@ L0:
 
 
         LogTheMessage("Response from evdeza " & oXMLAddnotestozohoHttp)
-        Dim oval As String
-        oval = "true"
 
-        addnotestozoho = oval
+        addnotestozoho = "true"
     End Function
     Function getnotesICS(str As String) As String
         On Error GoTo L0

@@ -9,15 +9,13 @@ Public Class notesTimeConvertion
     ''' </summary>
     Public Function notestriggerfn(ByVal app As Outlook.Application, ByVal zticket As String, ByVal upath As String, ByVal serverurl As String) As JsonObject
         golapp = app
-        Dim notesSyncMsg As New JsonObject
         bGetRegUserPath = upath
         LogTheMessage("notes trigger function called ")
         gEvdezaTicketId = zticket
         BIZ_SERVERURL = serverurl
         SetUsernotevalue()
 
-        notesSyncMsg = callmain()
-        Return notesSyncMsg
+        Return callmain()
     End Function
     Public Function callmain() As JsonObject
         ' Any error jumps to the logging block and the counters object is still returned,
@@ -207,19 +205,15 @@ Err:
 
         dbPath = bGetRegUserPath & "\data.zip"
 
-        Dim cid As Long
-        cid = ReadData("select * from TABLE10 where BB10 =='" & SqlText(catId) & "'", True, dbPath).Count
-        Return cid
+        Return ReadData("select * from TABLE10 where BB10 =='" & SqlText(catId) & "'", True, dbPath).Count
     End Function
     Function checkzohodata(ByVal zohocatid As String, ByVal catname As String) As Long
         LogTheMessage("checkzohodata   called  evdeza id : " & zohocatid)
 
         Dim dbPath As String
-        Dim cid As Long
         dbPath = bGetRegUserPath & "\data.zip"
 
-        cid = ReadData("select * from TABLE10 where CC10 =='" & SqlText(Trim(zohocatid)) & "'", True, dbPath).Count
-        Return cid
+        Return ReadData("select * from TABLE10 where CC10 =='" & SqlText(Trim(zohocatid)) & "'", True, dbPath).Count
     End Function
 
     Function addeditfolder(ByVal zohocatid As String, ByVal catname As String) As String
@@ -293,11 +287,10 @@ Err:
             rs1 = ReadData("select CC10 from TABLE10 where BB10=='" & SqlText(Outlook_folders(i).id) & "'", True, dbPath)
 
             If rs1.Count > 0 Then
-                Dim row, evdeza_nl As JsonArray
+                Dim row As JsonArray
                 Dim newfolder, pid, pname As String
                 Dim index As Integer
-                evdeza_nl = rs1
-                row = evdeza_nl.Item(0)
+                row = rs1.Item(0)
                 index = getEvdezaName(row.Item(0))
                 ' A mapped service id missing from Evdeza_folders ends the whole sub, so no
                 ' folders are created on either side in this run.

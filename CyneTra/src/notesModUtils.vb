@@ -281,8 +281,7 @@ errorHandle:
     ''' Doubles single quotes for use inside SQL string literals, e.g. O'Neil becomes O''Neil.
     ''' </summary>
     Public Function escape(ByVal str As String) As String
-        Dim temp As String = Replace(str, "'", "''")
-        escape = temp
+        escape = Replace(str, "'", "''")
     End Function
 
     ''' <summary>
@@ -315,8 +314,7 @@ errorHandle:
     Public Function getICSValue(ByVal str As String) As String
         ' Returns the text after the first colon, e.g. "SUMMARY:Lunch" gives "Lunch". With no
         ' colon, InStr gives 0 and the whole string is returned.
-        Dim temp As String = Mid(str, InStr(str, ":") + 1, Len(str))
-        getICSValue = temp
+        getICSValue = Mid(str, InStr(str, ":") + 1, Len(str))
     End Function
     ' Communication from Outlook to Evdeza
     Public Function urlAccess(ByVal url As String, ByVal content As String, Optional ByVal gets As Boolean = False) As String
@@ -384,8 +382,7 @@ errorHandle:
             objHttpReq.Headers = UFheaders
             ' KeepAlive is off, so the connection closes after this upload.
             objHttpReq.KeepAlive = False
-            Dim nPostData As String = olxml
-            Dim byteArray As Byte() = Encoding.UTF8.GetBytes(nPostData)
+            Dim byteArray As Byte() = Encoding.UTF8.GetBytes(olxml)
 
             Dim requestStream As IO.Stream = objHttpReq.GetRequestStream()
             requestStream.Write(byteArray, 0, byteArray.Length)
