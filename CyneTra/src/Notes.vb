@@ -67,7 +67,6 @@ Module Notes
     Public Function GetDeletedzohoFolders()
         LogTheMessage("Getting Deleted Folders from evdeza ....")
         Dim dbPath, fres As String
-        Dim olitms As Object
         dbPath = bGetRegUserPath & "\data.zip"
         Dim zfnames As JsonArray = ReadData("select CC10,AA10,BB10 from TABLE10", True, dbPath)
 
@@ -97,8 +96,8 @@ Module Notes
 
                         ' The mapping rows are removed whether or not the user agreed, so a
                         ' declined folder is not asked about again and is no longer tracked.
-                        olitms = ReadData("delete FROM TABLE10 where CC10='" & SqlText(zrow(0)) & "'", True, dbPath)
-                        olitms = ReadData("delete FROM TABLE11 where BB11='" & SqlText(zrow(0)) & "'", True, dbPath)
+                        ReadData("delete FROM TABLE10 where CC10='" & SqlText(zrow(0)) & "'", True, dbPath)
+                        ReadData("delete FROM TABLE11 where BB11='" & SqlText(zrow(0)) & "'", True, dbPath)
                     End If
                 ElseIf Trim(fres) = "-1" Then
 
@@ -138,7 +137,6 @@ L0:
                 Dim zrow As JsonArray
                 Dim i As Integer
                 Dim rflcnt As Integer = 0
-                Dim mreq As JsonArray
                 Dim box As Integer
                 Dim inOutlook, onServer As String
                 For i = 0 To zcnt - 1
@@ -190,7 +188,7 @@ L0:
 
                                 deletefolderinzoho(zrow(2))
                                 ' SQLite accepts == as equality.
-                                mreq = ReadData("delete from TABLE11 where BB11 == '" & SqlText(zrow(2)) & "'", True, dbPath)
+                                ReadData("delete from TABLE11 where BB11 == '" & SqlText(zrow(2)) & "'", True, dbPath)
                             Else
                                 ' On a declined delete, the folder is recorded in
                                 ' getdeletedOl_folders, chkfoldernotes is set, and note mappings
@@ -203,10 +201,10 @@ L0:
                                 getdeletedOl_folders(rflcnt).id = zrow(2)
                                 getdeletedOl_folders(rflcnt).name = zrow(1)
                                 rflcnt = rflcnt + 1
-                                mreq = ReadData("delete from TABLE12  where CC12== '" & SqlText(zrow(2)) & "' ", True, dbPath)
+                                ReadData("delete from TABLE12  where CC12== '" & SqlText(zrow(2)) & "' ", True, dbPath)
                             End If
                             ' Runs for both answers, so the folder mapping is removed either way.
-                            mreq = ReadData("delete from TABLE10  where BB10== '" & SqlText(zrow(0)) & "' ", True, dbPath)
+                            ReadData("delete from TABLE10  where BB10== '" & SqlText(zrow(0)) & "' ", True, dbPath)
                             LogTheMessage("Finished evdeza fld delete")
 
                         End If
@@ -282,7 +280,7 @@ L0:
             Callzohodelete(zId, gEvdezaTicketId)
             LogTheMessage("zId--------" & zId)
             dbPath = bGetRegUserPath & "\data.zip"
-            Dim mres As Object() = ReadData(" delete from TABLE12  where AA12== '" & SqlText(itm.EntryID) & "' ", True, dbPath)
+            ReadData(" delete from TABLE12  where AA12== '" & SqlText(itm.EntryID) & "' ", True, dbPath)
         Next
 
 
@@ -674,14 +672,13 @@ L0:
 
         Dim dbPath As String
         dbPath = bGetRegUserPath & "\data.zip"
-        Dim resStr As JsonArray
 
         ' Dates are stored as text, and that text keeps whole seconds only. Example: a newest note
         ' at 10:00:05.7 is saved as 10:00:07. When reread, the note is not later than that and is
         ' not exported again. A saved 10:00:05 would let it through once more.
         OlnoteSyncTime = OlnoteSyncTime.AddSeconds(2)
 
-        resStr = ReadData("update TABLE5 set BB5= '" & SqlText(OlnoteSyncTime) & "',CC5= '" & SqlText(ZohonoteSyncTime) & "' where AA5= 2", True, dbPath)
+        ReadData("update TABLE5 set BB5= '" & SqlText(OlnoteSyncTime) & "',CC5= '" & SqlText(ZohonoteSyncTime) & "' where AA5= 2", True, dbPath)
 
         Try
 
@@ -769,7 +766,7 @@ L0:
         End If
         dbPath = bGetRegUserPath & "\data.zip"
         ' Any other reply counts as done and drops every mapping with this remote id.
-        Dim mres As Object() = ReadData("delete from TABLE12 where BB12='" & SqlText(EvdezaId) & "'", True, dbPath)
+        ReadData("delete from TABLE12 where BB12='" & SqlText(EvdezaId) & "'", True, dbPath)
 
     End Sub
 
@@ -831,7 +828,7 @@ L1:
         If Not nitm Is Nothing Then
             nitm.Delete()
             dbPath = bGetRegUserPath & "\data.zip"
-            Dim mres As JsonArray = ReadData("delete from TABLE12 where AA12='" & SqlText(OlId) & "'", True, dbPath)
+            ReadData("delete from TABLE12 where AA12='" & SqlText(OlId) & "'", True, dbPath)
         End If
     End Sub
     Function getnoteServerTime(Optional isMillis As String = "") As String
@@ -861,10 +858,9 @@ L1:
         Try
             Dim dbPath As String
             dbPath = bGetRegUserPath & "\data.zip"
-            Dim resStr As JsonArray
             ' OlModTime arrives as text in the current culture's date format. Returns False if the
             ' insert fails.
-            resStr = ReadData("insert into TABLE13 values('" & SqlText(OutlookStr) & "','" & SqlText(EvdezaStr) & "','" & SqlText(OlModTime) & "')", True, dbPath)
+            ReadData("insert into TABLE13 values('" & SqlText(OutlookStr) & "','" & SqlText(EvdezaStr) & "','" & SqlText(OlModTime) & "')", True, dbPath)
             notesConflictEntry = True
         Catch ex As Exception
             LogTheMessage("Conflict error " & ex.Message)

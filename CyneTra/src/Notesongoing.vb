@@ -252,12 +252,10 @@ Err:
                 If entryParts(1) <> "default" Then
                     If ReadData("select * from TABLE11 where BB11 =='" & SqlText(entryParts(0)) & "'", True, dbPath).Count = 0 Then
 
-                        Dim rs9 As JsonArray
-                        rs9 = ReadData("insert into TABLE11 values('" & escape(entryParts(1)) & "','" & SqlText(entryParts(0)) & "')", True, dbPath)
+                        ReadData("insert into TABLE11 values('" & escape(entryParts(1)) & "','" & SqlText(entryParts(0)) & "')", True, dbPath)
 
                     Else
-                        Dim rs9 As JsonArray
-                        rs9 = ReadData("update TABLE11 set AA11 = '" & escape(entryParts(1)) & "' where BB11 ='" & SqlText(entryParts(0)) & "'", True, dbPath)
+                        ReadData("update TABLE11 set AA11 = '" & escape(entryParts(1)) & "' where BB11 ='" & SqlText(entryParts(0)) & "'", True, dbPath)
                     End If
                 End If
             Next t

@@ -294,9 +294,8 @@ errorHandle:
             OCalDel = False
             ' clean the database
             Dim dbName As String
-            Dim TASKTable As JsonArray
             dbName = bGetRegUserPath & EVDEZA_USER_DATA
-            TASKTable = Database.ReadData("delete FROM TABLE13", True, dbName)
+            Database.ReadData("delete FROM TABLE13", True, dbName)
         Catch ex As Exception
             LogTheMessage(ex.Source)
             LogTheMessage(ex.Message)
