@@ -4,7 +4,7 @@ Module Database
     ''' Rows of the query on the user's data.zip (a SQLite file), each row a JsonArray of its column values;
     ''' statements without rows give an empty list; an SQLite error is logged and raised again. values fill @p0, @p1, ...
     ''' </summary>
-    Public Function ReadData(ByVal qry As String, ByVal rtn As Boolean, ByVal upath As String, ParamArray values() As Object) As DataRows
+    Public Function ReadData(ByVal qry As String, ByVal rtn As Boolean, ByVal upath As String, ParamArray values() As Object) As JsonArray
         Try
             Using conn As New SQLiteConnection("Data Source=" & upath & ";"), cmd As SQLiteCommand = conn.CreateCommand()
                 conn.Open()
@@ -12,7 +12,7 @@ Module Database
                 For i = 0 To values.Length - 1
                     cmd.Parameters.AddWithValue("@p" & i, values(i))
                 Next
-                Dim rows As New DataRows
+                Dim rows As New JsonArray
                 Using reader = cmd.ExecuteReader()
                     While reader.Read
                         Dim row As New JsonArray
@@ -30,10 +30,3 @@ Module Database
         End Try
     End Function
 End Module
-
-''' <summary>The rows ReadData gives: a JsonArray, also taken where a caller keeps them as Object().</summary>
-Friend Class DataRows : Inherits JsonArray
-    Public Shared Widening Operator CType(ByVal r As DataRows) As Object()
-        Return r.InnerList.ToArray()
-    End Operator
-End Class
