@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 
 Public Class Modules
 
-    Private Sub Form3_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Modules_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' While migrating, Calendar is forced on and locked, so it always counts as a chosen
         ' module.
         If Util.MigrateBool Then
