@@ -1,8 +1,8 @@
 Public Class Form1
     Function checkOlExists() As Boolean
-        ol = IsOutlookInstalled()
+        outlookInstalled = IsOutlookInstalled()
 
-        Return ol
+        Return outlookInstalled
     End Function
 
     ''' <summary>

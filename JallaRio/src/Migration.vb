@@ -37,15 +37,15 @@ Public Class Migration
     End Sub
     ''' <summary>
     ''' Nothing happens if neither option is checked. Both branches set MigrateBool, so it records
-    ''' that the question was answered, while mig holds the Yes or No answer.
+    ''' that the question was answered, while migrationAnswer holds the Yes or No answer.
     ''' </summary>
     Private Sub PictureBox2_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox2.MouseUp
         If (RadioButton1.Checked = True) Then
-            mig = True
+            migrationAnswer = True
             MigrateBool = True
             Modules.Show()
         ElseIf (RadioButton2.Checked = True) Then
-            mig = False
+            migrationAnswer = False
             MigrateBool = True
             Modules.Show()
         End If

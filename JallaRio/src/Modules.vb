@@ -93,9 +93,9 @@ Public Class Modules
             Modulesstring = idx(0) & "," & idx(1) & "," & idx(2) & "," & idx(3) & "," & idx(4) & "," & idx(5)
             RegistryEntry.AddRegEntry("Modules", Modulesstring)
             RegistryEntry.AddRegEntry("SyncTime", CStr(Util.getsynctime))
-            RegistryEntry.AddRegEntry("EvdezaCalendar", CStr(Util.zc))
-            RegistryEntry.AddRegEntry("Outlook", CStr(Util.ol))
-            RegistryEntry.AddRegEntry("Migration", CStr(Util.mig))
+            RegistryEntry.AddRegEntry("EvdezaCalendar", CStr(Util.evdezaCalendar))
+            RegistryEntry.AddRegEntry("Outlook", CStr(Util.outlookInstalled))
+            RegistryEntry.AddRegEntry("Migration", CStr(Util.migrationAnswer))
 
             ' All registry values are written before the sync application is started.
             Me.Close()

@@ -4,9 +4,9 @@ Module Util
     ''' </summary>
     Public img_loc As String = IO.Path.Combine(Application.StartupPath, "images", "install") & IO.Path.DirectorySeparatorChar
     Public StPath As String = Application.StartupPath
-    Public zc As Boolean
-    Public ol As Boolean
-    Public mig As Boolean
+    Public evdezaCalendar As Boolean
+    Public outlookInstalled As Boolean
+    Public migrationAnswer As Boolean
     Public getsynctime As Integer
     Public MigrateBool As Boolean = False
 End Module
