@@ -6,15 +6,15 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' On Error Resume Next leaves s as Nothing when CreateObject fails, so a machine without
+    ''' On Error Resume Next leaves outlookApp as Nothing when CreateObject fails, so a machine without
     ''' Outlook returns False.
     ''' </summary>
     Function IsOutlookInstalled() As Boolean
         On Error Resume Next
 
 
-        Dim s = CreateObject("Outlook.Application")
-        Return s Is Nothing = False
+        Dim outlookApp = CreateObject("Outlook.Application")
+        Return outlookApp Is Nothing = False
     End Function
 
     Private Sub PictureBox2_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox2.MouseDown
@@ -76,12 +76,12 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim s() As System.Diagnostics.Process
+        Dim syncProcesses() As System.Diagnostics.Process
         ' Only the first matching process is killed; an empty array means none is running and
         ' nothing happens.
-        s = System.Diagnostics.Process.GetProcessesByName("Evdeza_Mail_Suite_Sync")
-        If s.Length > 0 Then
-            s(0).Kill()
+        syncProcesses = System.Diagnostics.Process.GetProcessesByName("Evdeza_Mail_Suite_Sync")
+        If syncProcesses.Length > 0 Then
+            syncProcesses(0).Kill()
         End If
     End Sub
 

@@ -4,11 +4,11 @@ Module RegistryEntry
     ''' CreateRegEntry runs first so the writable open below finds the key. The value is stored as a
     ''' string, and vbNull is returned rather than a result.
     ''' </summary>
-    Function AddRegEntry(ByVal mdul As String, ByVal val As String)
+    Function AddRegEntry(ByVal valueName As String, ByVal val As String)
         CreateRegEntry()
         Dim regKey As RegistryKey
         regKey = Registry.CurrentUser.OpenSubKey("Software\PelviVo", True)
-        regKey.SetValue(mdul, val)
+        regKey.SetValue(valueName, val)
         regKey.Close()
         Return vbNull
     End Function
@@ -31,7 +31,7 @@ Module RegistryEntry
     ''' This reads a different key from the one written above. It gives "" if that key is missing,
     ''' "0" if the value is missing, and "null" on any exception.
     ''' </summary>
-    Function GetRegValue(ByVal regKey As String)
+    Function GetRegValue(ByVal valueName As String)
         Dim path As String = "null"
         Try
             Dim Key As RegistryKey
@@ -39,7 +39,7 @@ Module RegistryEntry
             If (IsNothing(Key)) Then
                 path = ""
             Else
-                path = Key.GetValue(regKey, "0")
+                path = Key.GetValue(valueName, "0")
             End If
             Return path
         Catch ex As Exception
