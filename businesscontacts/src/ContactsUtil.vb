@@ -62,7 +62,7 @@ Module ContactsUtil
         Dim dbpath = gsEvdezaUserFolder + "\data.zip"
         Dim qry As String
         Dim data As JsonArray
-        Dim str1 As String
+        Dim insertQry As String
 
 
         ' Both the lookup and the insert trim, so the duplicate check compares the same form that
@@ -72,8 +72,8 @@ Module ContactsUtil
         If data.Count = 0 Then
             ' The insert is positional: Outlook id, service id, folder, UID, then the fixed source
             ' tag 'OUTLOOK'. The order must match TABLE2's five columns.
-            str1 = "insert into " + "TABLE2" + " values('" + EscapeSql(Trim(OlStr)) + "','" + EscapeSql(Trim(EvdezaStr)) + "','" + EscapeSql(Trim(OlFldStr)) + "','" + EscapeSql(Trim(UID)) + "','OUTLOOK')"
-            data = readdata(dbpath, str1)
+            insertQry = "insert into " + "TABLE2" + " values('" + EscapeSql(Trim(OlStr)) + "','" + EscapeSql(Trim(EvdezaStr)) + "','" + EscapeSql(Trim(OlFldStr)) + "','" + EscapeSql(Trim(UID)) + "','OUTLOOK')"
+            data = readdata(dbpath, insertQry)
             Return True
 
         End If
@@ -138,7 +138,7 @@ L0:
         Dim data As JsonArray
         Dim data2 As JsonArray
         Dim data3 As JsonArray
-        Dim UTCtime, diff, OlTime As Date
+        Dim UTCtime, shiftedTime, OlTime As Date
         Dim zTimeDiff As String
 
         qry = "select CC4 from TABLE4 where BB4='" & EscapeSql(Trim$(EvdezaStr)) & "'"
@@ -157,8 +157,8 @@ L0:
 
             ' The offset is a count of seconds added to the stored Outlook time (CC4) of the first
             ' matching TABLE4 row. For example, 19800 moves it 5.5 hours later before the comparison.
-            diff = DateAdd(DateInterval.Second, CDbl(zTimeDiff), CDate(data2(0)))
-            OlTime = CDate(Format(diff, "yyyy-MM-dd HH:mm:ss"))
+            shiftedTime = DateAdd(DateInterval.Second, CDbl(zTimeDiff), CDate(data2(0)))
+            OlTime = CDate(Format(shiftedTime, "yyyy-MM-dd HH:mm:ss"))
 
 
             If OlTime > UTCtime Then
@@ -183,11 +183,11 @@ L0:
         Dim fno As Integer
 
         Dim Items As Outlook.Items
-        Dim olCurrentCalendarItem As Outlook.ContactItem
+        Dim olContact As Outlook.ContactItem
         Dim dbpath, qry As String
         Dim retData, data, resData As JsonArray
         Dim count As Integer
-        Dim distrec As Integer
+        Dim partNo As Integer
         Dim OutlookCountcontact As Object
 
 
@@ -200,14 +200,14 @@ L0:
 
         OutlookCountcontact = 0
 
-        Dim vaj() As String
+        Dim firstEntryParts() As String
 
         ' OpenMode.Output truncates any file left from an earlier run.
         FileOpen(fno, gsEvdezaUserFolder + "\" + "Outlookcontact.vcf", OpenMode.Output)
         ' Only the first comma-separated entry is read. Its part before '#' is the folder EntryID.
-        Dim str8() = Split(olFldr, ",")
-        vaj = Split(str8(0), "#")
-        Items = golApp.GetNamespace("MAPI").GetFolderFromID(vaj(0)).Items
+        Dim folderEntries() = Split(olFldr, ",")
+        firstEntryParts = Split(folderEntries(0), "#")
+        Items = golApp.GetNamespace("MAPI").GetFolderFromID(firstEntryParts(0)).Items
         LogTheMessage("EvdezaContacts.contactUtil : Contacts item count - GetOLVCFCon :  " & Items.Count, 0)
 
         If (Items.Count > 0) Then
@@ -218,9 +218,9 @@ L0:
 
                 dbpath = bGetRegUserPath + "\" + "data.zip"
 
-                For Each olCurrentCalendarItem In Items
+                For Each olContact In Items
                     Try
-                        qry = "select EntryID,EntityID,FLAG from conMapping where EntryID='" & EscapeSql(olCurrentCalendarItem.EntryID) & "'"
+                        qry = "select EntryID,EntityID,FLAG from conMapping where EntryID='" & EscapeSql(olContact.EntryID) & "'"
                         data = readdata(dbpath, qry)
 
                         ' count drives the 200-card file rollover. Contacts skipped for age or an
@@ -231,7 +231,7 @@ L0:
                             retData = data(0)
                             ' A mapped contact not modified since outlooktime is not exported and
                             ' gets FLAG 'S'.
-                            If (olCurrentCalendarItem.LastModificationTime > outlooktime) Then
+                            If (olContact.LastModificationTime > outlooktime) Then
                                 If Not (retData(1).ToString.Contains("ORG")) Then 'This Condition will not run when Organisation not Allowed
                                     ' FLAG 'M' suppresses export once and is reset to 'S' at the
                                     ' matching Else.
@@ -239,38 +239,38 @@ L0:
                                         OutlookCountcontact = OutlookCountcontact + 1
                                         str = "BEGIN:VCARD"
                                         str = str & vbCrLf & "VERSION:3.0"
-                                        str = str & vbCrLf & "X-ZCLIENT-ID:" & olCurrentCalendarItem.EntryID
+                                        str = str & vbCrLf & "X-ZCLIENT-ID:" & olContact.EntryID
                                         ' Only mapped contacts carry X-ZCONTACT-ID. Unmapped cards
                                         ' below have just X-ZCLIENT-ID, the Outlook EntryID.
                                         str = str & vbCrLf & "X-ZCONTACT-ID:" & retData(1)
-                                        str = str & vbCrLf & "N:" & olCurrentCalendarItem.LastName & ";" & olCurrentCalendarItem.FirstName & ";" & olCurrentCalendarItem.MiddleName & ";" & olCurrentCalendarItem.NickName & ";"
-                                        str = str & vbCrLf & "FN:" & olCurrentCalendarItem.FirstName
-                                        str = str & vbCrLf & "MN:" & olCurrentCalendarItem.MiddleName
-                                        str = str & vbCrLf & "LN:" & olCurrentCalendarItem.LastName
-                                        str = str & vbCrLf & "NICKNAME:" & olCurrentCalendarItem.NickName
-                                        str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email1Address
-                                        str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email2Address
-                                        str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email3Address
-                                        str = str & vbCrLf & "TEL;TYPE=CELL:" & olCurrentCalendarItem.MobileTelephoneNumber
-                                        str = str & vbCrLf & "TEL;TYPE=HOME:" & olCurrentCalendarItem.HomeTelephoneNumber
-                                        str = str & vbCrLf & "TEL;TYPE=FAX:" & olCurrentCalendarItem.BusinessFaxNumber
-                                        str = str & vbCrLf & "TEL;TYPE=WORK:" & olCurrentCalendarItem.BusinessTelephoneNumber
-                                        str = str & vbCrLf & "TEL;TYPE=OTHER:" & olCurrentCalendarItem.OtherTelephoneNumber
+                                        str = str & vbCrLf & "N:" & olContact.LastName & ";" & olContact.FirstName & ";" & olContact.MiddleName & ";" & olContact.NickName & ";"
+                                        str = str & vbCrLf & "FN:" & olContact.FirstName
+                                        str = str & vbCrLf & "MN:" & olContact.MiddleName
+                                        str = str & vbCrLf & "LN:" & olContact.LastName
+                                        str = str & vbCrLf & "NICKNAME:" & olContact.NickName
+                                        str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olContact.Email1Address
+                                        str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olContact.Email2Address
+                                        str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olContact.Email3Address
+                                        str = str & vbCrLf & "TEL;TYPE=CELL:" & olContact.MobileTelephoneNumber
+                                        str = str & vbCrLf & "TEL;TYPE=HOME:" & olContact.HomeTelephoneNumber
+                                        str = str & vbCrLf & "TEL;TYPE=FAX:" & olContact.BusinessFaxNumber
+                                        str = str & vbCrLf & "TEL;TYPE=WORK:" & olContact.BusinessTelephoneNumber
+                                        str = str & vbCrLf & "TEL;TYPE=OTHER:" & olContact.OtherTelephoneNumber
 
                                         ' Every gender other than female, including unspecified,
                                         ' is written as M.
-                                        If (olCurrentCalendarItem.Gender = Outlook.OlGender.olFemale) Then
+                                        If (olContact.Gender = Outlook.OlGender.olFemale) Then
                                             str = str & vbCrLf & "GENDER:F"
                                         Else
                                             str = str & vbCrLf & "GENDER:M"
                                         End If
 
-                                        If (olCurrentCalendarItem.HasPicture) Then
+                                        If (olContact.HasPicture) Then
                                             ' getOLContactsPhoto runs twice here, saving and
                                             ' encoding the picture again. "0" means no picture was
                                             ' available.
-                                            If getOLContactsPhoto(olCurrentCalendarItem) <> "0" Then
-                                                str = str & vbCrLf & "PHOTO;TYPE=JPEG;ENCODING=B:" & getOLContactsPhoto(olCurrentCalendarItem) & ";"
+                                            If getOLContactsPhoto(olContact) <> "0" Then
+                                                str = str & vbCrLf & "PHOTO;TYPE=JPEG;ENCODING=B:" & getOLContactsPhoto(olContact) & ";"
                                             Else
                                                 str = str & vbCrLf & "PHOTO:NULL"
                                             End If
@@ -280,19 +280,19 @@ L0:
 
                                         ' replaceslash keeps multi-line street text on one vCard
                                         ' line.
-                                        str = str & vbCrLf & "ADR;TYPE=HOME:;" & replaceslash(olCurrentCalendarItem.HomeAddressStreet) & ";;" & olCurrentCalendarItem.HomeAddressCity & ";" & olCurrentCalendarItem.HomeAddressState & ";" & olCurrentCalendarItem.HomeAddressPostalCode & ";" & olCurrentCalendarItem.HomeAddressCountry
-                                        str = str & vbCrLf & "ADR;TYPE=WORK:;" & replaceslash(olCurrentCalendarItem.BusinessAddressStreet) & ";;" & olCurrentCalendarItem.BusinessAddressCity & ";" & olCurrentCalendarItem.BusinessAddressState & ";" & olCurrentCalendarItem.BusinessAddressPostalCode & ";" & olCurrentCalendarItem.BusinessAddressCountry
-                                        str = str & vbCrLf & "ORG:" & olCurrentCalendarItem.CompanyName & ";;"
-                                        str = str & vbCrLf & "TITLE:" & olCurrentCalendarItem.JobTitle
-                                        str = str & vbCrLf & "X-DESIGNATION:" & olCurrentCalendarItem.Profession
-                                        str = str & vbCrLf & "X-YAHOO:" & olCurrentCalendarItem.WebPage
-                                        str = str & vbCrLf & "URL;type=pref:" & olCurrentCalendarItem.PersonalHomePage
-                                        str = str & vbCrLf & "NOTE:" & GetRedempdesc(olCurrentCalendarItem)
-                                        str = str & vbCrLf & "CATEGORIES:" & olCurrentCalendarItem.Categories
+                                        str = str & vbCrLf & "ADR;TYPE=HOME:;" & replaceslash(olContact.HomeAddressStreet) & ";;" & olContact.HomeAddressCity & ";" & olContact.HomeAddressState & ";" & olContact.HomeAddressPostalCode & ";" & olContact.HomeAddressCountry
+                                        str = str & vbCrLf & "ADR;TYPE=WORK:;" & replaceslash(olContact.BusinessAddressStreet) & ";;" & olContact.BusinessAddressCity & ";" & olContact.BusinessAddressState & ";" & olContact.BusinessAddressPostalCode & ";" & olContact.BusinessAddressCountry
+                                        str = str & vbCrLf & "ORG:" & olContact.CompanyName & ";;"
+                                        str = str & vbCrLf & "TITLE:" & olContact.JobTitle
+                                        str = str & vbCrLf & "X-DESIGNATION:" & olContact.Profession
+                                        str = str & vbCrLf & "X-YAHOO:" & olContact.WebPage
+                                        str = str & vbCrLf & "URL;type=pref:" & olContact.PersonalHomePage
+                                        str = str & vbCrLf & "NOTE:" & GetRedempdesc(olContact)
+                                        str = str & vbCrLf & "CATEGORIES:" & olContact.Categories
                                         ' Outlook's "no birthday" date gives an empty string, and
                                         ' then no BDAY line is written.
-                                        If getBdayDate(olCurrentCalendarItem.Birthday) <> "" Then
-                                            str = str & vbCrLf & "BDAY:" & getBdayDate(olCurrentCalendarItem.Birthday)
+                                        If getBdayDate(olContact.Birthday) <> "" Then
+                                            str = str & vbCrLf & "BDAY:" & getBdayDate(olContact.Birthday)
                                         End If
 
                                         str = str & vbCrLf & "END:VCARD"
@@ -300,8 +300,8 @@ L0:
 
                                         ' Keeps the newest modification time of any exported card
                                         ' in the shared updateoutlookcontacttime.
-                                        If updateoutlookcontacttime < olCurrentCalendarItem.LastModificationTime Then
-                                            updateoutlookcontacttime = olCurrentCalendarItem.LastModificationTime
+                                        If updateoutlookcontacttime < olContact.LastModificationTime Then
+                                            updateoutlookcontacttime = olContact.LastModificationTime
 
                                         End If
                                         ' When count reaches a multiple of 200, the card goes into
@@ -314,10 +314,10 @@ L0:
 
                                             PrintLine(fno, str)
                                             FileClose(fno)
-                                            distrec = distrec + 1
-                                            TotalFiles = distrec
+                                            partNo = partNo + 1
+                                            TotalFiles = partNo
                                             fno = FreeFile()
-                                            FileOpen(fno, gsEvdezaUserFolder + "\" + "Outlookcontact" & "_" & distrec & ".vcf", OpenMode.Output)
+                                            FileOpen(fno, gsEvdezaUserFolder + "\" + "Outlookcontact" & "_" & partNo & ".vcf", OpenMode.Output)
 
                                         Else
                                             PrintLine(fno, str)
@@ -327,14 +327,14 @@ L0:
                                         ' After export, FLAG is set to 'M' when winningvalue is 1,
                                         ' otherwise to 'S'.
                                         If winningvalue = 1 Then
-                                            qry = "update conMapping set FLAG='M' where EntryID='" & EscapeSql(olCurrentCalendarItem.EntryID) & "'"
+                                            qry = "update conMapping set FLAG='M' where EntryID='" & EscapeSql(olContact.EntryID) & "'"
                                             resData = readdata(dbpath, qry)
                                         Else
-                                            qry = "update conMapping set FLAG='S' where EntryID='" & EscapeSql(olCurrentCalendarItem.EntryID) & "'"
+                                            qry = "update conMapping set FLAG='S' where EntryID='" & EscapeSql(olContact.EntryID) & "'"
                                             resData = readdata(dbpath, qry)
                                         End If
                                     Else
-                                        qry = "update conMapping set FLAG='S' where EntryID='" & EscapeSql(olCurrentCalendarItem.EntryID) & "'"
+                                        qry = "update conMapping set FLAG='S' where EntryID='" & EscapeSql(olContact.EntryID) & "'"
                                         resData = readdata(dbpath, qry)
                                     End If
                                 Else
@@ -342,7 +342,7 @@ L0:
                                 End If
                             Else
                                 count = count - 1
-                                qry = "update conMapping set FLAG='S' where EntryID='" & EscapeSql(olCurrentCalendarItem.EntryID) & "'"
+                                qry = "update conMapping set FLAG='S' where EntryID='" & EscapeSql(olContact.EntryID) & "'"
                                 resData = readdata(dbpath, qry)
                             End If
 
@@ -353,30 +353,30 @@ L0:
                             OutlookCountcontact = OutlookCountcontact + 1
                             str = "BEGIN:VCARD"
                             str = str & vbCrLf & "VERSION:3.0"
-                            str = str & vbCrLf & "X-ZCLIENT-ID:" & olCurrentCalendarItem.EntryID
-                            str = str & vbCrLf & "N:" & olCurrentCalendarItem.LastName & ";" & olCurrentCalendarItem.FirstName & ";" & olCurrentCalendarItem.MiddleName & ";" & olCurrentCalendarItem.NickName & ";"
-                            str = str & vbCrLf & "FN:" & olCurrentCalendarItem.FirstName
-                            str = str & vbCrLf & "MN:" & olCurrentCalendarItem.MiddleName
-                            str = str & vbCrLf & "LN:" & olCurrentCalendarItem.LastName
-                            str = str & vbCrLf & "NICKNAME:" & olCurrentCalendarItem.NickName
-                            str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email1Address
-                            str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email2Address
-                            str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olCurrentCalendarItem.Email3Address
-                            str = str & vbCrLf & "TEL;TYPE=CELL:" & olCurrentCalendarItem.MobileTelephoneNumber
-                            str = str & vbCrLf & "TEL;TYPE=HOME:" & olCurrentCalendarItem.HomeTelephoneNumber
-                            str = str & vbCrLf & "TEL;TYPE=FAX:" & olCurrentCalendarItem.BusinessFaxNumber
-                            str = str & vbCrLf & "TEL;TYPE=WORK:" & olCurrentCalendarItem.BusinessTelephoneNumber
-                            str = str & vbCrLf & "TEL;TYPE=OTHER:" & olCurrentCalendarItem.OtherTelephoneNumber
+                            str = str & vbCrLf & "X-ZCLIENT-ID:" & olContact.EntryID
+                            str = str & vbCrLf & "N:" & olContact.LastName & ";" & olContact.FirstName & ";" & olContact.MiddleName & ";" & olContact.NickName & ";"
+                            str = str & vbCrLf & "FN:" & olContact.FirstName
+                            str = str & vbCrLf & "MN:" & olContact.MiddleName
+                            str = str & vbCrLf & "LN:" & olContact.LastName
+                            str = str & vbCrLf & "NICKNAME:" & olContact.NickName
+                            str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olContact.Email1Address
+                            str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olContact.Email2Address
+                            str = str & vbCrLf & "EMAIL;TYPE=INTERNET:" & olContact.Email3Address
+                            str = str & vbCrLf & "TEL;TYPE=CELL:" & olContact.MobileTelephoneNumber
+                            str = str & vbCrLf & "TEL;TYPE=HOME:" & olContact.HomeTelephoneNumber
+                            str = str & vbCrLf & "TEL;TYPE=FAX:" & olContact.BusinessFaxNumber
+                            str = str & vbCrLf & "TEL;TYPE=WORK:" & olContact.BusinessTelephoneNumber
+                            str = str & vbCrLf & "TEL;TYPE=OTHER:" & olContact.OtherTelephoneNumber
 
-                            If (olCurrentCalendarItem.Gender = Outlook.OlGender.olFemale) Then
+                            If (olContact.Gender = Outlook.OlGender.olFemale) Then
                                 str = str & vbCrLf & "GENDER:F"
                             Else
                                 str = str & vbCrLf & "GENDER:M"
                             End If
 
-                            If (olCurrentCalendarItem.HasPicture) Then
-                                If getOLContactsPhoto(olCurrentCalendarItem) <> "0" Then
-                                    str = str & vbCrLf & "PHOTO;TYPE=JPEG;ENCODING=B:" & getOLContactsPhoto(olCurrentCalendarItem) & ";"
+                            If (olContact.HasPicture) Then
+                                If getOLContactsPhoto(olContact) <> "0" Then
+                                    str = str & vbCrLf & "PHOTO;TYPE=JPEG;ENCODING=B:" & getOLContactsPhoto(olContact) & ";"
                                 Else
                                     str = str & vbCrLf & "PHOTO:NULL"
                                 End If
@@ -385,31 +385,31 @@ L0:
                                 str = str & vbCrLf & "PHOTO:NULL"
                             End If
 
-                            str = str & vbCrLf & "ADR;TYPE=HOME:;" & replaceslash(olCurrentCalendarItem.HomeAddressStreet) & ";;" & olCurrentCalendarItem.HomeAddressCity & ";" & olCurrentCalendarItem.HomeAddressState & ";" & olCurrentCalendarItem.HomeAddressPostalCode & ";" & olCurrentCalendarItem.HomeAddressCountry
-                            str = str & vbCrLf & "ADR;TYPE=WORK:;" & replaceslash(olCurrentCalendarItem.BusinessAddressStreet) & ";;" & olCurrentCalendarItem.BusinessAddressCity & ";" & olCurrentCalendarItem.BusinessAddressState & ";" & olCurrentCalendarItem.BusinessAddressPostalCode & ";" & olCurrentCalendarItem.BusinessAddressCountry
-                            str = str & vbCrLf & "ORG:" & olCurrentCalendarItem.CompanyName & ";;"
-                            str = str & vbCrLf & "TITLE:" & olCurrentCalendarItem.JobTitle
-                            str = str & vbCrLf & "X-DESIGNATION:" & olCurrentCalendarItem.Profession
-                            str = str & vbCrLf & "CATEGORIES:" & olCurrentCalendarItem.Categories
-                            str = str & vbCrLf & "NOTE:" & GetRedempdesc(olCurrentCalendarItem)
-                            If getBdayDate(olCurrentCalendarItem.Birthday) <> "" Then
-                                str = str & vbCrLf & "BDAY:" & getBdayDate(olCurrentCalendarItem.Birthday)
+                            str = str & vbCrLf & "ADR;TYPE=HOME:;" & replaceslash(olContact.HomeAddressStreet) & ";;" & olContact.HomeAddressCity & ";" & olContact.HomeAddressState & ";" & olContact.HomeAddressPostalCode & ";" & olContact.HomeAddressCountry
+                            str = str & vbCrLf & "ADR;TYPE=WORK:;" & replaceslash(olContact.BusinessAddressStreet) & ";;" & olContact.BusinessAddressCity & ";" & olContact.BusinessAddressState & ";" & olContact.BusinessAddressPostalCode & ";" & olContact.BusinessAddressCountry
+                            str = str & vbCrLf & "ORG:" & olContact.CompanyName & ";;"
+                            str = str & vbCrLf & "TITLE:" & olContact.JobTitle
+                            str = str & vbCrLf & "X-DESIGNATION:" & olContact.Profession
+                            str = str & vbCrLf & "CATEGORIES:" & olContact.Categories
+                            str = str & vbCrLf & "NOTE:" & GetRedempdesc(olContact)
+                            If getBdayDate(olContact.Birthday) <> "" Then
+                                str = str & vbCrLf & "BDAY:" & getBdayDate(olContact.Birthday)
                             End If
 
                             str = str & vbCrLf & "END:VCARD"
 
-                            If updateoutlookcontacttime < olCurrentCalendarItem.LastModificationTime Then
-                                updateoutlookcontacttime = olCurrentCalendarItem.LastModificationTime
+                            If updateoutlookcontacttime < olContact.LastModificationTime Then
+                                updateoutlookcontacttime = olContact.LastModificationTime
 
                             End If
                             If (count Mod 200 = 0) Then
 
                                 PrintLine(fno, str)
                                 FileClose(fno)
-                                distrec = distrec + 1
-                                TotalFiles = distrec
+                                partNo = partNo + 1
+                                TotalFiles = partNo
                                 fno = FreeFile()
-                                FileOpen(fno, gsEvdezaUserFolder + "\" + "Outlookcontact" & "_" & distrec & ".vcf", OpenMode.Output)
+                                FileOpen(fno, gsEvdezaUserFolder + "\" + "Outlookcontact" & "_" & partNo & ".vcf", OpenMode.Output)
 
                             Else
                                 PrintLine(fno, str)
@@ -418,7 +418,7 @@ L0:
                         End If
 
                         ' Drops the reference to the COM item before the next iteration.
-                        olCurrentCalendarItem = Nothing
+                        olContact = Nothing
 
                     Catch ex As System.Exception
                         ' A failing contact is logged and its error appended to
@@ -430,7 +430,7 @@ L0:
                         LogTheMessage("EvdezaContacts.contactUtil : Error stack trace : " & ex.StackTrace, 0)
                         olConFileGenerrationErr += vbCrLf + vbCrLf + ex.ToString
                     End Try
-                Next olCurrentCalendarItem
+                Next olContact
 
             End If
         End If
@@ -507,10 +507,10 @@ L0:
     ''' <summary>
     ''' Same CR LF to \n conversion, applied to the contact body for the NOTE line.
     ''' </summary>
-    Public Function GetRedempdesc(ByVal olApt As Outlook.ContactItem) As String
+    Public Function GetRedempdesc(ByVal olContact As Outlook.ContactItem) As String
         Dim str As String
 
-        str = Replace(olApt.Body, vbCrLf, "\n", , , vbTextCompare)
+        str = Replace(olContact.Body, vbCrLf, "\n", , , vbTextCompare)
         str = Replace(str, vbCrLf, "\n", , , vbTextCompare)
 
         Return str
