@@ -40,18 +40,18 @@ Module VCFParser
         Dim mapifol As Outlook.MAPIFolder
         Dim NewItem As Boolean = False
         Dim NewItemCreated As String = "False1"
-        Dim chkresult As Date
+        Dim lastSavedTime As Date
 
         Dim delete As Boolean = False
-        Dim photovalue As String
+        Dim dbpath As String
         mapifol = golApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts)
         Dim edate As String
         Dim xdate As DateTime
 
-        Dim yy1 As Object
+        Dim qry As Object
         Dim result As JsonArray
         Dim result1 As JsonArray
-        Dim zzz As JsonArray
+        Dim mappedRow As JsonArray
         Dim checkdelete As JsonArray
         Dim checkdeleteval As String
         Dim deletedresult As JsonArray
@@ -59,12 +59,12 @@ Module VCFParser
         Dim chkresultidval As String
         Dim valueDeleted As Boolean = False
 
-        ' Nothing is read or counted unless data.zip exists in the user path. photovalue then
+        ' Nothing is read or counted unless data.zip exists in the user path. dbpath then
         ' holds that path, and every readdata call receives it as the database file.
         If IO.File.Exists(bGetRegUserPath & "\data.zip") And bGetRegUserPath <> "" Then
             LogTheMessage("EvdezaContacts.contactParser : Started file parsing : " & Now, 0)
 
-            photovalue = bGetRegUserPath & "\data.zip"
+            dbpath = bGetRegUserPath & "\data.zip"
 
             If isorg = False Then
                 oSR = IO.File.OpenText(gsEvdezaUserFolder & "\Zohocontact.vcf")
@@ -95,24 +95,24 @@ Module VCFParser
 
                         ' Doubling single quotes keeps an id that contains ' inside the SQL
                         ' literal.
-                        yy1 = "select EntryID,EntityID from conMapping where EntityID='" & Trim(zohouid).Replace("'", "''") & "'"
-                        result = database.readdata(photovalue, yy1, True)
+                        qry = "select EntryID,EntityID from conMapping where EntityID='" & Trim(zohouid).Replace("'", "''") & "'"
+                        result = database.readdata(dbpath, qry, True)
                         ' No mapping row means a new contact. It is added here but saved only at
                         ' END:VCARD.
                         If result.Count = 0 Then
                             NewItemCreated = "True"
                             itm = mapifol.Items.Add("IPM.Contact")
                         Else
-                            yy1 = "select EntryID from conMapping where EntityID='" & Trim(zohouid).Replace("'", "''") & "' and FLAG<>'M'"
-                            result1 = database.readdata(photovalue, yy1, True)
+                            qry = "select EntryID from conMapping where EntityID='" & Trim(zohouid).Replace("'", "''") & "' and FLAG<>'M'"
+                            result1 = database.readdata(dbpath, qry, True)
 
-                            ' zzz keeps this row for the rest of the card. Its first column, the
+                            ' mappedRow keeps this row for the rest of the card. Its first column, the
                             ' EntryID, keys the later delete and FLAG updates.
-                            zzz = result.Item(0)
+                            mappedRow = result.Item(0)
 
-                            If Not String.IsNullOrEmpty(zzz.Item(0)) Then
+                            If Not String.IsNullOrEmpty(mappedRow.Item(0)) Then
                                 NewItemCreated = "False"
-                                itm = golApp.GetNamespace("MAPI").GetItemFromID(zzz.Item(0))
+                                itm = golApp.GetNamespace("MAPI").GetItemFromID(mappedRow.Item(0))
                             End If
                         End If
                     ElseIf InStr(sLine, "X-DELETED") = 1 Then
@@ -131,8 +131,8 @@ Module VCFParser
                             valueDeleted = False
                         End If
                         ' The mapping row is removed even when no item was found for it.
-                        yy1 = "delete from conMapping where EntryID='" & zzz(0) & "'"
-                        result = database.readdata(photovalue, yy1, True)
+                        qry = "delete from conMapping where EntryID='" & mappedRow(0) & "'"
+                        result = database.readdata(dbpath, qry, True)
 
                         NewItem = False
                         NewItemCreated = "False1"
@@ -164,22 +164,22 @@ Module VCFParser
                         ElseIf InStr(sLine, "NICKNAME:") = 1 Then
                             itm.NickName = getVCFValue(sLine)
                         ElseIf InStr(sLine, "EMAIL;TYPE=") = 1 Then
-                            Dim coEmp8 As String
+                            Dim email As String
 
                             ' The three address slots fill in order. The second and third skip an
                             ' address already held, ignoring case, and a fourth address is
                             ' dropped. An address without a colon passes the second getVCFValue
                             ' unchanged.
-                            coEmp8 = getVCFValue(sLine)
+                            email = getVCFValue(sLine)
                             If itm.Email1Address = "" Then
-                                itm.Email1Address = getVCFValue(coEmp8)
+                                itm.Email1Address = getVCFValue(email)
                             ElseIf itm.Email2Address = "" Then
-                                If StrComp(itm.Email1Address, coEmp8, vbTextCompare) <> 0 Then
-                                    itm.Email2Address = coEmp8
+                                If StrComp(itm.Email1Address, email, vbTextCompare) <> 0 Then
+                                    itm.Email2Address = email
                                 End If
                             ElseIf itm.Email3Address = "" Then
-                                If (StrComp(itm.Email1Address, coEmp8, vbTextCompare) <> 0 And StrComp(itm.Email2Address, coEmp8, vbTextCompare) <> 0) Then
-                                    itm.Email3Address = coEmp8
+                                If (StrComp(itm.Email1Address, email, vbTextCompare) <> 0 And StrComp(itm.Email2Address, email, vbTextCompare) <> 0) Then
+                                    itm.Email3Address = email
                                 End If
                             End If
                         ElseIf InStr(sLine, "GENDER:") = 1 Then
@@ -204,16 +204,16 @@ Module VCFParser
 
 
                         ElseIf InStr(sLine, "ADR;TYPE=") = 1 Then
-                            Dim Emp6 As Object      'Declare a variable
+                            Dim adrParts As Object      'Declare a variable
                             Dim str6 As String      'Declare a variable
                             ' Takes the text after the first "=" and splits it on ":". For
                             ' "ADR;TYPE=HOME:;;1 Main St" the first part is "HOME". A type with
                             ' extra parameters, such as "HOME;PREF", matches neither branch.
-                            Emp6 = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
+                            adrParts = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
 
-                            If String.Compare(Emp6(0), "HOME", True) = 0 Then
+                            If String.Compare(adrParts(0), "HOME", True) = 0 Then
                                 addresssplitup(itm, getVCFValue(sLine), 1)
-                            ElseIf String.Compare(Emp6(0), "WORK", True) = 0 Then
+                            ElseIf String.Compare(adrParts(0), "WORK", True) = 0 Then
                                 addresssplitup(itm, getVCFValue(sLine), 2)
                             End If
                         ElseIf InStr(sLine, "ORG:") = 1 Then
@@ -228,17 +228,17 @@ Module VCFParser
                         ElseIf InStr(sLine, "NOTE:") = 1 Then
                             itm.Body = CreateCR(getVCFValue(sLine))
                         ElseIf InStr(sLine, "TEL;TYPE=") = 1 Then
-                            Dim Emp8 As Object
-                            Emp8 = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
-                            If String.Compare(Emp8(0), "CELL", True) = 0 Then
+                            Dim telParts As Object
+                            telParts = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
+                            If String.Compare(telParts(0), "CELL", True) = 0 Then
                                 itm.MobileTelephoneNumber = getVCFValue(sLine)
-                            ElseIf String.Compare(Emp8(0), "FAX", True) = 0 Then
+                            ElseIf String.Compare(telParts(0), "FAX", True) = 0 Then
                                 itm.BusinessFaxNumber = getVCFValue(sLine)
-                            ElseIf String.Compare(Emp8(0), "HOME", True) = 0 Then
+                            ElseIf String.Compare(telParts(0), "HOME", True) = 0 Then
                                 itm.HomeTelephoneNumber = getVCFValue(sLine)
-                            ElseIf String.Compare(Emp8(0), "WORK", True) = 0 Then
+                            ElseIf String.Compare(telParts(0), "WORK", True) = 0 Then
                                 itm.BusinessTelephoneNumber = getVCFValue(sLine)
-                            ElseIf String.Compare(Emp8(0), "OTHER", True) = 0 Then
+                            ElseIf String.Compare(telParts(0), "OTHER", True) = 0 Then
                                 itm.OtherTelephoneNumber = getVCFValue(sLine)
                             End If
                         ElseIf InStr(sLine, "URL;type=") = 1 Then
@@ -263,10 +263,10 @@ Module VCFParser
                             ' Save must come first, because a new item has no EntryID until it is
                             ' saved. That EntryID is then stored in conMapping with FLAG 'S'.
                             itm.Save()
-                            chkresult = itm.LastModificationTime
+                            lastSavedTime = itm.LastModificationTime
                             NewItem = False
-                            yy1 = "insert into conMapping values('" & Trim(itm.EntryID) & "','" & Trim(zohouid).Replace("'", "''") & "','S','evdeza')"
-                            result = database.readdata(photovalue, yy1, True)
+                            qry = "insert into conMapping values('" & Trim(itm.EntryID) & "','" & Trim(zohouid).Replace("'", "''") & "','S','evdeza')"
+                            result = database.readdata(dbpath, qry, True)
                             itm = Nothing
                             NewItemCreated = "false1"
                             totalzia = totalzia + 1
@@ -308,18 +308,18 @@ Module VCFParser
                                     ElseIf InStr(sLine, "NICKNAME:") = 1 Then
                                         itm.NickName = getVCFValue(sLine)
                                     ElseIf InStr(sLine, "EMAIL;TYPE=") = 1 Then
-                                        Dim coEmp8 As String
+                                        Dim email As String
 
-                                        coEmp8 = getVCFValue(sLine)
+                                        email = getVCFValue(sLine)
                                         If itm.Email1Address = "" Then
-                                            itm.Email1Address = getVCFValue(coEmp8)
+                                            itm.Email1Address = getVCFValue(email)
                                         ElseIf itm.Email2Address = "" Then
-                                            If StrComp(itm.Email1Address, coEmp8, vbTextCompare) <> 0 Then
-                                                itm.Email2Address = coEmp8
+                                            If StrComp(itm.Email1Address, email, vbTextCompare) <> 0 Then
+                                                itm.Email2Address = email
                                             End If
                                         ElseIf itm.Email3Address = "" Then
-                                            If (StrComp(itm.Email1Address, coEmp8, vbTextCompare) <> 0 And StrComp(itm.Email2Address, coEmp8, vbTextCompare) <> 0) Then
-                                                itm.Email3Address = coEmp8
+                                            If (StrComp(itm.Email1Address, email, vbTextCompare) <> 0 And StrComp(itm.Email2Address, email, vbTextCompare) <> 0) Then
+                                                itm.Email3Address = email
                                             End If
                                         End If
                                     ElseIf InStr(sLine, "GENDER:") = 1 Then
@@ -340,13 +340,13 @@ Module VCFParser
                                             itm.Birthday = xdate
                                         End If
                                     ElseIf InStr(sLine, "ADR;TYPE=") = 1 Then
-                                        Dim Emp6 As Object      'Declare a variable
+                                        Dim adrParts As Object      'Declare a variable
                                         Dim str6 As String      'Declare a variable
-                                        Emp6 = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
+                                        adrParts = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
 
-                                        If String.Compare(Emp6(0), "HOME", True) = 0 Then
+                                        If String.Compare(adrParts(0), "HOME", True) = 0 Then
                                             addresssplitup(itm, getVCFValue(sLine), 1)
-                                        ElseIf String.Compare(Emp6(0), "WORK", True) = 0 Then
+                                        ElseIf String.Compare(adrParts(0), "WORK", True) = 0 Then
                                             addresssplitup(itm, getVCFValue(sLine), 2)
                                         End If
                                     ElseIf InStr(sLine, "ORG:") = 1 Then
@@ -358,20 +358,20 @@ Module VCFParser
                                     ElseIf InStr(sLine, "NOTE:") = 1 Then
                                         itm.Body = CreateCR(getVCFValue(sLine))
                                     ElseIf InStr(sLine, "TEL;TYPE=") = 1 Then
-                                        Dim Emp8 As Object
+                                        Dim telParts As Object
                                         Dim Emp9 As Object
-                                        Emp8 = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
-                                        Emp9 = System.Text.RegularExpressions.Regex.Split(Emp8(0), ":")
+                                        telParts = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
+                                        Emp9 = System.Text.RegularExpressions.Regex.Split(telParts(0), ":")
 
-                                        If String.Compare(Emp8(0), "CELL", True) = 0 Then
+                                        If String.Compare(telParts(0), "CELL", True) = 0 Then
                                             itm.MobileTelephoneNumber = getVCFValue(sLine)
-                                        ElseIf String.Compare(Emp8(0), "FAX", True) = 0 Then
+                                        ElseIf String.Compare(telParts(0), "FAX", True) = 0 Then
                                             itm.BusinessFaxNumber = getVCFValue(sLine)
-                                        ElseIf String.Compare(Emp8(0), "HOME", True) = 0 Then
+                                        ElseIf String.Compare(telParts(0), "HOME", True) = 0 Then
                                             itm.HomeTelephoneNumber = getVCFValue(sLine)
-                                        ElseIf String.Compare(Emp8(0), "WORK", True) = 0 Then
+                                        ElseIf String.Compare(telParts(0), "WORK", True) = 0 Then
                                             itm.BusinessTelephoneNumber = getVCFValue(sLine)
-                                        ElseIf String.Compare(Emp8(0), "OTHER", True) = 0 Then
+                                        ElseIf String.Compare(telParts(0), "OTHER", True) = 0 Then
                                             itm.OtherTelephoneNumber = getVCFValue(sLine)
                                         End If
                                     ElseIf InStr(sLine, "URL;type=pref:") = 1 Then
@@ -387,16 +387,16 @@ Module VCFParser
                             End If
                             If NewItem Then
                                 itm.Save()
-                                chkresult = itm.LastModificationTime
+                                lastSavedTime = itm.LastModificationTime
                                 NewItem = False
 
                                 ' FLAG becomes 'M' when winningvalue is 2, otherwise 'S'.
                                 If winningvalue = 2 Then
-                                    yy1 = "update conMapping set FLAG='M' where EntryID='" & zzz(0) & "'"
-                                    result = database.readdata(photovalue, yy1, True)
+                                    qry = "update conMapping set FLAG='M' where EntryID='" & mappedRow(0) & "'"
+                                    result = database.readdata(dbpath, qry, True)
                                 Else
-                                    yy1 = "update conMapping set FLAG='S' where EntryID='" & zzz(0) & "'"
-                                    result = database.readdata(photovalue, yy1, True)
+                                    qry = "update conMapping set FLAG='S' where EntryID='" & mappedRow(0) & "'"
+                                    result = database.readdata(dbpath, qry, True)
                                 End If
                                 itm = Nothing
                                 NewItemCreated = "false1"
@@ -420,11 +420,11 @@ Module VCFParser
             oSR.Close()
             LogTheMessage("EvdezaContacts.contactParser : Ended file parsing : " & Now, 0)
 
-            ' chkresult holds the last saved item's modification time and starts at Date's
+            ' lastSavedTime holds the last saved item's modification time and starts at Date's
             ' default. A run that saves nothing never moves updateoutlookcontacttime, and the
             ' value only ever moves forward.
-            If (updateoutlookcontacttime < chkresult) Then
-                updateoutlookcontacttime = chkresult
+            If (updateoutlookcontacttime < lastSavedTime) Then
+                updateoutlookcontacttime = lastSavedTime
             End If
         End If
         LogTheMessage("EvdezaContacts.contactParser : ================================ Ended FileParser================================", 0)
@@ -462,24 +462,24 @@ Module VCFParser
     ''' result above 32767, such as 23 days, overflows Short and throws.
     ''' </summary>
     Public Function getALRMValue(ByVal str_Renamed As String) As Short
-        Dim dump As Object
+        Dim unit As Object
         Dim Time As String
-        ' Len - (Len - 1) is 1, so dump is the last character.
-        dump = Right(str_Renamed, Len(str_Renamed) - (Len(str_Renamed) - 1))
+        ' Len - (Len - 1) is 1, so unit is the last character.
+        unit = Right(str_Renamed, Len(str_Renamed) - (Len(str_Renamed) - 1))
         If InStr(str_Renamed, "-PT") > 1 Then
             Time = CShort(Mid(str_Renamed, InStr(str_Renamed, "-PT") + 3, Len(str_Renamed) - (InStr(str_Renamed, "-PT") + 3)))
         Else
             Time = CShort(Mid(str_Renamed, InStr(str_Renamed, "-P") + 2, Len(str_Renamed) - (InStr(str_Renamed, "-P") + 2)))
         End If
-        If dump = "M" Then
+        If unit = "M" Then
             getALRMValue = CShort(Time)
-        ElseIf dump = "H" Then
+        ElseIf unit = "H" Then
             getALRMValue = Time * 60
-        ElseIf dump = "D" Then
+        ElseIf unit = "D" Then
             getALRMValue = Time * 24 * 60
         End If
         Time = 1
-        dump = VariantType.Null
+        unit = VariantType.Null
     End Function
     ''' <summary>
     ''' imgName is the EntityID from the vcf, prefixed "ORG-" for organisation contacts. The prefix
