@@ -27,9 +27,9 @@ Module HttpReq
             oXMLGetEventHttp = ""
             oXMLOrgGetEventHttp = ""
             Dim sIndex As Integer = 0
-            Dim temp As Integer = 1000
+            Dim noOfResults As Integer = 1000
             Dim sIndex1 As Integer = 0
-            Dim temp1 As Integer = 1000
+            Dim orgNoOfResults As Integer = 1000
 
             ' Both -1 and 0 request the full set with updated_time=-1. Any other value asks only
             ' for changes since that time.
@@ -37,15 +37,15 @@ Module HttpReq
 
                 Do While bret
                     LogTheMessage("Get vcf files with range with time -1", 0)
-                    oXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=-1" + "&startIndex=" + sIndex.ToString() + "&noOfResults=" + temp.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
+                    oXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=-1" + "&startIndex=" + sIndex.ToString() + "&noOfResults=" + noOfResults.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
                     ' Each page starts after the previous end. The first request sends startIndex
                     ' 0 and noOfResults 1000, the second 1001 and 2000, and the third 2001 and
                     ' 3000.
-                    sIndex = temp + 1
-                    temp = temp + 1000
+                    sIndex = noOfResults + 1
+                    noOfResults = noOfResults + 1000
 
                     LogTheMessage("sIndex " + sIndex.ToString(), 0)
-                    LogTheMessage("no of results " + temp.ToString(), 0)
+                    LogTheMessage("no of results " + noOfResults.ToString(), 0)
 
                     ' Paging stops only on an empty reply. urlAccess also returns an empty string
                     ' on any request error, so a failed request ends the loop too.
@@ -64,12 +64,12 @@ Module HttpReq
 
                 Do While (borgret)
                     LogTheMessage("Get org vcf files with range with time -1", 0)
-                    oOrgXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=-1" + "&startIndex=" + sIndex1.ToString() + "&isOrg=true&noOfResults=" + temp1.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
-                    sIndex1 = temp1 + 1
-                    temp1 = temp1 + 1000
+                    oOrgXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=-1" + "&startIndex=" + sIndex1.ToString() + "&isOrg=true&noOfResults=" + orgNoOfResults.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
+                    sIndex1 = orgNoOfResults + 1
+                    orgNoOfResults = orgNoOfResults + 1000
 
                     LogTheMessage("sIndex " + sIndex1.ToString(), 0)
-                    LogTheMessage("no of results " + temp1.ToString(), 0)
+                    LogTheMessage("no of results " + orgNoOfResults.ToString(), 0)
 
                     If String.IsNullOrEmpty(oOrgXMLGet) Then
                         LogTheMessage("empty break Org", 0)
@@ -84,12 +84,12 @@ Module HttpReq
             Else
                 Do While bret
                     LogTheMessage("Get vcf files with range with time", 0)
-                    oXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=" + zohotime + "&startIndex=" + sIndex.ToString() + "&noOfResults=" + temp.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
-                    sIndex = temp + 1
-                    temp = temp + 1000
+                    oXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=" + zohotime + "&startIndex=" + sIndex.ToString() + "&noOfResults=" + noOfResults.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
+                    sIndex = noOfResults + 1
+                    noOfResults = noOfResults + 1000
 
                     LogTheMessage("sIndex " + sIndex.ToString(), 0)
-                    LogTheMessage("no of results " + temp.ToString(), 0)
+                    LogTheMessage("no of results " + noOfResults.ToString(), 0)
 
                     If String.IsNullOrEmpty(oXMLGet) Then
                         LogTheMessage("empty break ", 0)
@@ -104,12 +104,12 @@ Module HttpReq
 
                 Do While (borgret)
                     LogTheMessage("Get org vcf files with range with time", 0)
-                    oOrgXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=" + zohotime + "&startIndex=" + sIndex1.ToString() + "&isOrg=true&noOfResults=" + temp1.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
-                    sIndex1 = temp1 + 1
-                    temp1 = temp1 + 1000
+                    oOrgXMLGet = urlAccess(CON_URL + "/syncapi/contacts?", "updated_time=" + zohotime + "&startIndex=" + sIndex1.ToString() + "&isOrg=true&noOfResults=" + orgNoOfResults.ToString() + "&format=2" + "&authtoken=" + gEvdezaTicketId1, True)
+                    sIndex1 = orgNoOfResults + 1
+                    orgNoOfResults = orgNoOfResults + 1000
 
                     LogTheMessage("sIndex " + sIndex1.ToString(), 0)
-                    LogTheMessage("no of results " + temp1.ToString(), 0)
+                    LogTheMessage("no of results " + orgNoOfResults.ToString(), 0)
 
                     If String.IsNullOrEmpty(oOrgXMLGet) Then
                         LogTheMessage("empty break Org", 0)
@@ -164,7 +164,7 @@ Module HttpReq
     ''' </summary>
     Public Function delZohocon(ByVal ticketid As String) As Boolean
 
-        Dim temp As String = ""
+        Dim contactIds As String = ""
 
         If System.IO.File.Exists(bGetRegUserPath & "\data.zip") And bGetRegUserPath <> "" Then
             Dim datazip As Object = bGetRegUserPath & "\data.zip"
@@ -177,10 +177,10 @@ Module HttpReq
                 For i As Int16 = 0 To rowcount - 1 Step 1
                     Dim row As JsonArray = DirectCast(rsArray(i), JsonArray)
                     If i = 0 Then
-                        temp = temp + row(0)
+                        contactIds = contactIds + row(0)
 
                     Else
-                        temp = temp & ("," + row(0))
+                        contactIds = contactIds & ("," + row(0))
 
 
                     End If
@@ -188,7 +188,7 @@ Module HttpReq
                 Next
 
                 Dim url As String = CON_URL + "/syncapi/contact/delete?"
-                Dim content As String = "authtoken=" + gEvdezaTicketId1 + "&contactIds=" + temp.ToString
+                Dim content As String = "authtoken=" + gEvdezaTicketId1 + "&contactIds=" + contactIds.ToString
 
                 ' Mapping rows are removed only when the reply is SUCCESS in any letter case.
                 ' Otherwise they stay flagged for the next run.
