@@ -89,7 +89,7 @@ Module ModUtils
     ''' times are not stored and the next run starts from the previous ones.
     ''' </summary>
     Function DoProcess() As Jayrock.Json.JsonObject
-       On Error GoTo Err_Renamed
+       On Error GoTo ErrHandler
 
         Dim OldVcf As String = ""
         Dim tgroupid As String = ""
@@ -101,7 +101,7 @@ Module ModUtils
         ' Fallback Outlook cutoff of five years before now, used only when servertiminings has no
         ' row.
         updateoutlookcontacttime = updateoutlookcontacttime.AddYears(-5)
-        Dim strVal As String
+        Dim dbPath As String
         ' cntJson is module-level, so the counters are reset here or they would carry over from
         ' the previous run.
         cntJson.Put("OIP", 0)
@@ -109,9 +109,9 @@ Module ModUtils
         cntJson.Put("ZIP", 0)
         cntJson.Put("ZIA", 0)
 
-        strVal = bGetRegUserPath & EVDEZA_USER_DATA
+        dbPath = bGetRegUserPath & EVDEZA_USER_DATA
         ' count(*) always returns exactly one row, so conTotal(0) holds the count.
-        Dim conTotal As Jayrock.Json.JsonArray = database.readdata(strVal, "select count(*) from conMapping", True)
+        Dim conTotal As Jayrock.Json.JsonArray = database.readdata(dbPath, "select count(*) from conMapping", True)
         Dim totalCount As Integer = conTotal.Count
         Dim totRecordSet As Jayrock.Json.JsonArray = conTotal(0)
         Dim zohsrtime As String = ""
@@ -124,7 +124,7 @@ Module ModUtils
 
             ' The stored Outlook cutoff and service time from the previous sync. With no row, the
             ' service time sent is "0", whereas a first sync sends "-1".
-            Zohocontact = database.readdata(strVal, "select outlooktime,zohotime from servertiminings", True)
+            Zohocontact = database.readdata(dbPath, "select outlooktime,zohotime from servertiminings", True)
             If Zohocontact.Count > 0 Then
 
                 Dim dbOutlook As Jayrock.Json.JsonArray = Zohocontact(0)
@@ -237,7 +237,7 @@ Module ModUtils
         GoTo Done
 
 ' Reached from any failing step. The failure is only logged, and the counters are still returned.
-Err_Renamed:
+ErrHandler:
         ModUtils.LogTheMessage("EvdezaContacts.contactModuleAction : Error description - Do process  " & Err.Description)
 
         ModUtils.LogTheMessage("EvdezaContacts.contactModuleAction : Error Source - Do process  " & Err.Source)
@@ -486,36 +486,36 @@ ErrHandler:
     Public Sub sendError(ex As String, exceptionType As String)
         Dim osversion As String = My.Computer.Info.OSFullName
         Dim syncType = If(isFirstSync(), "First Sync", "Second Sync")
-        Dim rslt1 As Jayrock.Json.JsonArray = database.readdata(Application.StartupPath & "\data\PrfDetails.zip", "select bb2 from table2 where aa2='evdeza mail suite plugin'", True)
-        Dim rlst As String
+        Dim versionRows As Jayrock.Json.JsonArray = database.readdata(Application.StartupPath & "\data\PrfDetails.zip", "select bb2 from table2 where aa2='evdeza mail suite plugin'", True)
+        Dim versionNo As String
 
         ' With no row for the plugin, the version is sent as an empty string.
-        If rslt1.Count > 0 Then
-            Dim rslt As Jayrock.Json.JsonArray = rslt1(0)
-            rlst = CStr(rslt(0))
+        If versionRows.Count > 0 Then
+            Dim versionRow As Jayrock.Json.JsonArray = versionRows(0)
+            versionNo = CStr(versionRow(0))
 
         Else
-            rlst = ""
+            versionNo = ""
         End If
-        Dim ex0 = "Exception in Calendar : " & vbCrLf & vbCrLf & "Install path  : " & Application.StartupPath & vbCrLf & vbCrLf & ex.ToString
-        Dim obj2 As Jayrock.Json.JsonObject = New Jayrock.Json.JsonObject()
-        obj2.Put("OS_version", osversion)
-        obj2.Put("Outlook_version", golApp.Version)
-        obj2.Put("Product_code", golApp.ProductCode)
-        obj2.Put("Version_no", rlst)
-        obj2.Put("OutlookBitVersion", bitVersion)
-        obj2.Put("Sync_type", syncType)
-        obj2.Put("Issues", ex0)
+        Dim issues = "Exception in Calendar : " & vbCrLf & vbCrLf & "Install path  : " & Application.StartupPath & vbCrLf & vbCrLf & ex.ToString
+        Dim errorObj As Jayrock.Json.JsonObject = New Jayrock.Json.JsonObject()
+        errorObj.Put("OS_version", osversion)
+        errorObj.Put("Outlook_version", golApp.Version)
+        errorObj.Put("Product_code", golApp.ProductCode)
+        errorObj.Put("Version_no", versionNo)
+        errorObj.Put("OutlookBitVersion", bitVersion)
+        errorObj.Put("Sync_type", syncType)
+        errorObj.Put("Issues", issues)
         ' Case-sensitive, so only "OL" exactly maps to "Outlook Exception". Any other value is
         ' sent as the issue type unchanged.
         If exceptionType.Equals("OL") Then
-            obj2.Put("Issue_type", "Outlook Exception")
+            errorObj.Put("Issue_type", "Outlook Exception")
             sMsgDlg("Ërror while accessing Outlook data")
         Else
-            obj2.Put("Issue_type", exceptionType)
+            errorObj.Put("Issue_type", exceptionType)
         End If
         ' CON_URL and gEvdezaTicketId must be set before this call.
-        HttpReq.urlAccess(CON_URL & "/outlook/api/private/SendErrorReport?", "errorObj=" & obj2.ToString & "&authtoken=" & gEvdezaTicketId, True)
+        HttpReq.urlAccess(CON_URL & "/outlook/api/private/SendErrorReport?", "errorObj=" & errorObj.ToString & "&authtoken=" & gEvdezaTicketId, True)
     End Sub
 
 End Module
