@@ -459,7 +459,7 @@ L0:
     ''' Reads a generated file from the user folder, so filename must start with a backslash. On
     ''' error it logs and returns Nothing, the function's default value.
     ''' </summary>
-    Public Function getOLVCF(ByVal str_Renamed As String, Optional ByVal filename As String = "\Outlookcontact.vcf") As String
+    Public Function getOLVCF(ByVal exportStatus As String, Optional ByVal filename As String = "\Outlookcontact.vcf") As String
         Dim str As String
 
         On Error GoTo L0

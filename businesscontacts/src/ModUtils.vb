@@ -390,8 +390,8 @@ ErrHandler:
     ''' Doubles single quotes for use inside a SQL string literal, for example O'Neil becomes
     ''' O''Neil.
     ''' </summary>
-    Public Function escape(ByVal str_Renamed As String) As String
-        escape = Replace(str_Renamed, "'", "''")
+    Public Function escape(ByVal value As String) As String
+        escape = Replace(value, "'", "''")
     End Function
     ''' <summary>
     ''' Overwrites the org or the personal VCF with EvdezaStr plus a line break. An empty input

@@ -446,14 +446,14 @@ Module VCFParser
         LogTheMessage("EvdezaContacts.contactParser : ZIA --" & totalzia, 0)
         Return True
     End Function
-    Public Function getVCFValue(ByVal str_Renamed As String) As String
-        getVCFValue = Mid(str_Renamed, InStr(str_Renamed, ":", vbTextCompare) + 1, Len(str_Renamed))
+    Public Function getVCFValue(ByVal vcfLine As String) As String
+        getVCFValue = Mid(vcfLine, InStr(vcfLine, ":", vbTextCompare) + 1, Len(vcfLine))
     End Function
     ''' <summary>
     ''' Same value as getVCFValue, split on ";".
     ''' </summary>
-    Public Function getVCFValuesplit(ByVal str_Renamed As String) As String()
-        getVCFValuesplit = Split(Mid(str_Renamed, InStr(str_Renamed, ":", vbTextCompare) + 1, Len(str_Renamed)), ";", , vbTextCompare)
+    Public Function getVCFValuesplit(ByVal vcfLine As String) As String()
+        getVCFValuesplit = Split(Mid(vcfLine, InStr(vcfLine, ":", vbTextCompare) + 1, Len(vcfLine)), ";", , vbTextCompare)
     End Function
     ''' <summary>
     ''' Converts a duration such as an alarm trigger to minutes, taking the unit from the last
@@ -461,15 +461,15 @@ Module VCFParser
     ''' 1440. The number must sit between the marker and the unit. Any other unit returns 0. A
     ''' result above 32767, such as 23 days, overflows Short and throws.
     ''' </summary>
-    Public Function getALRMValue(ByVal str_Renamed As String) As Short
+    Public Function getALRMValue(ByVal trigger As String) As Short
         Dim unit As Object
         Dim Time As String
         ' Len - (Len - 1) is 1, so unit is the last character.
-        unit = Right(str_Renamed, Len(str_Renamed) - (Len(str_Renamed) - 1))
-        If InStr(str_Renamed, "-PT") > 1 Then
-            Time = CShort(Mid(str_Renamed, InStr(str_Renamed, "-PT") + 3, Len(str_Renamed) - (InStr(str_Renamed, "-PT") + 3)))
+        unit = Right(trigger, Len(trigger) - (Len(trigger) - 1))
+        If InStr(trigger, "-PT") > 1 Then
+            Time = CShort(Mid(trigger, InStr(trigger, "-PT") + 3, Len(trigger) - (InStr(trigger, "-PT") + 3)))
         Else
-            Time = CShort(Mid(str_Renamed, InStr(str_Renamed, "-P") + 2, Len(str_Renamed) - (InStr(str_Renamed, "-P") + 2)))
+            Time = CShort(Mid(trigger, InStr(trigger, "-P") + 2, Len(trigger) - (InStr(trigger, "-P") + 2)))
         End If
         If unit = "M" Then
             getALRMValue = CShort(Time)
