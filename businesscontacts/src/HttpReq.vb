@@ -188,7 +188,7 @@ Module HttpReq
                 Next
 
                 Dim url As String = CON_URL + "/syncapi/contact/delete?"
-                Dim content As String = "authtoken=" + gEvdezaTicketId1 + "&contactIds=" + contactIds.ToString
+                Dim content As String = "authtoken=" + gEvdezaTicketId1 + "&contactIds=" + contactIds
 
                 ' Mapping rows are removed only when the reply is SUCCESS in any letter case.
                 ' Otherwise they stay flagged for the next run.
@@ -277,9 +277,7 @@ Module HttpReq
             ' Five minutes, in milliseconds.
             Req.Timeout = 300000
 
-            Dim pom As String = olxml
-
-            Dim data As Byte() = Encoding.UTF8.GetBytes(pom)
+            Dim data As Byte() = Encoding.UTF8.GetBytes(olxml)
             Dim stm As Stream = Req.GetRequestStream()
             stm.Write(data, 0, data.Length)
             stm.Close()

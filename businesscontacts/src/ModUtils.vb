@@ -497,7 +497,7 @@ ErrHandler:
         Else
             versionNo = ""
         End If
-        Dim issues = "Exception in Calendar : " & vbCrLf & vbCrLf & "Install path  : " & Application.StartupPath & vbCrLf & vbCrLf & ex.ToString
+        Dim issues = "Exception in Calendar : " & vbCrLf & vbCrLf & "Install path  : " & Application.StartupPath & vbCrLf & vbCrLf & ex
         Dim errorObj As Jayrock.Json.JsonObject = New Jayrock.Json.JsonObject()
         errorObj.Put("OS_version", osversion)
         errorObj.Put("Outlook_version", golApp.Version)
