@@ -460,14 +460,9 @@ L0:
     ''' error it logs and returns Nothing, the function's default value.
     ''' </summary>
     Public Function getOLVCF(ByVal exportStatus As String, Optional ByVal filename As String = "\Outlookcontact.vcf") As String
-        Dim str As String
-
         On Error GoTo L0
         LogTheMessage("EvdezaContacts.contactUtil : ---------------------IN getOLVCF ----------------------------", 0)
-        str = My.Computer.FileSystem.ReadAllText(gsEvdezaUserFolder & filename)
-
-
-        Return str
+        Return My.Computer.FileSystem.ReadAllText(gsEvdezaUserFolder & filename)
 L0:
 
         LogTheMessage("EvdezaContacts.contactUtil : error description - getOLVCF : " & Err.Description, 0)
