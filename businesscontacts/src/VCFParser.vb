@@ -359,9 +359,9 @@ Module VCFParser
                                         itm.Body = CreateCR(getVCFValue(sLine))
                                     ElseIf InStr(sLine, "TEL;TYPE=") = 1 Then
                                         Dim telParts As Object
-                                        Dim Emp9 As Object
+                                        Dim telTypeParts As Object
                                         telParts = System.Text.RegularExpressions.Regex.Split(Mid(sLine, InStr(sLine, "=", vbTextCompare) + 1, Len(sLine)), ":")
-                                        Emp9 = System.Text.RegularExpressions.Regex.Split(telParts(0), ":")
+                                        telTypeParts = System.Text.RegularExpressions.Regex.Split(telParts(0), ":")
 
                                         If String.Compare(telParts(0), "CELL", True) = 0 Then
                                             itm.MobileTelephoneNumber = getVCFValue(sLine)
