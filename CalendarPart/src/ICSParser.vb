@@ -7,11 +7,11 @@ Module ICSParser
         Dim RecurrenceStartDate As DateTime
         Dim calFolder As Microsoft.Office.Interop.Outlook.MAPIFolder
         Dim evtIdToAdd As Object, ObjMAPIItem As Microsoft.Office.Interop.Outlook.AppointmentItem, evtintOlId As Object, zohFldrId As Object, recurOlRemind As Object, CalOlId As Object, modChk As Object
-        Dim ics_eventadd As Integer = 0, ics_eventeditdel As Integer = 0, breakchk As String = "", recUID As Object, recurrSetFirst As Boolean = False
+        Dim ics_eventadd As Integer = 0, ics_eventeditdel As Integer = 0, recurrId As String = "", recUID As Object, recurrSetFirst As Boolean = False
         Dim recUIDArr As New Jayrock.Json.JsonArray
         Objstream = File.OpenText(gsEvdezaUserFolder & "\Zohocalendar.ics")
         Dim objOlTimeZone As Microsoft.Office.Interop.Outlook.TimeZones = golApp.TimeZones
-        Dim atdVevent As Short = 0, recUIDLoop As Boolean = False '''''' Reading all the record and store it to the variable StrFromFile
+        Dim atdVevent As Short = 0, inEvent As Boolean = False '''''' Reading all the record and store it to the variable StrFromFile
         LogTheMessage("EvdezaCalendar.calParser : ================================ Started File Parsing================================", 0)
         While Objstream.EndOfStream = False
             ' One failing line is logged, adds to olEveExp and drops the current item, and parsing
@@ -22,11 +22,11 @@ Module ICSParser
                 If StrFromFile = "BEGIN:VEVENT" = True Then
                     recurOlRemind = False
                     atdVevent = atdVevent + 1
-                    recUIDLoop = True
+                    inEvent = True
                     ics_eventeditdel = ics_eventeditdel + 1
                 End If
                 ''''''''''''''''''''''''''''Assining Calendar FolderId and EventId and Used Pre-defined Properties With there values in Calendar.ics file    
-                If recUIDLoop = True Then ''' The AppointmentItem instance(object) is Deleted Only Time Out of Loop
+                If inEvent = True Then ''' The AppointmentItem instance(object) is Deleted Only Time Out of Loop
                     If InStr(StrFromFile, "CALID") = 1 Then
                         zohFldrId = getICSValue(StrFromFile)
                         ' An event in Evdeza's default calendar goes to the default Outlook calendar
@@ -164,7 +164,7 @@ Module ICSParser
                         recurrSetFirst = True
                         ' The raw RECURRENCE-ID value is kept alongside the parsed date and queued
                         ' under "AND".
-                        breakchk = getICSValue(StrFromFile)
+                        recurrId = getICSValue(StrFromFile)
                         If StrFromFile.EndsWith("Z") Then
                             RecurrenceStartDate = getICSDate(getICSValue(StrFromFile))
                         Else
@@ -184,7 +184,7 @@ Module ICSParser
                             End If
                         ElseIf InStr(StrFromFile, "END:VEVENT") = 1 Then
                             recurOlRemind = False
-                            recUIDLoop = False
+                            inEvent = False
                             ' An event with RECURRENCE-ID is a changed occurrence. It is queued
                             ' with its live item, original date and raw RECURRENCE-ID value, and
                             ' is not saved here.
@@ -193,7 +193,7 @@ Module ICSParser
                                 RecuObj.Put("UID", recUID)
                                 RecuObj.Put("RECURROBJ", ObjMAPIItem)
                                 RecuObj.Put("RECURRDATE", RecurrenceStartDate)
-                                RecuObj.Put("AND", breakchk)
+                                RecuObj.Put("AND", recurrId)
                                 recUIDArr.Put(RecuObj)
                                 recurrSetFirst = False
                             ElseIf modChk = "Nothing" Then
@@ -248,25 +248,25 @@ Module ICSParser
     ''' "T" is present, 10-11, 12-13 and 14-15 are the time. Anything after position 15, such as a
     ''' trailing Z, is ignored.
     ''' </summary>
-    Function getICSDate(ByVal str_Renamed As String, Optional ByRef add As Boolean = False) As DateTime
+    Function getICSDate(ByVal icsValue As String, Optional ByRef add As Boolean = False) As DateTime
         Dim iCsdat As DateTime
-        If InStr(str_Renamed, "T", vbBinaryCompare) > 0 Then
-            iCsdat = CDate(Mid(str_Renamed, 1, 4) _
-                              & "-" & Mid(str_Renamed, 5, 2) _
-                              & "-" & Mid(str_Renamed, 7, 2) _
-                              & " " & Mid(str_Renamed, 10, 2) _
-                              & ":" & Mid(str_Renamed, 12, 2) _
-                              & ":" & Mid(str_Renamed, 14, 2))
+        If InStr(icsValue, "T", vbBinaryCompare) > 0 Then
+            iCsdat = CDate(Mid(icsValue, 1, 4) _
+                              & "-" & Mid(icsValue, 5, 2) _
+                              & "-" & Mid(icsValue, 7, 2) _
+                              & " " & Mid(icsValue, 10, 2) _
+                              & ":" & Mid(icsValue, 12, 2) _
+                              & ":" & Mid(icsValue, 14, 2))
         Else
             If add Then
                 allDay = True
-                iCsdat = CDate(Mid(str_Renamed, 1, 4) _
-                                  & "-" & Mid(str_Renamed, 5, 2) _
-                                  & "-" & Mid(str_Renamed, 7, 2))
+                iCsdat = CDate(Mid(icsValue, 1, 4) _
+                                  & "-" & Mid(icsValue, 5, 2) _
+                                  & "-" & Mid(icsValue, 7, 2))
             Else
-                iCsdat = CDate(Mid(str_Renamed, 1, 4) _
-                                 & "-" & Mid(str_Renamed, 5, 2) _
-                                 & "-" & Mid(str_Renamed, 7, 2))
+                iCsdat = CDate(Mid(icsValue, 1, 4) _
+                                 & "-" & Mid(icsValue, 5, 2) _
+                                 & "-" & Mid(icsValue, 7, 2))
             End If
         End If
         getICSDate = iCsdat
@@ -275,22 +275,22 @@ Module ICSParser
     ''' This returns everything after the first colon, so parameters such as TZID are dropped and
     ''' later colons are kept. A line with no colon is returned whole.
     ''' </summary>
-    Function getICSValue(ByVal str_Renamed As String) As String
-        getICSValue = Mid(str_Renamed, InStr(str_Renamed, ":", vbBinaryCompare) + 1, Len(str_Renamed))
+    Function getICSValue(ByVal icsLine As String) As String
+        getICSValue = Mid(icsLine, InStr(icsLine, ":", vbBinaryCompare) + 1, Len(icsLine))
     End Function
     ''' <summary>
     ''' The last character is the unit and the number sits between "-PT" or "-P" and that unit.
     ''' -PT15M gives 15, -PT2H gives 120 and -P1D gives 1440. Any other unit returns 0, and results
     ''' above 32767 minutes fail the Short conversion.
     ''' </summary>
-    Function getALRMValue(ByVal str_Renamed As String) As Short
-        Dim val = Right(str_Renamed, Len(str_Renamed) - (Len(str_Renamed) - 1))
+    Function getALRMValue(ByVal icsLine As String) As Short
+        Dim val = Right(icsLine, Len(icsLine) - (Len(icsLine) - 1))
         Dim calval As String
 
-        If InStr(str_Renamed, "-PT", vbBinaryCompare) > 1 Then
-            calval = CShort(Mid(str_Renamed, InStr(str_Renamed, "-PT", vbBinaryCompare) + 3, Len(str_Renamed) - (InStr(str_Renamed, "-PT", vbBinaryCompare) + 3)))
+        If InStr(icsLine, "-PT", vbBinaryCompare) > 1 Then
+            calval = CShort(Mid(icsLine, InStr(icsLine, "-PT", vbBinaryCompare) + 3, Len(icsLine) - (InStr(icsLine, "-PT", vbBinaryCompare) + 3)))
         Else
-            calval = CShort(Mid(str_Renamed, InStr(str_Renamed, "-P", vbBinaryCompare) + 2, Len(str_Renamed) - (InStr(str_Renamed, "-P", vbBinaryCompare) + 2)))
+            calval = CShort(Mid(icsLine, InStr(icsLine, "-P", vbBinaryCompare) + 2, Len(icsLine) - (InStr(icsLine, "-P", vbBinaryCompare) + 2)))
         End If
         If val = "M" Then
             getALRMValue = calval
@@ -302,55 +302,55 @@ Module ICSParser
         calval = ""
     End Function
 
-    Function getRRuleValue(ByVal str_Renamed As String, ByVal oolAppt As Microsoft.Office.Interop.Outlook.AppointmentItem) As Boolean
+    Function getRRuleValue(ByVal icsLine As String, ByVal oolAppt As Microsoft.Office.Interop.Outlook.AppointmentItem) As Boolean
 
-        Dim Rines() As String
-        Dim StrArr As Object, i As Short
+        Dim ruleParts() As String
+        Dim rulePart As Object, i As Short
         Dim rPat As Microsoft.Office.Interop.Outlook.RecurrencePattern
         Dim dateStr As DateTime
         Try
-            Rines = Split(CStr(Mid(str_Renamed, InStr(str_Renamed, ":", vbBinaryCompare) + 1, Len(str_Renamed))), ";")
-            For i = 0 To UBound(Rines) Step 1
+            ruleParts = Split(CStr(Mid(icsLine, InStr(icsLine, ":", vbBinaryCompare) + 1, Len(icsLine))), ";")
+            For i = 0 To UBound(ruleParts) Step 1
 
-                StrArr = Rines(i) ''''''''''''''''''''''''''''''''''''''''''''''''''''
+                rulePart = ruleParts(i) ''''''''''''''''''''''''''''''''''''''''''''''''''''
                 ' rPat is only assigned by the FREQ part, so INTERVAL and BYDAY depend on FREQ
                 ' coming earlier in the same rule; if it does not, the exception is logged and the
                 ' function returns False.
-                If (InStr(StrArr, "FREQ", CompareMethod.Binary) >= 1) Then
-                    getRecurrenceType(CStr(Mid(StrArr, InStr(StrArr, "=") + 1, Len(StrArr))), oolAppt)
+                If (InStr(rulePart, "FREQ", CompareMethod.Binary) >= 1) Then
+                    getRecurrenceType(CStr(Mid(rulePart, InStr(rulePart, "=") + 1, Len(rulePart))), oolAppt)
                     rPat = oolAppt.GetRecurrencePattern()
-                ElseIf (InStr(StrArr, "INTERVAL", CompareMethod.Binary) >= 1) Then
+                ElseIf (InStr(rulePart, "INTERVAL", CompareMethod.Binary) >= 1) Then
                     ' INTERVAL is not applied to yearly patterns.
                     If rPat.RecurrenceType <> Microsoft.Office.Interop.Outlook.OlRecurrenceType.olRecursYearly Then
-                        oolAppt.GetRecurrencePattern.Interval = CInt(Mid(StrArr, InStr(StrArr, "=", vbBinaryCompare) + 1, Len(StrArr)))
-                        LogTheMessage("EvdezaCalendar.calParser : interval setting " & StrArr, 0)
+                        oolAppt.GetRecurrencePattern.Interval = CInt(Mid(rulePart, InStr(rulePart, "=", vbBinaryCompare) + 1, Len(rulePart)))
+                        LogTheMessage("EvdezaCalendar.calParser : interval setting " & rulePart, 0)
                     End If
                     oolAppt.Save()
-                ElseIf (InStr(StrArr, "COUNT", CompareMethod.Binary) >= 1) Then
-                    oolAppt.GetRecurrencePattern.Occurrences = CInt(Mid(StrArr, InStr(StrArr, "=") + 1, Len(StrArr)))
-                ElseIf (InStr(StrArr, "UNTIL", CompareMethod.Binary) >= 1) Then
+                ElseIf (InStr(rulePart, "COUNT", CompareMethod.Binary) >= 1) Then
+                    oolAppt.GetRecurrencePattern.Occurrences = CInt(Mid(rulePart, InStr(rulePart, "=") + 1, Len(rulePart)))
+                ElseIf (InStr(rulePart, "UNTIL", CompareMethod.Binary) >= 1) Then
                     Dim dat As String
-                    dat = Mid(StrArr, InStr(StrArr, "=") + 1, Len(StrArr))
+                    dat = Mid(rulePart, InStr(rulePart, "=") + 1, Len(rulePart))
                     dateStr = getICSDate(dat)
-                ElseIf (InStr(StrArr, "BYDAY", CompareMethod.Binary) >= 1) Then
+                ElseIf (InStr(rulePart, "BYDAY", CompareMethod.Binary) >= 1) Then
                     ' A daily rule that carries BYDAY is switched to weekly before the day mask is
                     ' set.
                     If rPat.RecurrenceType <> Microsoft.Office.Interop.Outlook.OlRecurrenceType.olRecursDaily Then
-                        getByDay(Mid(StrArr, InStr(StrArr, "=") + 1, Len(StrArr)), oolAppt)
+                        getByDay(Mid(rulePart, InStr(rulePart, "=") + 1, Len(rulePart)), oolAppt)
                     Else
                         rPat.RecurrenceType = Microsoft.Office.Interop.Outlook.OlRecurrenceType.olRecursWeekly ''''''''
                         oolAppt.Save()
-                        getByDay(Mid(StrArr, InStr(StrArr, "=") + 1, Len(StrArr)), oolAppt)
+                        getByDay(Mid(rulePart, InStr(rulePart, "=") + 1, Len(rulePart)), oolAppt)
                     End If
-                ElseIf (InStr(StrArr, "BYSETPOS", CompareMethod.Binary) >= 1) Then
-                    getBySetPos(Mid(StrArr, InStr(StrArr, "=") + 1, Len(StrArr)), oolAppt)
+                ElseIf (InStr(rulePart, "BYSETPOS", CompareMethod.Binary) >= 1) Then
+                    getBySetPos(Mid(rulePart, InStr(rulePart, "=") + 1, Len(rulePart)), oolAppt)
                 End If
-                StrArr = ""
+                rulePart = ""
 
             Next
             ' UNTIL is only read inside the loop; the end date is applied once, after all other
             ' parts have been set.
-            If str_Renamed.Contains("UNTIL") Then
+            If icsLine.Contains("UNTIL") Then
                 LogTheMessage("EvdezaCalendar.calParser : until last ", 0)
                 oolAppt.GetRecurrencePattern.PatternEndDate = dateStr
                 oolAppt.Save()
@@ -384,7 +384,7 @@ Module ICSParser
     End Function
     Function getByDay(ByVal bDay As String, ByVal oolAppt As Microsoft.Office.Interop.Outlook.AppointmentItem) As String
         Dim tmpString() As String
-        Dim i As Short
+        Dim dayMask As Short
         Dim stTemp As Object
         Dim onrPatm As Microsoft.Office.Interop.Outlook.RecurrencePattern
         onrPatm = oolAppt.GetRecurrencePattern()
@@ -397,28 +397,28 @@ Module ICSParser
             onrPatm.RecurrenceType = Microsoft.Office.Interop.Outlook.OlRecurrenceType.olRecursYearNth
         End If
         tmpString = Split(bDay, ",")
-        i = 0
+        dayMask = 0
         ' The mask adds the OlDaysOfWeek bits, Sunday 1 through Saturday 64. MO,WE,FR gives 2 + 8
         ' + 32 = 42. Only bare two-letter codes count; any other entry adds nothing.
         For stTemp = 0 To UBound(tmpString) Step 1
             If tmpString(stTemp) = "SU" Then
-                i = i + 1
+                dayMask = dayMask + 1
             ElseIf tmpString(stTemp) = "MO" Then
-                i = i + 2
+                dayMask = dayMask + 2
             ElseIf tmpString(stTemp) = "TU" Then
-                i = i + 4
+                dayMask = dayMask + 4
             ElseIf tmpString(stTemp) = "WE" Then
-                i = i + 8
+                dayMask = dayMask + 8
             ElseIf tmpString(stTemp) = "TH" Then
-                i = i + 16
+                dayMask = dayMask + 16
             ElseIf tmpString(stTemp) = "FR" Then
-                i = i + 32
+                dayMask = dayMask + 32
             ElseIf tmpString(stTemp) = "SA" Then
-                i = i + 64
+                dayMask = dayMask + 64
             End If
         Next
         LogTheMessage("EvdezaCalendar.calParser : calues ", 0)
-        onrPatm.DayOfWeekMask = i
+        onrPatm.DayOfWeekMask = dayMask
         oolAppt.Save()
         getByDay = CStr(True)
     End Function
@@ -445,37 +445,37 @@ Module ICSParser
         Next
         Return True
     End Function
-    Function getICSDateStr(ByVal str_Renamed As String) As DateTime
+    Function getICSDateStr(ByVal icsValue As String) As DateTime
         Dim icsStr As String
         ' Timed values get a GMT suffix so the parse treats them as UTC; date-only values have no
         ' suffix.
-        If InStr(str_Renamed, "T", vbBinaryCompare) > 0 Then
-            icsStr = Mid(str_Renamed, 1, 4) _
-                              & "-" & Mid(str_Renamed, 5, 2) _
-                              & "-" & Mid(str_Renamed, 7, 2) _
-                              & " " & Mid(str_Renamed, 10, 2) _
-                              & ":" & Mid(str_Renamed, 12, 2) _
-                              & ":" & Mid(str_Renamed, 14, 2) & "GMT"
+        If InStr(icsValue, "T", vbBinaryCompare) > 0 Then
+            icsStr = Mid(icsValue, 1, 4) _
+                              & "-" & Mid(icsValue, 5, 2) _
+                              & "-" & Mid(icsValue, 7, 2) _
+                              & " " & Mid(icsValue, 10, 2) _
+                              & ":" & Mid(icsValue, 12, 2) _
+                              & ":" & Mid(icsValue, 14, 2) & "GMT"
         Else
-            icsStr = Mid(str_Renamed, 1, 4) _
-                              & "-" & Mid(str_Renamed, 5, 2) _
-                              & "-" & Mid(str_Renamed, 7, 2)
+            icsStr = Mid(icsValue, 1, 4) _
+                              & "-" & Mid(icsValue, 5, 2) _
+                              & "-" & Mid(icsValue, 7, 2)
         End If
         getICSDateStr = CDate(icsStr)
     End Function
 
-    Function getGMTDateStr(ByVal str_Renamed As String) As String
-        If InStr(str_Renamed, "T", vbBinaryCompare) > 0 Then
-            getGMTDateStr = Mid(str_Renamed, 1, 4) _
-                                  & "-" & Mid(str_Renamed, 5, 2) _
-                                  & "-" & Mid(str_Renamed, 7, 2) _
-                                          & " " & Mid(str_Renamed, 10, 2) _
-                                          & ":" & Mid(str_Renamed, 12, 2) _
-                                          & ":" & Mid(str_Renamed, 14, 2) & "GMT"
+    Function getGMTDateStr(ByVal icsValue As String) As String
+        If InStr(icsValue, "T", vbBinaryCompare) > 0 Then
+            getGMTDateStr = Mid(icsValue, 1, 4) _
+                                  & "-" & Mid(icsValue, 5, 2) _
+                                  & "-" & Mid(icsValue, 7, 2) _
+                                          & " " & Mid(icsValue, 10, 2) _
+                                          & ":" & Mid(icsValue, 12, 2) _
+                                          & ":" & Mid(icsValue, 14, 2) & "GMT"
         Else
-            getGMTDateStr = Mid(str_Renamed, 1, 4) _
-                                   & "-" & Mid(str_Renamed, 5, 2) _
-                                   & "-" & Mid(str_Renamed, 7, 2)
+            getGMTDateStr = Mid(icsValue, 1, 4) _
+                                   & "-" & Mid(icsValue, 5, 2) _
+                                   & "-" & Mid(icsValue, 7, 2)
         End If
     End Function
     ''' <summary>
