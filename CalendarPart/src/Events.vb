@@ -21,19 +21,19 @@ Module Events
 
    ''' <summary>
    ''' Exports appointments to the service one folder at a time. Passes 0 to rCount - 1 take the
-   ''' Outlook folders listed in resultVar1, and the extra pass with x = rCount takes the default
+   ''' Outlook folders listed in folderRows, and the extra pass with x = rCount takes the default
    ''' calendar folder. Each pass writes Outlookcalendar.ics, uploads it when it holds any event,
    ''' records the returned ID mappings and empties the file. Per-item errors are gathered in
    ''' evdezaEveExp and reported once at the end.
    ''' </summary>
-   Public Function GetOlICSClndr(ByRef resultVar1 As Jayrock.Json.JsonArray, ByVal zUserId As String, ByVal rCount As Integer, Optional isGroup As Boolean = False) As String
+   Public Function GetOlICSClndr(ByRef folderRows As Jayrock.Json.JsonArray, ByVal zUserId As String, ByVal rCount As Integer, Optional isGroup As Boolean = False) As String
        Dim OlApp As Microsoft.Office.Interop.Outlook.Application
        Try
            Dim FolderItems As Microsoft.Office.Interop.Outlook.Items
            Dim Folderitem As Microsoft.Office.Interop.Outlook.AppointmentItem
            Dim ReadICS As String
 
-           Dim valueEnteredSummary As Object
+           Dim fullExportFolderIds As Object
            Dim i As Int16
            Dim x As Object
            Dim rowData As Jayrock.Json.JsonArray
@@ -66,13 +66,13 @@ Module Events
 
                Dim cntX As Integer = res.Count
                If cntX > 0 Then
-                   valueEnteredSummary = ""
+                   fullExportFolderIds = ""
                    For i = 0 To cntX - 1
                        rowData = res(i) 'individual row
                        If i = 0 Then
-                           valueEnteredSummary = rowData(0) ' list of taxa. 
+                           fullExportFolderIds = rowData(0) ' list of taxa. 
                        Else
-                           valueEnteredSummary = valueEnteredSummary & "," & rowData(0)
+                           fullExportFolderIds = fullExportFolderIds & "," & rowData(0)
                        End If
                    Next
                End If
@@ -85,7 +85,7 @@ Module Events
            For x = 0 To rCount
                Try
                    If x < rCount Then
-                       entry_id = resultVar1(x)
+                       entry_id = folderRows(x)
                        OlFolder = ModUtil.getMapiFolder(entry_id(0).ToString(), OlFolder)
                    Else
                        OlFolder = ModUtil.getMapiFolder(OlFolder)
@@ -116,8 +116,8 @@ Module Events
                                        evdezaFldr = ModUtil.EvdezaFldrId
                                    End If
 
-                                   If valueEnteredSummary <> "" Then
-                                       Dim al = Split(valueEnteredSummary, ",")
+                                   If fullExportFolderIds <> "" Then
+                                       Dim al = Split(fullExportFolderIds, ",")
                                        ' Filter keeps the list entries that contain this folder's
                                        ' EntryID as a substring, compared case-sensitively.
                                        muidArray = Filter(al, OlFolder.EntryID, True)
@@ -137,14 +137,14 @@ Module Events
                                            Dim icsLen As Integer = Len(eventsIcs)
                                            recrBool = False
                                            Try
-                                               Dim valueEnteredRegex As String = "\) "
+                                               Dim zoneNameSeparator As String = "\) "
                                                ' Outlook zone names look like "(UTC+01:00)
                                                ' Amsterdam, Berlin, ...". Splitting on ") " puts
                                                ' the place part in element 1, which becomes the
                                                ' TZID. For recurring timed items, a name without ")
                                                ' " makes TimeZnArray(1) throw, and the catch skips
                                                ' the item.
-                                               Dim TimeZnArray() As String = Regex.Split(Folderitem.StartTimeZone.Name, valueEnteredRegex)
+                                               Dim TimeZnArray() As String = Regex.Split(Folderitem.StartTimeZone.Name, zoneNameSeparator)
 
                                                i = i + 1
                                                eventsIcs = eventsIcs & vbNewLine & "BEGIN:VEVENT"
@@ -203,7 +203,7 @@ Module Events
                                                        End If
                                                    End If
 
-                                                   Dim abc As Microsoft.Office.Interop.Outlook.TimeZone = Folderitem.StartTimeZone
+                                                   Dim appointmentTimeZone As Microsoft.Office.Interop.Outlook.TimeZone = Folderitem.StartTimeZone
 
                                                    ' One VTIMEZONE block is added per recurring item,
                                                    ' so a zone used by several items is written several
@@ -238,10 +238,10 @@ Module Events
                                                Else
                                                    eventsIcs = eventsIcs & vbNewLine & "CLASS:PRIVATE"
                                                End If
-                                               Dim subjectStr As Object
-                                               subjectStr = getAppointmentBody(Folderitem)
-                                               If Len(subjectStr) > 0 Then
-                                                   eventsIcs = eventsIcs & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(subjectStr))
+                                               Dim bodyText As Object
+                                               bodyText = getAppointmentBody(Folderitem)
+                                               If Len(bodyText) > 0 Then
+                                                   eventsIcs = eventsIcs & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(bodyText))
                                                End If
 
                                                eventsIcs = eventsIcs & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(Folderitem.LastModificationTime)
@@ -285,8 +285,8 @@ Module Events
                                            Dim icsLen As Integer = Len(OutlookStr)
                                            recrBool = False
                                            Try
-                                               Dim valueEnteredRegex As String = "\) "
-                                               Dim TimeZnArray() As String = Regex.Split(Folderitem.StartTimeZone.Name, valueEnteredRegex)
+                                               Dim zoneNameSeparator As String = "\) "
+                                               Dim TimeZnArray() As String = Regex.Split(Folderitem.StartTimeZone.Name, zoneNameSeparator)
                                                ' Only items modified after TmpOlSyncTime are sent.
                                                ' OlSyncTime keeps the latest modification time
                                                ' found, in UTC, for setSyncTime to store.
@@ -338,7 +338,7 @@ Module Events
                                                            End If
                                                        End If
 
-                                                       Dim abc As Microsoft.Office.Interop.Outlook.TimeZone = Folderitem.StartTimeZone
+                                                       Dim appointmentTimeZone As Microsoft.Office.Interop.Outlook.TimeZone = Folderitem.StartTimeZone
 
                                                        icsMessage = icsMessage & getTimeZoneObj(Folderitem.Start, Folderitem.End, Folderitem.StartTimeZone) & vbNewLine
                                                    End If
@@ -364,10 +364,10 @@ Module Events
                                                    Else
                                                        OutlookStr = OutlookStr & vbNewLine & "CLASS:PRIVATE"
                                                    End If
-                                                   Dim subjectStr As Object
-                                                   subjectStr = getAppointmentBody(Folderitem)
-                                                   If Len(subjectStr) > 0 Then
-                                                       OutlookStr = OutlookStr & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(subjectStr))
+                                                   Dim bodyText As Object
+                                                   bodyText = getAppointmentBody(Folderitem)
+                                                   If Len(bodyText) > 0 Then
+                                                       OutlookStr = OutlookStr & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(bodyText))
                                                    End If
 
                                                    OutlookStr = OutlookStr & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(Folderitem.LastModificationTime)
@@ -633,34 +633,34 @@ es:
        Dim FileNo As Int16
        Try
            Dim OlTimeZone As System.TimeZone = System.TimeZone.CurrentTimeZone
-           Dim valueEnteredRegex As String = "\) "
+           Dim zoneNameSeparator As String = "\) "
            Dim item As Microsoft.Office.Interop.Outlook.AppointmentItem = ModUtil.getMapiItem(OlId)
-           Dim valueEnteredString As Object
+           Dim icsText As Object
            Dim recurrBool As Boolean = False
            Dim Strdate As String
            FileNo = FreeFile()
-           Dim TimeZnArray() As String = Regex.Split(item.StartTimeZone.Name, valueEnteredRegex)
+           Dim TimeZnArray() As String = Regex.Split(item.StartTimeZone.Name, zoneNameSeparator)
            ' OpenMode.Output truncates confcalendar.ics, so nothing from an earlier event
            ' remains.
            FileOpen(FileNo, ModUtil.gsEvdezaUserFolder & "\" & "confcalendar.ics", OpenMode.Output)
-           valueEnteredString = valueEnteredString & vbNewLine & "X-WR-TIMEZONE:" & System.TimeZoneInfo.Local.DisplayName
-           valueEnteredString = valueEnteredString & vbNewLine & "BEGIN:VEVENT"
-           valueEnteredString = valueEnteredString & vbNewLine & "CALID:" & ZFldId
-           valueEnteredString = valueEnteredString & vbNewLine & "EVENTID:" & EvdezaId
+           icsText = icsText & vbNewLine & "X-WR-TIMEZONE:" & System.TimeZoneInfo.Local.DisplayName
+           icsText = icsText & vbNewLine & "BEGIN:VEVENT"
+           icsText = icsText & vbNewLine & "CALID:" & ZFldId
+           icsText = icsText & vbNewLine & "EVENTID:" & EvdezaId
            If (item.AllDayEvent) Then
                If (item.IsRecurring = True) Then
                    ' Recurring events whose Outlook zone name equals the machine's standard zone
                    ' name use local dates or UTC; any other zone is written with TZID.
                    If String.Compare(item.StartTimeZone.Name, OlTimeZone.StandardName) = 0 Then
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(item.Start, False)
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(item.End, True)
+                       icsText = icsText & vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(item.Start, False)
+                       icsText = icsText & vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(item.End, True)
                    Else
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTSTART;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalDate(item.StartInStartTimeZone, False)
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTEND;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalDate(item.EndInEndTimeZone, True)
+                       icsText = icsText & vbNewLine & "DTSTART;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalDate(item.StartInStartTimeZone, False)
+                       icsText = icsText & vbNewLine & "DTEND;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalDate(item.EndInEndTimeZone, True)
                    End If
                Else
-                   valueEnteredString = valueEnteredString & vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(item.Start, False)
-                   valueEnteredString = valueEnteredString & vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(item.End, True)
+                   icsText = icsText & vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(item.Start, False)
+                   icsText = icsText & vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(item.End, True)
                End If
 
            Else
@@ -668,78 +668,78 @@ es:
                    'i dont hav custom timezone.
                    If String.Compare(item.StartTimeZone.Name, OlTimeZone.StandardName) = 0 Then
 
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTSTART" & ":" & cal.FormatICalDateTime(item.StartUTC)
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTEND" & ":" & cal.FormatICalDateTime(item.EndUTC)
+                       icsText = icsText & vbNewLine & "DTSTART" & ":" & cal.FormatICalDateTime(item.StartUTC)
+                       icsText = icsText & vbNewLine & "DTEND" & ":" & cal.FormatICalDateTime(item.EndUTC)
 
                    Else
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTSTART;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalTZDateTime(item.StartInStartTimeZone)
-                       valueEnteredString = valueEnteredString & vbNewLine & "DTEND;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalTZDateTime(item.EndInEndTimeZone)
+                       icsText = icsText & vbNewLine & "DTSTART;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalTZDateTime(item.StartInStartTimeZone)
+                       icsText = icsText & vbNewLine & "DTEND;TZID=" & TimeZnArray(1) & ":" & cal.FormatICalTZDateTime(item.EndInEndTimeZone)
                    End If
                Else
 
-                   valueEnteredString = valueEnteredString & vbNewLine & "DTSTART" & ":" & cal.FormatICalDateTime(item.StartUTC)
-                   valueEnteredString = valueEnteredString & vbNewLine & "DTEND" & ":" & cal.FormatICalDateTime(item.EndUTC)
+                   icsText = icsText & vbNewLine & "DTSTART" & ":" & cal.FormatICalDateTime(item.StartUTC)
+                   icsText = icsText & vbNewLine & "DTEND" & ":" & cal.FormatICalDateTime(item.EndUTC)
                End If
 
            End If
            If item.IsRecurring Then
-               valueEnteredString = valueEnteredString & vbNewLine & cal.gen_recur_eventOlItem(item, recurrBool)
+               icsText = icsText & vbNewLine & cal.gen_recur_eventOlItem(item, recurrBool)
                ' Strdate collects the VTIMEZONE block here, not an EXDATE list.
                Strdate = Strdate & getTimeZoneObj(item.Start, item.End, item.StartTimeZone)
            End If
 
            If IsDBNull(item.Location) = False And Len(item.Location) > 0 Then
-               valueEnteredString = valueEnteredString & vbNewLine & cal.wrapText("LOCATION:" & item.Location)
+               icsText = icsText & vbNewLine & cal.wrapText("LOCATION:" & item.Location)
            End If
            Dim appointmentTimeZone As Microsoft.Office.Interop.Outlook.TimeZone = item.StartTimeZone
            If (item.ReminderSet = True) Then
-               valueEnteredString = valueEnteredString & vbNewLine & ("BEGIN:VALARM")
-               valueEnteredString = valueEnteredString & vbNewLine & "ACTION:DISPLAY"
-               valueEnteredString = valueEnteredString & vbNewLine & ("TRIGGER:-PT" & item.ReminderMinutesBeforeStart & "M")
-               valueEnteredString = valueEnteredString & vbNewLine & ("END:VALARM")
+               icsText = icsText & vbNewLine & ("BEGIN:VALARM")
+               icsText = icsText & vbNewLine & "ACTION:DISPLAY"
+               icsText = icsText & vbNewLine & ("TRIGGER:-PT" & item.ReminderMinutesBeforeStart & "M")
+               icsText = icsText & vbNewLine & ("END:VALARM")
            End If
-           valueEnteredString = valueEnteredString & vbNewLine & "IMPORTANT:" & item.Importance
-           valueEnteredString = valueEnteredString & vbNewLine & "CREATED:" & cal.FormatICalDateTime(item.CreationTime)
+           icsText = icsText & vbNewLine & "IMPORTANT:" & item.Importance
+           icsText = icsText & vbNewLine & "CREATED:" & cal.FormatICalDateTime(item.CreationTime)
 
            ' Organizer and attendees are sent only when an event is re-added, not in the regular
            ' upload.
-           valueEnteredString = valueEnteredString & vbNewLine & "ORGANIZER;CN=" & item.Organizer
+           icsText = icsText & vbNewLine & "ORGANIZER;CN=" & item.Organizer
            Dim recipients As Microsoft.Office.Interop.Outlook.Recipients
            recipients = item.Recipients
            If recipients.Count > 0 Then
                For Each recipient As Microsoft.Office.Interop.Outlook.Recipient In recipients
-                   valueEnteredString = valueEnteredString & vbNewLine & "ATTENDEE;CN=" & recipient.Name & ":MAILTO:" & recipient.Address
+                   icsText = icsText & vbNewLine & "ATTENDEE;CN=" & recipient.Name & ":MAILTO:" & recipient.Address
                Next
            End If
            recipients = Nothing
 
-           valueEnteredString = valueEnteredString & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(item.Subject))
+           icsText = icsText & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(item.Subject))
 
            If item.Sensitivity = 0 Then
-               valueEnteredString = valueEnteredString & vbNewLine & "CLASS:PUBLIC"
+               icsText = icsText & vbNewLine & "CLASS:PUBLIC"
            ElseIf item.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Then
-               valueEnteredString = valueEnteredString & vbNewLine & "CLASS:CONFIDENTIAL"
+               icsText = icsText & vbNewLine & "CLASS:CONFIDENTIAL"
            Else
-               valueEnteredString = valueEnteredString & vbNewLine & "CLASS:PRIVATE"
+               icsText = icsText & vbNewLine & "CLASS:PRIVATE"
            End If
-           Dim subjectStr As Object
-           subjectStr = getAppointmentBody(item)
-           If Len(subjectStr) > 0 Then
-               valueEnteredString = valueEnteredString & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(subjectStr))
+           Dim bodyText As Object
+           bodyText = getAppointmentBody(item)
+           If Len(bodyText) > 0 Then
+               icsText = icsText & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(bodyText))
            End If
-           valueEnteredString = valueEnteredString & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(item.LastModificationTime)
-           valueEnteredString = valueEnteredString & vbNewLine & "UID:" & item.EntryID
-           valueEnteredString = valueEnteredString & vbNewLine & "END:VEVENT"
-           valueEnteredString = valueEnteredString & vbNewLine & "END:VCALENDAR"
+           icsText = icsText & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(item.LastModificationTime)
+           icsText = icsText & vbNewLine & "UID:" & item.EntryID
+           icsText = icsText & vbNewLine & "END:VEVENT"
+           icsText = icsText & vbNewLine & "END:VCALENDAR"
            ' The VTIMEZONE text must come after BEGIN:VCALENDAR and before the VEVENT that refers
            ' to it by TZID.
            If (Strdate <> "") Then
                PrintLine(FileNo, "BEGIN:VCALENDAR")
                PrintLine(FileNo, Strdate)
-               PrintLine(FileNo, valueEnteredString)
+               PrintLine(FileNo, icsText)
            Else
                PrintLine(FileNo, "BEGIN:VCALENDAR")
-               PrintLine(FileNo, valueEnteredString)
+               PrintLine(FileNo, icsText)
            End If
            ' The file must be closed before it is read back, because PrintLine output may still
            ' be buffered until FileClose.
@@ -847,12 +847,12 @@ es:
    ''' without "#" makes EveArr(1) throw, and the catch then ends the whole loop, so later entries
    ''' are not mapped.
    ''' </summary>
-   Public Sub AddIdsToCalMappingTable(ByVal strr1 As String, ByVal entrydetails As Jayrock.Json.JsonObject, ByVal folderId As String)
+   Public Sub AddIdsToCalMappingTable(ByVal response As String, ByVal entrydetails As Jayrock.Json.JsonObject, ByVal folderId As String)
        Try
            If ModUtil.gsLoginSuccess Then
-               Dim judy As String = HttpReq.ReplaceSlashn(strr1)
+               Dim responseText As String = HttpReq.ReplaceSlashn(response)
                ' An empty answer, or the text "null", leaves the tables untouched.
-               If (judy <> "" And judy <> "null") Then
+               If (responseText <> "" And responseText <> "null") Then
                    Dim DatArr() As String
                    Dim EveArr() As String
                    Dim i As Int16
@@ -862,9 +862,9 @@ es:
                    Dim Newcount As Int16 = 0
                    ' The ";" test is made on the raw response, but the split is made on the text
                    ' returned by ReplaceSlashn.
-                   If strr1.Contains(";") Then
+                   If response.Contains(";") Then
 
-                       DatArr = Split(judy, ";")
+                       DatArr = Split(responseText, ";")
 
                        For i = 0 To UBound(DatArr)
                            EveArr = Split(DatArr(i), "#")
@@ -889,7 +889,7 @@ es:
                            End If
                        Next
                    Else
-                       EveArr = Split(judy, "#")
+                       EveArr = Split(responseText, "#")
                        olId = EveArr(0)
                        OutlookStr = entrydetails(olId).ToString().TrimEnd()
                        evdeza = EveArr(1)
@@ -922,12 +922,12 @@ es:
        Dim icsFullStr As String
 
        Dim TimeZoneStr As String
-       Dim valueEnteredRegex As String = "\) "
+       Dim zoneNameSeparator As String = "\) "
        Dim icsFileTemp As String
 
        Dim appointmentTimeZone As Microsoft.Office.Interop.Outlook.TimeZone = oolAppt.StartTimeZone
 
-       Dim TimeZnArray() As String = Regex.Split(oolAppt.StartTimeZone.Name, valueEnteredRegex)
+       Dim TimeZnArray() As String = Regex.Split(oolAppt.StartTimeZone.Name, zoneNameSeparator)
        icsFileTemp = ""
        LogTheMessage("EvdezaCalendar.calEvent : starting to write recurrr break ", 0)
        icsFileTemp = vbNewLine & "BEGIN:VEVENT"
@@ -982,10 +982,10 @@ es:
        Else
            icsFileTemp = icsFileTemp & vbNewLine & "CLASS:PRIVATE"
        End If
-       Dim subjectStr As Object
-       subjectStr = getAppointmentBody(oolAppt)
-       If Len(subjectStr) > 0 Then
-           icsFileTemp = icsFileTemp & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(subjectStr))
+       Dim bodyText As Object
+       bodyText = getAppointmentBody(oolAppt)
+       If Len(bodyText) > 0 Then
+           icsFileTemp = icsFileTemp & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(bodyText))
        End If
        icsFileTemp = icsFileTemp & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(oolAppt.LastModificationTime)
        icsFileTemp = icsFileTemp & vbNewLine & "UID:" & UID
@@ -1040,8 +1040,8 @@ es:
        Try
            Dim i As Integer
            Dim OlId As String
-           Dim olItem As String
-           Dim evdezaItem As Microsoft.Office.Interop.Outlook.AppointmentItem
+           Dim idList As String
+           Dim outlookItem As Microsoft.Office.Interop.Outlook.AppointmentItem
            Dim evdezaId As String
            Dim evdezaFldId As String
            Dim count As Integer = 0
@@ -1052,22 +1052,22 @@ es:
                Dim valueRowArray As Jayrock.Json.JsonArray = Array(i)
                OlId = valueRowArray(0)
                evdezaId = valueRowArray(1).trimend
-               evdezaItem = ModUtil.getMapiItem(OlId)
+               outlookItem = ModUtil.getMapiItem(OlId)
                ' Per-row Try: a failing row is logged and its error collected, and the loop goes
                ' on with the next row.
                Try
-                   If (evdezaItem IsNot Nothing) Then
+                   If (outlookItem IsNot Nothing) Then
 
-                       If CType(evdezaItem.Parent, Microsoft.Office.Interop.Outlook.Folder).Name = "Deleted Items" Then
+                       If CType(outlookItem.Parent, Microsoft.Office.Interop.Outlook.Folder).Name = "Deleted Items" Then
                            If (evdezaFldId <> "0") Then
                                count = count + 1
                                ' IDs are joined with a trailing comma, for example "11,12,". A
                                ' request goes out each time the counter reaches 20, 40 and so on.
-                               olItem = olItem & evdezaId & ","
+                               idList = idList & evdezaId & ","
                                If count = break Then
                                    break = break + 20
-                                   HttpReq.delEvdeza(olItem)
-                                   olItem = ""
+                                   HttpReq.delEvdeza(idList)
+                                   idList = ""
                                End If
                            End If
                        End If
@@ -1075,16 +1075,16 @@ es:
                    Else
                        'the item is not present in outlook. so remove that ven in evdeza also
                        If (evdezaFldId <> "0") Then
-                           olItem = olItem & evdezaId & ","
+                           idList = idList & evdezaId & ","
                            delCount = delCount + 1
                            If (delCount = break2) Then
                                break2 = break2 + 20
-                               HttpReq.delEvdeza(olItem)
-                               olItem = ""
+                               HttpReq.delEvdeza(idList)
+                               idList = ""
                            End If
                        End If
                    End If
-                   evdezaItem = Nothing
+                   outlookItem = Nothing
                Catch ex As Exception
                    LogTheMessage("EvdezaCalendar.calEvent : Exception in getDeletedId method " & ex.Message, 0)
                    evdezaEveDelExp = evdezaEveDelExp & vbNewLine + vbNewLine & ex.ToString
@@ -1093,10 +1093,10 @@ es:
 
            ' Sends whatever did not fill a batch of 20. The returned string is the text of that
            ' last request, which has already been sent.
-           If Not String.IsNullOrEmpty(olItem) Then
-               HttpReq.delEvdeza(olItem)
+           If Not String.IsNullOrEmpty(idList) Then
+               HttpReq.delEvdeza(idList)
            End If
-           Return olItem
+           Return idList
        Catch ex As Exception
            Throw ex
        End Try
@@ -1113,8 +1113,8 @@ es:
 
        Dim i As Integer
        Dim OlId As String
-       Dim olItem As String
-       Dim evdezaItem As Microsoft.Office.Interop.Outlook.AppointmentItem
+       Dim idList As String
+       Dim outlookItem As Microsoft.Office.Interop.Outlook.AppointmentItem
        Dim evdezaId As String
        Dim itemFldId As String
        Dim count As Integer = 0
@@ -1129,36 +1129,36 @@ es:
                OlId = delEvetArr(0).ToString.TrimEnd()
                evdezaId = delEvetArr(1).ToString.TrimEnd()
                itemFldId = delEvetArr(2)
-               evdezaItem = ModUtil.getMapiItem(OlId)
+               outlookItem = ModUtil.getMapiItem(OlId)
 
-               If (evdezaItem IsNot Nothing) Then
+               If (outlookItem IsNot Nothing) Then
 
-                   If CType(evdezaItem.Parent, Microsoft.Office.Interop.Outlook.Folder).Name = "Deleted Items" Then
+                   If CType(outlookItem.Parent, Microsoft.Office.Interop.Outlook.Folder).Name = "Deleted Items" Then
                        count = count + 1
                        'if itemFldId is 0, that means this event was synced in the conf folder
                        If (itemFldId <> "0") Then
-                           olItem = olItem & itemFldId & ","
+                           idList = idList & itemFldId & ","
                            If (count = break) Then
                                break = break + 20
-                               HttpReq.delGroupEventsInEvdeza(olItem, zohofldid)
-                               olItem = ""
+                               HttpReq.delGroupEventsInEvdeza(idList, zohofldid)
+                               idList = ""
                            End If
                        End If
                    End If
                Else
                    'the item is not present in outlook. so remove that ven in evdeza also
                    If (itemFldId <> "0") Then
-                       olItem = olItem & evdezaId & ","
+                       idList = idList & evdezaId & ","
                        delCount = delCount + 1
                        If (delCount = break2) Then
                            break2 = break2 + 20
-                           HttpReq.delEvdeza(olItem)
-                           olItem = ""
+                           HttpReq.delEvdeza(idList)
+                           idList = ""
                        End If
                    End If
 
                End If
-               evdezaItem = Nothing
+               outlookItem = Nothing
 
            Catch ex As Exception
                EvdezaGroupEveDelExp = EvdezaGroupEveDelExp & vbNewLine + vbNewLine & ex.ToString
@@ -1168,10 +1168,10 @@ es:
            sendError(EvdezaGroupEveDelExp, "MS outlook events delete in evdeza")
            EvdezaGroupEveDelExp = ""
        End If
-       If Not String.IsNullOrEmpty(olItem) Then
-           HttpReq.delGroupEventsInEvdeza(olItem, zohofldid)
+       If Not String.IsNullOrEmpty(idList) Then
+           HttpReq.delGroupEventsInEvdeza(idList, zohofldid)
        End If
-       getDeletedGroupIds = olItem
+       getDeletedGroupIds = idList
    End Function
 
    ''' <summary>
@@ -1193,7 +1193,7 @@ es:
    ''' </summary>
    Public Function reAddGroupEvents(ByVal OlId As String, ByVal ZFldId As String, ByVal EvdezaId As String, ByVal OlFldId As String, ByVal UID As String) As Boolean
        'this function readd event in evdeza if deleted
-       Dim valueEnteredRegex As String = "\) "
+       Dim zoneNameSeparator As String = "\) "
        Dim OutlookStr As Object
        Dim item As Microsoft.Office.Interop.Outlook.AppointmentItem = ModUtil.getMapiItem(OlId)
        Dim EventId As String
@@ -1255,10 +1255,10 @@ es:
                    Else
                        OutlookStr = OutlookStr & vbNewLine & "CLASS:PRIVATE"
                    End If
-                   Dim subjectStr As Object
-                   subjectStr = getAppointmentBody(item)
-                   If Len(subjectStr) > 0 Then
-                       OutlookStr = OutlookStr & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(subjectStr))
+                   Dim bodyText As Object
+                   bodyText = getAppointmentBody(item)
+                   If Len(bodyText) > 0 Then
+                       OutlookStr = OutlookStr & vbNewLine & cal.wrapText("DESCRIPTION:" + cal.RemoveCR(bodyText))
                    End If
                    OutlookStr = OutlookStr & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(item.LastModificationTime)
                    OutlookStr = OutlookStr & vbNewLine & "UID:" & UID
@@ -1350,10 +1350,10 @@ es:
                        ltimezone = ltimezone & "BEGIN:VTIMEZONE" & vbNewLine
 
                        Dim transition1 As TimeZoneInfo.TransitionTime = adjratingObj1.DaylightTransitionStart
-                       Dim valueEnteredRegex As String = "\) "
+                       Dim zoneNameSeparator As String = "\) "
                        ' The TZID is the part of the display name after ") ". This is the same
                        ' split the VEVENT lines use for their TZID, so the two names match.
-                       Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, valueEnteredRegex)
+                       Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, zoneNameSeparator)
                        ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
                        ltimezone = ltimezone & "BEGIN:DAYLIGHT" & vbNewLine
 
@@ -1404,8 +1404,8 @@ es:
                        If adjratingObj1 Is Nothing Then
                            LogTheMessage("EvdezaCalendar.calEvent :    No adjustment rules available for this year-----.", 0)
                            ltimezone = ltimezone & "BEGIN:VTIMEZONE" & vbNewLine
-                           Dim valueEnteredRegex As String = "\) "
-                           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, valueEnteredRegex)
+                           Dim zoneNameSeparator As String = "\) "
+                           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, zoneNameSeparator)
                            ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
                            ltimezone = ltimezone & "BEGIN:STANDARD" & vbNewLine
                            ltimezone = ltimezone & "TZOFFSETFROM:" & Regex.Replace(strTemp1(0), ":", "") & vbNewLine
@@ -1461,8 +1461,8 @@ es:
            ltimezone = ltimezone & "BEGIN:VTIMEZONE" & vbNewLine
            ' Zones without daylight saving get a fixed offset: TZOFFSETFROM and TZOFFSETTO are
            ' equal, for example both "+0530".
-           Dim valueEnteredRegex As String = "\) "
-           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, valueEnteredRegex)
+           Dim zoneNameSeparator As String = "\) "
+           Dim TimeZnArray() As String = Regex.Split(appTimezone.Name, zoneNameSeparator)
            ltimezone = ltimezone & "TZID:" & TimeZnArray(1) & vbNewLine
 
            ltimezone = ltimezone & "BEGIN:STANDARD" & vbNewLine
