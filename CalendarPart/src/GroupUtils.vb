@@ -19,7 +19,7 @@ Module GroupUtils
 
         Dim oRead As StreamReader
         Dim tmptxt As String
-        Dim len As Short
+        Dim veventCount As Short
         Dim oIndEventId, oIndOutlookId As Object
         Dim oAppt As Outlook.AppointmentItem
         Dim oFolder As Outlook.MAPIFolder
@@ -31,7 +31,7 @@ Module GroupUtils
         Dim recurOcc As Boolean = False
         Dim recurrId As String = ""
         Dim recurrOccDt As Date
-        Dim isRecurrEmpty As Boolean = False
+        Dim inEvent As Boolean = False
         Dim folderOlId As Object
         Dim cId As Object
 
@@ -41,7 +41,7 @@ Module GroupUtils
             oRead = File.OpenText(gsEvdezaUserFolder & "\EvdezaAppcalendar.ics")
         End If
 
-        len = 0
+        veventCount = 0
 
         LogTheMessage("EvdezaCalendar.calGrpUtil : ================================ Started File Parsing ================================", 0)
 
@@ -53,15 +53,15 @@ Module GroupUtils
                 tmptxt = oRead.ReadLine()
                 If tmptxt = "BEGIN:VEVENT" Then
                     _alarmSet = False
-                    len += 1
-                    isRecurrEmpty = True
+                    veventCount += 1
+                    inEvent = True
                     eveInOutlook += 1
                 End If
                 ' Only lines between BEGIN:VEVENT and END:VEVENT are handled, so VCALENDAR headers
                 ' and VTIMEZONE blocks outside an event are skipped. Matching is by prefix (InStr
                 ' = 1), so a new property whose name starts with an existing one must be tested
                 ' before it.
-                If isRecurrEmpty Then
+                If inEvent Then
 
                     ' oFolder is cleared at every END:VEVENT, so each event needs its own CALID
                     ' line ahead of EVENTID, which adds new items to oFolder. The CALID value
@@ -152,9 +152,9 @@ Module GroupUtils
                                 ' assigned after AllDayEvent, so the date from the file is the
                                 ' last value written.
                                 If ICSParser.getICSValue(tmptxt).Length = 8 Then
-                                    Dim tempDttt As Date = ICSParser.getICSDate(ICSParser.getICSValue(tmptxt), True)
+                                    Dim allDayEnd As Date = ICSParser.getICSDate(ICSParser.getICSValue(tmptxt), True)
                                     oAppt.AllDayEvent = True
-                                    oAppt.End = tempDttt
+                                    oAppt.End = allDayEnd
                                     allDay = False
                                 End If
                             End If
@@ -241,7 +241,7 @@ Module GroupUtils
 
                     ElseIf InStr(tmptxt, "END:VEVENT") = 1 Then
                         _alarmSet = False
-                        isRecurrEmpty = False
+                        inEvent = False
                         ' Edited occurrences are not saved here. The unsaved appointment is kept
                         ' in recurrBreakArr and applied to its series only after the whole file
                         ' has been read, so the parent series may come later in the file than its
@@ -388,19 +388,19 @@ Module GroupUtils
     ''' </summary>
     Public Function GetGroupEventsFromOutlook(ByVal outlookFolderId As String, ByVal evdezaFolderId As String, Optional ByVal isapp As Boolean = False)
 
-        Dim Pitem As Outlook.Items
+        Dim folderItems As Outlook.Items
         Dim oAppt As Outlook.AppointmentItem
         Dim strMapiObj As String
         Dim oIndOutlookId, oIndEventId, calId As String
-        Dim allEvent As Object
+        Dim bodyText As Object
         Dim exists As String
-        Dim FFF As Short
-        Dim FFC As Short
+        Dim exportCount As Short
+        Dim fileNo As Short
         Dim oFolder As Outlook.MAPIFolder
-        Dim strTempName As String
+        Dim fullIcs As String
         Dim tmpRestrict As String
         Dim nowRestricted As String
-        Dim excludeEveStr(), oIndTimeZone() As String
+        Dim fullExportMatches(), oIndTimeZone() As String
         Dim eveInOutlook, insertionCount, eveId As Integer
         Dim zErrorFlag As Boolean
         Dim ip As Short
@@ -419,9 +419,9 @@ Module GroupUtils
         Dim isZoloClassification As String
         Dim outLookEntryIdList As Object
         Dim blnRecurrOccur As Boolean
-        Dim evdezaDelText As String
-        Dim isRecurrEventFlag As Boolean = False
-        Dim recurrBreakJsonobj As JsonObject = New JsonObject()
+        Dim changedIcs As String
+        Dim hasEvents As Boolean = False
+        Dim uidToEntryId As JsonObject = New JsonObject()
         Dim sysTimeZone As TimeZone = TimeZone.CurrentTimeZone
         Dim tzstr As String
 
@@ -458,15 +458,15 @@ Module GroupUtils
             End If
 
             zErrorFlag = False
-            FFC = CShort(FreeFile())
-            FFF = 0
+            fileNo = CShort(FreeFile())
+            exportCount = 0
 
             oFolder = getMapiFolder(outlookFolderId, oFolder)
-            Pitem = oFolder.Items
+            folderItems = oFolder.Items
             strIPSource = oFolder.EntryID
             ' Only plain appointments are exported; other message classes in the folder are
             ' excluded.
-            Pitem = Pitem.Restrict("[MessageClass] = 'IPM.Appointment'")
+            folderItems = folderItems.Restrict("[MessageClass] = 'IPM.Appointment'")
             ' FileMode.Create empties an old file, so nothing of an export whose upload failed is
             ' left past the new content. Encoding.UTF8 writes a byte-order mark at the start.
             Using oFile As New System.IO.FileStream(CalFile, System.IO.FileMode.Create)
@@ -478,22 +478,22 @@ Module GroupUtils
                         ' with vbCrLf, which ends it.
                         oWrite.Write("X-WR-TIMEZONE:" & TimeZoneInfo.Local.DisplayName)
 
-                        If Pitem.Count > 0 Then
+                        If folderItems.Count > 0 Then
 
                             strEvdezaSource = evdezaFolderId
                             If outLookEntryIdList <> "" Then
-                                excludeEveStr = Filter(Split(outLookEntryIdList, ","), oFolder.EntryID, True)
+                                fullExportMatches = Filter(Split(outLookEntryIdList, ","), oFolder.EntryID, True)
                             Else
-                                ReDim excludeEveStr(4)
+                                ReDim fullExportMatches(4)
                             End If
 
                             ' A full export happens only when exactly one stored entry contains
                             ' this folder's EntryID. Filter matches by substring. With no match,
                             ' UBound is -1, and with an empty list the ReDim gives 4; both take
                             ' the incremental branch below.
-                            If UBound(excludeEveStr) = 0 Then
-                                For Each oAppt In Pitem
-                                    Dim eventStart As String = strTempName
+                            If UBound(fullExportMatches) = 0 Then
+                                For Each oAppt In folderItems
+                                    Dim eventStart As String = fullIcs
                                     Try
                                         ' Outlook zone names have the form "(UTC+05:30) Chennai,
                                         ' Kolkata", and element 1 ("Chennai, Kolkata") becomes the
@@ -501,10 +501,10 @@ Module GroupUtils
                                         ' throws when a timed recurring item uses it, and the
                                         ' inner Try catches it.
                                         oIndTimeZone = Regex.Split(oAppt.StartTimeZone.Name, "\) ")
-                                        FFF += 1
-                                        strTempName += vbNewLine & "BEGIN:VEVENT"
-                                        isRecurrEventFlag = True
-                                        strTempName = strTempName & vbNewLine & "CALID:" & strEvdezaSource
+                                        exportCount += 1
+                                        fullIcs += vbNewLine & "BEGIN:VEVENT"
+                                        hasEvents = True
+                                        fullIcs = fullIcs & vbNewLine & "CALID:" & strEvdezaSource
 
                                         ' In full mode, an item without a mapping gets no EVENTID
                                         ' line unless this is the first sync. The incremental
@@ -514,11 +514,11 @@ Module GroupUtils
 
                                             If oIndEventId <> "0" Then
                                                 Events.AddtoConf(oAppt.EntryID, oIndEventId, oAppt.LastModificationTime)
-                                                strTempName = strTempName & vbNewLine & "EVENTID:" & oIndEventId
+                                                fullIcs = fullIcs & vbNewLine & "EVENTID:" & oIndEventId
                                                 eveId += 1
                                             End If
                                         Else
-                                            strTempName += vbNewLine & "EVENTID:0"
+                                            fullIcs += vbNewLine & "EVENTID:0"
                                             eveId += 1
                                         End If
 
@@ -526,8 +526,8 @@ Module GroupUtils
                                             Dim startDt = oAppt.Start
                                             Dim endDt = oAppt.End
 
-                                            strTempName += vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(startDt, False)
-                                            strTempName += vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(endDt, True)
+                                            fullIcs += vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(startDt, False)
+                                            fullIcs += vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(endDt, True)
                                         Else
                                             ' Timed recurring items are written as local time with
                                             ' a TZID, so the series keeps its wall-clock time
@@ -535,23 +535,23 @@ Module GroupUtils
                                             ' written in UTC with a trailing Z.
                                             If (oAppt.IsRecurring = True And oAppt.AllDayEvent = False) Then
 
-                                                strTempName = strTempName & vbNewLine & "DTSTART;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(oAppt.StartInStartTimeZone)
-                                                strTempName = strTempName & vbNewLine & "DTEND;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(oAppt.EndInEndTimeZone)
+                                                fullIcs = fullIcs & vbNewLine & "DTSTART;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(oAppt.StartInStartTimeZone)
+                                                fullIcs = fullIcs & vbNewLine & "DTEND;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(oAppt.EndInEndTimeZone)
                                             Else
 
-                                                strTempName += vbNewLine & "DTSTART:" & cal.FormatICalDateTime(CDate(oAppt.StartUTC))
-                                                strTempName += vbNewLine & "DTEND:" & cal.FormatICalDateTime(CDate(oAppt.EndUTC))
+                                                fullIcs += vbNewLine & "DTSTART:" & cal.FormatICalDateTime(CDate(oAppt.StartUTC))
+                                                fullIcs += vbNewLine & "DTEND:" & cal.FormatICalDateTime(CDate(oAppt.EndUTC))
 
                                             End If
 
                                         End If
 
                                         If oAppt.IsRecurring = True Then
-                                            strTempName = strTempName & vbNewLine & cal.gen_recur_eventOlItem(oAppt, blnRecurrOccur)
+                                            fullIcs = fullIcs & vbNewLine & cal.gen_recur_eventOlItem(oAppt, blnRecurrOccur)
                                             If blnRecurrOccur Then
                                                 recurDeletebrk = cal.getRecurrDeleteEvent(oAppt)
                                                 If recurDeletebrk <> "" Then
-                                                    strTempName = strTempName & vbNewLine & "EXDATE:" & recurDeletebrk
+                                                    fullIcs = fullIcs & vbNewLine & "EXDATE:" & recurDeletebrk
                                                 End If
                                             End If
                                             TimeZoneStr = oAppt.StartTimeZone
@@ -562,64 +562,64 @@ Module GroupUtils
                                         End If
 
                                         If IsDBNull(oAppt.Location) = False And Len(oAppt.Location) > 0 Then
-                                            strTempName += vbNewLine & cal.wrapText("LOCATION:" & oAppt.Location)
+                                            fullIcs += vbNewLine & cal.wrapText("LOCATION:" & oAppt.Location)
                                         End If
 
                                         If oAppt.ReminderSet = True Then
-                                            strTempName += vbNewLine & "BEGIN:VALARM"
-                                            strTempName += vbNewLine & "ACTION:DISPLAY"
+                                            fullIcs += vbNewLine & "BEGIN:VALARM"
+                                            fullIcs += vbNewLine & "ACTION:DISPLAY"
                                             ' The reminder is written in minutes. For example, 15
                                             ' gives "TRIGGER:-PT15M", the form read back through
                                             ' ICSParser.getALRMValue.
-                                            strTempName = strTempName & vbNewLine & "TRIGGER:-PT" & oAppt.ReminderMinutesBeforeStart & "M"
-                                            strTempName += vbNewLine & "END:VALARM"
+                                            fullIcs = fullIcs & vbNewLine & "TRIGGER:-PT" & oAppt.ReminderMinutesBeforeStart & "M"
+                                            fullIcs += vbNewLine & "END:VALARM"
                                         End If
 
-                                        strTempName = strTempName & vbNewLine & "IMPORTANT:" & oAppt.Importance
-                                        strTempName = strTempName & vbNewLine & "CREATED:" & cal.FormatICalDateTime(oAppt.CreationTime)
+                                        fullIcs = fullIcs & vbNewLine & "IMPORTANT:" & oAppt.Importance
+                                        fullIcs = fullIcs & vbNewLine & "CREATED:" & cal.FormatICalDateTime(oAppt.CreationTime)
 
-                                        strTempName = strTempName & vbNewLine & cal.wrapText("SUMMARY:" & cal.CreateCR(oAppt.Subject))
+                                        fullIcs = fullIcs & vbNewLine & cal.wrapText("SUMMARY:" & cal.CreateCR(oAppt.Subject))
 
                                         ' olPersonal has no branch of its own and is exported as
                                         ' PRIVATE.
                                         If oAppt.Sensitivity = Outlook.OlSensitivity.olNormal Then
-                                            strTempName += vbNewLine & "CLASS:PUBLIC"
+                                            fullIcs += vbNewLine & "CLASS:PUBLIC"
                                         ElseIf oAppt.Sensitivity = Outlook.OlSensitivity.olConfidential Then
-                                            strTempName += vbNewLine & "CLASS:CONFIDENTIAL"
+                                            fullIcs += vbNewLine & "CLASS:CONFIDENTIAL"
                                         Else
-                                            strTempName += vbNewLine & "CLASS:PRIVATE"
+                                            fullIcs += vbNewLine & "CLASS:PRIVATE"
                                         End If
 
-                                        allEvent = Events.getAppointmentBody(oAppt)
+                                        bodyText = Events.getAppointmentBody(oAppt)
 
-                                        If Len(allEvent) > 0 Then
-                                            strTempName = strTempName & vbNewLine & cal.wrapText("DESCRIPTION:" & cal.RemoveCR(allEvent))
+                                        If Len(bodyText) > 0 Then
+                                            fullIcs = fullIcs & vbNewLine & cal.wrapText("DESCRIPTION:" & cal.RemoveCR(bodyText))
                                         End If
 
-                                        strTempName = strTempName & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(oAppt.LastModificationTime)
-                                        strTempName += vbNewLine & "UID:" & oAppt.EntryID
-                                        strTempName = strTempName & vbNewLine & "X-OUTLOOK-ENTRYID:" + oAppt.EntryID
-                                        strTempName = strTempName & vbNewLine & "X-OUTLOOK-FLDR-ENTRYID:" + strIPSource
-                                        strTempName += vbNewLine & "END:VEVENT"
+                                        fullIcs = fullIcs & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(oAppt.LastModificationTime)
+                                        fullIcs += vbNewLine & "UID:" & oAppt.EntryID
+                                        fullIcs = fullIcs & vbNewLine & "X-OUTLOOK-ENTRYID:" + oAppt.EntryID
+                                        fullIcs = fullIcs & vbNewLine & "X-OUTLOOK-FLDR-ENTRYID:" + strIPSource
+                                        fullIcs += vbNewLine & "END:VEVENT"
 
                                         ' Edited occurrences are appended as separate VEVENTs
                                         ' after the parent's END:VEVENT.
                                         If blnRecurrOccur Then
                                             result = cal.getRecurrBreakEvent(oAppt, strEvdezaSource, oAppt.EntryID)
                                             If result <> "" Then
-                                                strTempName = strTempName & vbNewLine & result
+                                                fullIcs = fullIcs & vbNewLine & result
                                             End If
                                         End If
 
-                                        ' recurrBreakJsonobj maps each exported UID to its Outlook
+                                        ' uidToEntryId maps each exported UID to its Outlook
                                         ' EntryID. It is passed to AddIdsToCalMappingTable so the
                                         ' upload reply can be tied back to Outlook items.
-                                        recurrBreakJsonobj.Put(oAppt.EntryID, oAppt.EntryID)
+                                        uidToEntryId.Put(oAppt.EntryID, oAppt.EntryID)
                                         oAppt = Nothing
 
                                     Catch ex As Exception
                                         ' The half-built event is dropped, so only whole events go up.
-                                        strTempName = eventStart
+                                        fullIcs = eventStart
                                         evdezaGroupEveExp += vbCrLf & vbCrLf & ex.ToString
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : Inner exception: Grp Eve from outlook " + ex.StackTrace, 0)
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : " + ex.Source, 0)
@@ -628,8 +628,8 @@ Module GroupUtils
                                 Next
                             Else
 
-                                For Each oAppt In Pitem
-                                    Dim eventStart As String = evdezaDelText
+                                For Each oAppt In folderItems
+                                    Dim eventStart As String = changedIcs
                                     Try
                                         oIndTimeZone = Regex.Split(oAppt.StartTimeZone.Name, "\) ")
 
@@ -641,52 +641,52 @@ Module GroupUtils
                                                 OlGroupSyncTime = oAppt.LastModificationTime.ToUniversalTime()
                                             End If
 
-                                            FFF += 1
+                                            exportCount += 1
                                             eveId += 1
-                                            evdezaDelText = evdezaDelText & vbNewLine & "BEGIN:VEVENT"
-                                            isRecurrEventFlag = True
-                                            evdezaDelText = evdezaDelText & vbNewLine & "CALID:" & strEvdezaSource
+                                            changedIcs = changedIcs & vbNewLine & "BEGIN:VEVENT"
+                                            hasEvents = True
+                                            changedIcs = changedIcs & vbNewLine & "CALID:" & strEvdezaSource
 
                                             If ChkFirst <> True Then
                                                 oIndEventId = Events.getzohoId(oAppt.EntryID)
                                                 If oIndEventId <> "0" Then
                                                     Events.AddtoConf(oAppt.EntryID, oIndEventId, oAppt.LastModificationTime)
-                                                    evdezaDelText = evdezaDelText & vbNewLine & "EVENTID:" & oIndEventId
+                                                    changedIcs = changedIcs & vbNewLine & "EVENTID:" & oIndEventId
                                                 Else
-                                                    evdezaDelText += vbNewLine & "EVENTID:0"
+                                                    changedIcs += vbNewLine & "EVENTID:0"
                                                 End If
                                             Else
-                                                evdezaDelText += vbNewLine & "EVENTID:0"
+                                                changedIcs += vbNewLine & "EVENTID:0"
                                             End If
 
                                             If oAppt.AllDayEvent = True Then
                                                 Dim startDt = oAppt.Start
                                                 Dim endDt = oAppt.End
 
-                                                evdezaDelText += vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(startDt, False)
-                                                evdezaDelText += vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(endDt, True)
+                                                changedIcs += vbNewLine & "DTSTART;VALUE=DATE:" & cal.FormatICalDate(startDt, False)
+                                                changedIcs += vbNewLine & "DTEND;VALUE=DATE:" & cal.FormatICalDate(endDt, True)
 
                                             Else
                                                 If (oAppt.IsRecurring = True And oAppt.AllDayEvent = False) Then
                                                     Dim startTzDt As Date = oAppt.StartInStartTimeZone
                                                     Dim endTzDt As Date = oAppt.EndInEndTimeZone
 
-                                                    evdezaDelText = evdezaDelText & vbNewLine & "DTSTART;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(startTzDt)
-                                                    evdezaDelText = evdezaDelText & vbNewLine & "DTEND;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(endTzDt)
+                                                    changedIcs = changedIcs & vbNewLine & "DTSTART;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(startTzDt)
+                                                    changedIcs = changedIcs & vbNewLine & "DTEND;TZID=" & oIndTimeZone(1) & ":" & cal.FormatICalTZDateTime(endTzDt)
                                                 Else
 
-                                                    evdezaDelText += vbNewLine & "DTSTART:" & cal.FormatICalDateTime(CDate(oAppt.StartUTC))
-                                                    evdezaDelText += vbNewLine & "DTEND:" & cal.FormatICalDateTime(CDate(oAppt.EndUTC))
+                                                    changedIcs += vbNewLine & "DTSTART:" & cal.FormatICalDateTime(CDate(oAppt.StartUTC))
+                                                    changedIcs += vbNewLine & "DTEND:" & cal.FormatICalDateTime(CDate(oAppt.EndUTC))
                                                 End If
 
                                             End If
 
                                             If oAppt.IsRecurring = True Then
-                                                evdezaDelText = evdezaDelText & vbNewLine & cal.gen_recur_eventOlItem(oAppt, blnRecurrOccur)
+                                                changedIcs = changedIcs & vbNewLine & cal.gen_recur_eventOlItem(oAppt, blnRecurrOccur)
                                                 If blnRecurrOccur Then
                                                     recurDeletebrk = cal.getRecurrDeleteEvent(oAppt)
                                                     If recurDeletebrk <> "" Then
-                                                        evdezaDelText = evdezaDelText & vbNewLine & "EXDATE:" & recurDeletebrk
+                                                        changedIcs = changedIcs & vbNewLine & "EXDATE:" & recurDeletebrk
                                                     End If
 
                                                 End If
@@ -697,67 +697,67 @@ Module GroupUtils
                                             End If
 
                                             If IsDBNull(oAppt.Location) = False And Len(oAppt.Location) > 0 Then
-                                                evdezaDelText += vbNewLine & cal.wrapText("LOCATION:" & oAppt.Location)
+                                                changedIcs += vbNewLine & cal.wrapText("LOCATION:" & oAppt.Location)
                                             End If
 
                                             If oAppt.ReminderSet = True Then
-                                                evdezaDelText += vbNewLine & "BEGIN:VALARM"
-                                                evdezaDelText += vbNewLine & "ACTION:DISPLAY"
-                                                evdezaDelText = evdezaDelText & vbNewLine & "TRIGGER:-PT" & oAppt.ReminderMinutesBeforeStart & "M"
-                                                evdezaDelText += vbNewLine & "END:VALARM"
+                                                changedIcs += vbNewLine & "BEGIN:VALARM"
+                                                changedIcs += vbNewLine & "ACTION:DISPLAY"
+                                                changedIcs = changedIcs & vbNewLine & "TRIGGER:-PT" & oAppt.ReminderMinutesBeforeStart & "M"
+                                                changedIcs += vbNewLine & "END:VALARM"
                                             End If
 
-                                            evdezaDelText = evdezaDelText & vbNewLine & "IMPORTANT:" & oAppt.Importance
-                                            evdezaDelText = evdezaDelText & vbNewLine & "CREATED:" & cal.FormatICalDateTime(oAppt.CreationTime)
+                                            changedIcs = changedIcs & vbNewLine & "IMPORTANT:" & oAppt.Importance
+                                            changedIcs = changedIcs & vbNewLine & "CREATED:" & cal.FormatICalDateTime(oAppt.CreationTime)
 
-                                            evdezaDelText = evdezaDelText & vbNewLine & cal.wrapText("SUMMARY:" & cal.CreateCR(oAppt.Subject))
+                                            changedIcs = changedIcs & vbNewLine & cal.wrapText("SUMMARY:" & cal.CreateCR(oAppt.Subject))
 
                                             If oAppt.Sensitivity = Outlook.OlSensitivity.olNormal Then
-                                                evdezaDelText += vbNewLine & "CLASS:PUBLIC"
+                                                changedIcs += vbNewLine & "CLASS:PUBLIC"
                                             ElseIf oAppt.Sensitivity = Outlook.OlSensitivity.olConfidential Then
-                                                evdezaDelText += vbNewLine & "CLASS:CONFIDENTIAL"
+                                                changedIcs += vbNewLine & "CLASS:CONFIDENTIAL"
                                             Else
-                                                evdezaDelText += vbNewLine & "CLASS:PRIVATE"
+                                                changedIcs += vbNewLine & "CLASS:PRIVATE"
                                             End If
 
-                                            allEvent = Events.getAppointmentBody(oAppt)
+                                            bodyText = Events.getAppointmentBody(oAppt)
 
-                                            If Len(allEvent) > 0 Then
-                                                evdezaDelText = evdezaDelText & vbNewLine & cal.wrapText("DESCRIPTION:" & cal.RemoveCR(allEvent))
+                                            If Len(bodyText) > 0 Then
+                                                changedIcs = changedIcs & vbNewLine & cal.wrapText("DESCRIPTION:" & cal.RemoveCR(bodyText))
                                             End If
 
-                                            evdezaDelText = evdezaDelText & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(oAppt.LastModificationTime)
+                                            changedIcs = changedIcs & vbNewLine & "LAST-MODIFIED:" & cal.FormatICalDateTime(oAppt.LastModificationTime)
                                             ' A stored UID is reused when one exists, so the
                                             ' service sees the same event. Otherwise the EntryID
                                             ' serves as the UID.
                                             calId = OutlookCalendarLib.getUIDFromOutlookId(oAppt.EntryID)
 
                                             If calId <> "" Then
-                                                evdezaDelText = evdezaDelText & vbNewLine & "UID:" & calId
+                                                changedIcs = changedIcs & vbNewLine & "UID:" & calId
                                             Else
                                                 calId = oAppt.EntryID
-                                                evdezaDelText = evdezaDelText & vbNewLine & "UID:" & calId
+                                                changedIcs = changedIcs & vbNewLine & "UID:" & calId
                                             End If
 
-                                            evdezaDelText = evdezaDelText & vbNewLine & "X-OUTLOOK-ENTRYID:" + oAppt.EntryID
-                                            evdezaDelText = evdezaDelText & vbNewLine & "X-OUTLOOK-FLDR-ENTRYID:" + strIPSource
-                                            evdezaDelText += vbNewLine & "END:VEVENT"
+                                            changedIcs = changedIcs & vbNewLine & "X-OUTLOOK-ENTRYID:" + oAppt.EntryID
+                                            changedIcs = changedIcs & vbNewLine & "X-OUTLOOK-FLDR-ENTRYID:" + strIPSource
+                                            changedIcs += vbNewLine & "END:VEVENT"
 
                                             If blnRecurrOccur Then
                                                 result = cal.getRecurrBreakEvent(oAppt, strEvdezaSource, calId)
                                                 If result <> "" Then
-                                                    evdezaDelText = evdezaDelText & vbNewLine & result
+                                                    changedIcs = changedIcs & vbNewLine & result
                                                 End If
                                             End If
 
-                                            recurrBreakJsonobj.Put(calId, oAppt.EntryID)
+                                            uidToEntryId.Put(calId, oAppt.EntryID)
                                             oAppt = Nothing
 
                                         End If
 
                                     Catch ex As Exception
                                         ' The half-built event is dropped, so only whole events go up.
-                                        evdezaDelText = eventStart
+                                        changedIcs = eventStart
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : Inner Exception grpEve from outlook " + ex.StackTrace, 0)
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : " + ex.Source, 0)
                                         LogTheMessage("EvdezaCalendar.calGrpUtil : " + ex.ToString, 0)
@@ -772,25 +772,25 @@ Module GroupUtils
 
                         ' The incremental block is written before the full one. If both are
                         ' non-empty, tzstr is written before each.
-                        If String.IsNullOrEmpty(evdezaDelText) = False Then
+                        If String.IsNullOrEmpty(changedIcs) = False Then
                             If tzstr = "" Then
-                                oWrite.Write(vbCrLf & evdezaDelText & vbCrLf)
+                                oWrite.Write(vbCrLf & changedIcs & vbCrLf)
                             Else
                                 oWrite.Write(vbCrLf & tzstr)
-                                oWrite.Write(evdezaDelText & vbCrLf)
+                                oWrite.Write(changedIcs & vbCrLf)
                             End If
 
-                            evdezaDelText = ""
+                            changedIcs = ""
                         End If
 
-                        If String.IsNullOrEmpty(strTempName) = False Then
+                        If String.IsNullOrEmpty(fullIcs) = False Then
                             If tzstr = "" Then
-                                oWrite.Write(vbCrLf & strTempName & vbCrLf)
+                                oWrite.Write(vbCrLf & fullIcs & vbCrLf)
                             Else
                                 oWrite.Write(vbCrLf & tzstr)
-                                oWrite.Write(strTempName & vbCrLf)
+                                oWrite.Write(fullIcs & vbCrLf)
                             End If
-                            strTempName = ""
+                            fullIcs = ""
                         End If
                         oWrite.Write("END:VCALENDAR" & vbCrLf)
 
@@ -807,7 +807,7 @@ Module GroupUtils
 
             ' The flag is set as soon as any item enters the export, so the upload runs only when
             ' the file holds at least one VEVENT.
-            If isRecurrEventFlag = True Then
+            If hasEvents = True Then
 
                 Try
                     Dim calData As String
@@ -818,8 +818,8 @@ Module GroupUtils
                         calData = File.ReadAllText(gsEvdezaUserFolder & "\OutlookGroupCalendar.ics")
                     End If
 
-                    Events.AddIdsToCalMappingTable(HttpReq.AddGroupEventsToEvdezaNew(calData, gEvdezaTicketId, strEvdezaSource), recurrBreakJsonobj, strIPSource)
-                    isRecurrEventFlag = False
+                    Events.AddIdsToCalMappingTable(HttpReq.AddGroupEventsToEvdezaNew(calData, gEvdezaTicketId, strEvdezaSource), uidToEntryId, strIPSource)
+                    hasEvents = False
                     ' Both the app and the group files are emptied whichever one was uploaded.
                     ' This is skipped if the upload or the mapping step throws.
                     File.WriteAllText(gsEvdezaUserFolder & "\OutlookAppCalendar.ics", "")
