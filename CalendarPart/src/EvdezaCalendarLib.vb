@@ -15,25 +15,25 @@ Module EvdezaCalendarLib
         Dim EvdezaFldName(1) As String
         Dim CalObj As New JsonArray
         Dim fiter As IEnumerator
-        Dim objj As IDictionary = JsonConvert.Import(EvdezaFld)
-        Dim olf As IDictionary = JsonConvert.Import(olFldrs.ToString)
-        ModUtil.LogTheMessage("EvdezaCalendar.calEvdezaLib : evdeza folders count " & objj.Count, 0)
+        Dim evdezaFolders As IDictionary = JsonConvert.Import(EvdezaFld)
+        Dim outlookFolders As IDictionary = JsonConvert.Import(olFldrs.ToString)
+        ModUtil.LogTheMessage("EvdezaCalendar.calEvdezaLib : evdeza folders count " & evdezaFolders.Count, 0)
         Try
-            If objj.Count > 0 Then
-                fiter = objj.Keys.GetEnumerator()
+            If evdezaFolders.Count > 0 Then
+                fiter = evdezaFolders.Keys.GetEnumerator()
                 ' ReDim with Count as the upper bound gives Count + 1 slots, so the last slot
                 ' stays Nothing.
-                ReDim EvdezaFldName(objj.Count)
+                ReDim EvdezaFldName(evdezaFolders.Count)
                 While fiter.MoveNext()
                     Dim key = fiter.Current
-                    EvdezaFldName(sfldCnt) = objj.Item(key).ToString
+                    EvdezaFldName(sfldCnt) = evdezaFolders.Item(key).ToString
                     sfldCnt += 1
                 End While
             End If
 
             ModUtil.LogTheMessage("EvdezaCalendar.calEvdezaLib : evdeza name array count  " & EvdezaFldName.Length, 0)
-            If olf.Count > 0 Then
-                fiter = olf.Keys.GetEnumerator()
+            If outlookFolders.Count > 0 Then
+                fiter = outlookFolders.Keys.GetEnumerator()
                 While fiter.MoveNext()
                     isFld = False
                     Dim key = fiter.Current
@@ -48,16 +48,16 @@ Module EvdezaCalendarLib
                             ' service; "GROUP" folders fall through and are never created here.
                             Select Case isOutlookGroupCalendar(key.ToString)
                                 Case "NEW", "OWN"
-                                    AddFilAPI = HttpReq.CreateEvdezaCalendar(olf.Item(key).ToString, EvdezaFldId)
+                                    AddFilAPI = HttpReq.CreateEvdezaCalendar(outlookFolders.Item(key).ToString, EvdezaFldId)
                                     ' "0" means GetCalEvdezaId found no existing TABLE7 row, so
                                     ' there is no earlier name to record in TABLE8.
                                     If EvdezaFldId <> "0" Then
                                         ' AddCalConf must run before AddCalMapping, because it
                                         ' reads the current AA7 name for this folder and
                                         ' AddCalMapping then overwrites AA7 with the new name.
-                                        AddCalConf(key.ToString, olf.Item(key).ToString, AddFilAPI)
+                                        AddCalConf(key.ToString, outlookFolders.Item(key).ToString, AddFilAPI)
                                     End If
-                                    AddCalMapping(key.ToString, olf.Item(key).ToString, AddFilAPI)
+                                    AddCalMapping(key.ToString, outlookFolders.Item(key).ToString, AddFilAPI)
                             End Select
                         End If
 
@@ -125,12 +125,12 @@ errhand:
         Try
             For i = 0 To count - 1
                 Try
-                    Dim rest As JsonArray = getEvdezaCal(i)
+                    Dim calRow As JsonArray = getEvdezaCal(i)
                     ' Only the exact reply "true", after trimming, keeps the local calendar; any
                     ' other reply is treated as deleted online.
-                    If Trim(HttpReq.IsCalChk(rest(0).ToString.TrimEnd & "").TrimEnd.TrimStart.TrimEnd) = "true" Then
+                    If Trim(HttpReq.IsCalChk(calRow(0).ToString.TrimEnd & "").TrimEnd.TrimStart.TrimEnd) = "true" Then
                     Else
-                        calName = OutlookCalendarLib.GetCalOLId(rest(0).ToString.TrimEnd)
+                        calName = OutlookCalendarLib.GetCalOLId(calRow(0).ToString.TrimEnd)
                         ' "0" means no local calendar is mapped to this id, so there is nothing to
                         ' remove.
                         If calName = "0" Then
@@ -141,7 +141,7 @@ errhand:
                                 If Not delBool Then
                                     ' The failed local delete is recorded in TABLE1 with the tag
                                     ' 'EVDEZA', only while OCalDel is set.
-                                    Dim getgrp As JsonArray = Database.ReadData(CStr(fullpath), "insert into TABLE1 values('" & SqlText(calName) & "','" & SqlText(rest(0).ToString.TrimEnd) & "','EVDEZA')", True)
+                                    Dim getgrp As JsonArray = Database.ReadData(CStr(fullpath), "insert into TABLE1 values('" & SqlText(calName) & "','" & SqlText(calRow(0).ToString.TrimEnd) & "','EVDEZA')", True)
                                 End If
                             End If
                         End If
@@ -232,9 +232,9 @@ errhand:
         ElseIf Not CalConfN = 0 Then
             ' Only the first TABLE8 row is considered. When its two names are equal, "True" means
             ' EvdezaName differs from them and "False" means it matches.
-            Dim Arre As JsonArray = CType(CalConf(0), JsonArray)
-            If Arre(0).ToString.TrimEnd = Arre(1).ToString.TrimEnd Then
-                If Not Arre(0).ToString.TrimEnd = EvdezaName Then
+            Dim confRow As JsonArray = CType(CalConf(0), JsonArray)
+            If confRow(0).ToString.TrimEnd = confRow(1).ToString.TrimEnd Then
+                If Not confRow(0).ToString.TrimEnd = EvdezaName Then
                     ChkCalConf = "True"
                     Exit Function
                 Else

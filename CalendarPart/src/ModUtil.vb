@@ -118,18 +118,18 @@ Module ModUtil
     ''' returns the subfolder path.
     ''' </summary>
     Public Function sGetEvdezaUserFldr(ByVal szohoid As String) As String
-        Dim dtr As String
+        Dim userFolder As String
         If Directory.Exists(My.Application.Info.DirectoryPath & "\data\" & szohoid) Then
-            dtr = My.Application.Info.DirectoryPath & "\data\" & szohoid
+            userFolder = My.Application.Info.DirectoryPath & "\data\" & szohoid
         Else
             If Not Directory.Exists(My.Application.Info.DirectoryPath & "\data") Then
                 Directory.CreateDirectory(My.Application.Info.DirectoryPath & "\data")
             End If
             Directory.CreateDirectory(My.Application.Info.DirectoryPath & "\data\" & szohoid)
-            dtr = My.Application.Info.DirectoryPath & "\data\" & szohoid
+            userFolder = My.Application.Info.DirectoryPath & "\data\" & szohoid
         End If
 
-        Return dtr
+        Return userFolder
     End Function
 
     Public Enum LogType
@@ -398,23 +398,23 @@ error_bye:
     ''' argument. For example, "Team" with counter 2 gives "Team(2)". If the candidate is already in
     ''' arr, the user is told and "" comes back. The counter never goes past 50.
     ''' </summary>
-    Public Function isInArray(ByVal arr As JsonObject, ByVal name As String, ByVal [int] As Integer) As String
+    Public Function isInArray(ByVal arr As JsonObject, ByVal name As String, ByVal counter As Integer) As String
         Dim newName As String = OutlookFolderName
-        If [int] = 0 Then
+        If counter = 0 Then
             newName = newName
 
         Else
-            newName = newName & "(" & [int].ToString & ")"
+            newName = newName & "(" & counter.ToString & ")"
         End If
         If arr.Contains(newName) Then
             sMsgDlg("Calendar already exist in evdeza. Please rename" & " '" & newName & "'")
             Return ""
         Else
-            If [int] = 1 Then
-                isInArray = isInArray(arr, newName & "(" & [int].ToString & ")", [int] + 1)
-            ElseIf ([int] < 50) Then
-                [int] = [int] + 1
-                isInArray = isInArray(arr, newName & "(" & [int].ToString & ")", [int])
+            If counter = 1 Then
+                isInArray = isInArray(arr, newName & "(" & counter.ToString & ")", counter + 1)
+            ElseIf (counter < 50) Then
+                counter = counter + 1
+                isInArray = isInArray(arr, newName & "(" & counter.ToString & ")", counter)
             End If
             Return newName
 

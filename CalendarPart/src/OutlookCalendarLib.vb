@@ -246,21 +246,21 @@ Public Module OutlookCalendarLib
             ' Nothing is deleted unless the login succeeded.
             If icount > 0 And gsLoginSuccess = True Then
                 For idx = 0 To icount - 1
-                    Dim olContact As JsonArray
+                    Dim folderRow As JsonArray
                     Try
-                        olContact = AllEvdezaFldrs(idx)
-                        Dim evdezaFldrId As String = EvdezaCalendarLib.GetCalEvdezaId("" & olContact(0))
+                        folderRow = AllEvdezaFldrs(idx)
+                        Dim evdezaFldrId As String = EvdezaCalendarLib.GetCalEvdezaId("" & folderRow(0))
                         ' The root calendar folder (OlFolderid) is never deleted remotely. A
                         ' service id of "0" means the folder has no mapping, so it is skipped.
-                        If evdezaFldrId <> "0" And (OlFolderid <> CStr(olContact(0))) Then
+                        If evdezaFldrId <> "0" And (OlFolderid <> CStr(folderRow(0))) Then
                             ' Assigning to the function name sets the return value, so the result
                             ' comes from the last row processed. With no rows it is False.
-                            DelCalOlCheck = EvdezaCalendarLib.DelEvdezaCal(evdezaFldrId, CStr(olContact(1)), False)
+                            DelCalOlCheck = EvdezaCalendarLib.DelEvdezaCal(evdezaFldrId, CStr(folderRow(1)), False)
                             ' When ZCalDel is set and the remote delete returns False, a row is
                             ' queued in TABLE1 with source 'OUTLOOK'. cleanUp empties TABLE1
                             ' again.
                             If ZCalDel = True And DelCalOlCheck = False Then
-                                Dim strSql As JsonArray = ReadData(accountSelDBPath, "insert into TABLE1 values('" & SqlText(olContact(0)) & "','" & SqlText(evdezaFldrId) & "','OUTLOOK')", True)
+                                Dim strSql As JsonArray = ReadData(accountSelDBPath, "insert into TABLE1 values('" & SqlText(folderRow(0)) & "','" & SqlText(evdezaFldrId) & "','OUTLOOK')", True)
                             End If
                         End If
                     Catch ex As Exception
@@ -374,14 +374,14 @@ Public Module OutlookCalendarLib
         Dim evdezaCalId As String
         Dim olId As String
         If AllEvdezaFldrs.Count > 0 And gsLoginSuccess = True Then
-            Dim olContact As JsonArray = AllEvdezaFldrs(0)
+            Dim folderRow As JsonArray = AllEvdezaFldrs(0)
 
-            olId = CStr(olContact(0))
-            Dim key As String = CStr(olContact(2))
+            olId = CStr(folderRow(0))
+            Dim key As String = CStr(folderRow(2))
             ' grpId is the full CC7 value. For example "123_GRP" splits into keys(0)="123" and
             ' keys(1)="GRP". A value without "_" has no keys(1), and the index throws.
             Dim keys() As String = key.Split("_")
-            If key <> "0" And (OlFolderid <> CStr(olContact(0))) Then
+            If key <> "0" And (OlFolderid <> CStr(folderRow(0))) Then
                 Flag = EvdezaCalendarLib.DelEvdezaGroupCal(keys(0), keys(1), False)
             Else
                 Flag = True

@@ -124,10 +124,10 @@ Module HttpReq
                         ' last key enumerated wins.
                         While (enumerator.MoveNext)
                             Dim Key As Object = enumerator.Current
-                            Dim ZUserId As JsonObject = CType(dic(Key), JsonObject)
-                            EvdezaFolder = ZUserId("CALNAME").ToString()
+                            Dim calEntry As JsonObject = CType(dic(Key), JsonObject)
+                            EvdezaFolder = calEntry("CALNAME").ToString()
                             EvdezaFldrId = Key.ToString
-                            EvdezaUserId = ZUserId("ZUID").ToString()
+                            EvdezaUserId = calEntry("ZUID").ToString()
                         End While
                         ' True only when at least one calendar came back. An empty object leaves
                         ' the globals as they were and returns False.
