@@ -442,7 +442,7 @@ Module GroupUtils
                 sFname = gsEvdezaUserFolder & "\data.zip"
                 oSearchExp = "select AA1 from TABLE1 where CC1='EVDEZA'"
                 jTemp = Database.ReadData(sFname, oSearchExp, True)
-                iRecordCount = CType(jTemp, CollectionBase).Count
+                iRecordCount = jTemp.Count
                 If iRecordCount > 0 Then
                     outLookEntryIdList = ""
                     For iItems = 0 To iRecordCount - 1

@@ -61,7 +61,7 @@ Module ICSParser
                                 ObjMAPIItem = ObjMAPIItem.Move(calFolder)
                                 ObjMAPIItem.Save()
                                 OlSyncTime = ObjMAPIItem.LastModificationTime.ToUniversalTime
-                                Events.updateOLEventId(CStr(mEntryID), ObjMAPIItem.EntryID)
+                                Events.updateOLEventId(mEntryID, ObjMAPIItem.EntryID)
                             End If
                         Else ' ''''''''''''''''''''' Else Part is for Already mapped Events (Create/Update) from  Evdeza
                             Try
@@ -309,7 +309,7 @@ Module ICSParser
         Dim rPat As Microsoft.Office.Interop.Outlook.RecurrencePattern
         Dim dateStr As DateTime
         Try
-            ruleParts = Split(CStr(Mid(icsLine, InStr(icsLine, ":", vbBinaryCompare) + 1, Len(icsLine))), ";")
+            ruleParts = Split(Mid(icsLine, InStr(icsLine, ":", vbBinaryCompare) + 1, Len(icsLine)), ";")
             For i = 0 To UBound(ruleParts) Step 1
 
                 rulePart = ruleParts(i) ''''''''''''''''''''''''''''''''''''''''''''''''''''

@@ -188,7 +188,7 @@ Module HttpReq
                     gsLoginSuccess = False
                     sMsgDlg("Your Session is Expired , Kindly Login Again", 0)
                 Else
-                    Return CType(res, String)
+                    Return res
                 End If
             End If
         Catch ex As Exception
