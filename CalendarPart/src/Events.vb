@@ -577,14 +577,12 @@ es:
    Public Function getOutlookId(ByVal evdezaEveId As String) As String
        Dim dbPath As Object
        Dim sqlQuery As Object
-       Dim valueEnteredBL As String
        dbPath = gsEvdezaUserFolder & "\" & "data.zip"
        sqlQuery = "select AA2 from TABLE2 where BB2='" & EscapeSql(evdezaEveId.TrimEnd()) & "'"
        Dim result As Jayrock.Json.JsonArray = Database.ReadData(dbPath, sqlQuery, True)
        Dim cnt As Integer = result.Count
        If (cnt > 0) Then
-           valueEnteredBL = (result(0))(0).ToString.TrimEnd()
-           Return valueEnteredBL
+           Return (result(0))(0).ToString.TrimEnd()
        Else
            Return "0"
        End If

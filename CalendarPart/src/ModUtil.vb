@@ -624,9 +624,7 @@ error_bye:
     Public Function getMapiItem(ByVal itemId As String) As Outlook.AppointmentItem
         Try
             If itemId <> "" Then
-                Dim olAppItem As Outlook.AppointmentItem
-                olAppItem = CType(golApp.GetNamespace("MAPI").GetItemFromID(itemId), Outlook.AppointmentItem)
-                Return olAppItem
+                Return CType(golApp.GetNamespace("MAPI").GetItemFromID(itemId), Outlook.AppointmentItem)
             End If
         Catch exc As COMException
             LogTheMessage("EvdezaCalendar.calModuleAction : " & "Exception handled ")

@@ -574,8 +574,7 @@ Module HttpReq
     Public Function regenerateAuthToken() As String
         ' Uses the stored user name and password with mode "true". Only "NewAuth" lets
         ' processErrorStream repeat the call.
-        Dim resp As String = generateAuthToken(evdezaUserName, zPassword, "true")
-        Return resp
+        Return generateAuthToken(evdezaUserName, zPassword, "true")
     End Function
     Public Function generateAuthToken(ByVal zUserId As String, ByVal zpassword As String, ByVal isNew As String) As String
         sUserId = zUserId
