@@ -231,7 +231,7 @@ Module Events
                                                eventsIcs = eventsIcs & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(Folderitem.Subject))
                                                ' 0 is olNormal; olPersonal and olPrivate both end
                                                ' up as CLASS:PRIVATE.
-                                               If Folderitem.Sensitivity = 0 Then
+                                               If Folderitem.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olNormal Then
                                                    eventsIcs = eventsIcs & vbNewLine & "CLASS:PUBLIC"
                                                ElseIf Folderitem.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Then
                                                    eventsIcs = eventsIcs & vbNewLine & "CLASS:CONFIDENTIAL"
@@ -357,7 +357,7 @@ Module Events
                                                    OutlookStr = OutlookStr & vbNewLine & "CREATED:" & cal.FormatICalDateTime(Folderitem.CreationTime)
 
                                                    OutlookStr = OutlookStr & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(Folderitem.Subject))
-                                                   If Folderitem.Sensitivity = 0 Then
+                                                   If Folderitem.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olNormal Then
                                                        OutlookStr = OutlookStr & vbNewLine & "CLASS:PUBLIC"
                                                    ElseIf Folderitem.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Then
                                                        OutlookStr = OutlookStr & vbNewLine & "CLASS:CONFIDENTIAL"
@@ -713,7 +713,7 @@ es:
 
            icsText = icsText & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(item.Subject))
 
-           If item.Sensitivity = 0 Then
+           If item.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olNormal Then
                icsText = icsText & vbNewLine & "CLASS:PUBLIC"
            ElseIf item.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Then
                icsText = icsText & vbNewLine & "CLASS:CONFIDENTIAL"
@@ -973,7 +973,7 @@ es:
 
        icsFileTemp = icsFileTemp & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(oolAppt.Subject))
 
-       If oolAppt.Sensitivity = 0 Then
+       If oolAppt.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olNormal Then
            icsFileTemp = icsFileTemp & vbNewLine & "CLASS:PUBLIC"
        ElseIf oolAppt.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Then
            icsFileTemp = icsFileTemp & vbNewLine & "CLASS:CONFIDENTIAL"
@@ -1246,7 +1246,7 @@ es:
 
                    OutlookStr = OutlookStr & vbNewLine & cal.wrapText("SUMMARY:" + cal.CreateCR(item.Subject))
 
-                   If item.Sensitivity = 0 Then
+                   If item.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olNormal Then
                        OutlookStr = OutlookStr & vbNewLine & "CLASS:PUBLIC"
                    ElseIf item.Sensitivity = Microsoft.Office.Interop.Outlook.OlSensitivity.olConfidential Then
                        OutlookStr = OutlookStr & vbNewLine & "CLASS:CONFIDENTIAL"
@@ -1530,7 +1530,7 @@ es:
            ltimezone = ltimezone & transition.Week
        End If
 
-       If transition.DayOfWeek = 0 Then
+       If transition.DayOfWeek = DayOfWeek.Sunday Then
            ltimezone = ltimezone & "SU;"
 
        ElseIf transition.DayOfWeek = DayOfWeek.Saturday Then

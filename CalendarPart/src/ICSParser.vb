@@ -402,19 +402,19 @@ Module ICSParser
         ' + 32 = 42. Only bare two-letter codes count; any other entry adds nothing.
         For stTemp = 0 To UBound(tmpString) Step 1
             If tmpString(stTemp) = "SU" Then
-                dayMask = dayMask + 1
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olSunday
             ElseIf tmpString(stTemp) = "MO" Then
-                dayMask = dayMask + 2
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olMonday
             ElseIf tmpString(stTemp) = "TU" Then
-                dayMask = dayMask + 4
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olTuesday
             ElseIf tmpString(stTemp) = "WE" Then
-                dayMask = dayMask + 8
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olWednesday
             ElseIf tmpString(stTemp) = "TH" Then
-                dayMask = dayMask + 16
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olThursday
             ElseIf tmpString(stTemp) = "FR" Then
-                dayMask = dayMask + 32
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olFriday
             ElseIf tmpString(stTemp) = "SA" Then
-                dayMask = dayMask + 64
+                dayMask = dayMask + Microsoft.Office.Interop.Outlook.OlDaysOfWeek.olSaturday
             End If
         Next
         LogTheMessage("EvdezaCalendar.calParser : calues ", 0)
