@@ -635,7 +635,7 @@ es:
            Dim item As Microsoft.Office.Interop.Outlook.AppointmentItem = ModUtil.getMapiItem(OlId)
            Dim icsText As Object
            Dim recurrBool As Boolean = False
-           Dim Strdate As String
+           Dim timeZoneBlock As String
            FileNo = FreeFile()
            Dim TimeZnArray() As String = Regex.Split(item.StartTimeZone.Name, zoneNameSeparator)
            ' OpenMode.Output truncates confcalendar.ics, so nothing from an earlier event
@@ -682,8 +682,8 @@ es:
            End If
            If item.IsRecurring Then
                icsText = icsText & vbNewLine & cal.gen_recur_eventOlItem(item, recurrBool)
-               ' Strdate collects the VTIMEZONE block here, not an EXDATE list.
-               Strdate = Strdate & getTimeZoneObj(item.Start, item.End, item.StartTimeZone)
+               ' timeZoneBlock collects the VTIMEZONE block here, not an EXDATE list.
+               timeZoneBlock = timeZoneBlock & getTimeZoneObj(item.Start, item.End, item.StartTimeZone)
            End If
 
            If IsDBNull(item.Location) = False And Len(item.Location) > 0 Then
@@ -731,9 +731,9 @@ es:
            icsText = icsText & vbNewLine & "END:VCALENDAR"
            ' The VTIMEZONE text must come after BEGIN:VCALENDAR and before the VEVENT that refers
            ' to it by TZID.
-           If (Strdate <> "") Then
+           If (timeZoneBlock <> "") Then
                PrintLine(FileNo, "BEGIN:VCALENDAR")
-               PrintLine(FileNo, Strdate)
+               PrintLine(FileNo, timeZoneBlock)
                PrintLine(FileNo, icsText)
            Else
                PrintLine(FileNo, "BEGIN:VCALENDAR")
