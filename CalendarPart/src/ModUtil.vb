@@ -293,8 +293,8 @@ error_bye:
     ''' Doubles single quotes for SQL string literals. For example, O'Brien becomes O''Brien. Every
     ''' query here is built by concatenation, so ids must pass through this.
     ''' </summary>
-    Public Function escape(ByVal str_Renamed As String) As String
-        escape = Replace(str_Renamed, "'", "''")
+    Public Function escape(ByVal str As String) As String
+        escape = Replace(str, "'", "''")
     End Function
     Public Function getAllGroupsList()
         Try
